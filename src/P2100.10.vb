@@ -1,0 +1,588 @@
+Imports System.Runtime.InteropServices
+Imports DevPower.Net.FTP
+Imports System.Threading
+Imports System.IO
+Imports System.Security.Cryptography
+Imports System.Text
+Imports Microsoft.Win32
+
+
+Partial Public Class P2100
+
+    Implements _P2100
+
+#Region "Private variables"
+
+#End Region
+
+#Region "Variables used by K1200"
+
+#End Region
+
+#Region "Transaction status control"
+
+    Public Enum TransactionStatusEnum
+
+        TRANSACTION_ACTIVE = &H1
+        TRANSACTION_OK = &H2
+        CARD_OK = &H4
+        NOT_CREDITCARD = &H8
+        ONLINE_AUTHORIZATION = &H10
+        REQUIRE_PIN = &H20
+        CASH_WITHDRAWAL_NOT_ALLOWED = &H40
+        NO_PIN = &H80
+        PIN_ENTERED = &H100
+        WAITING_FOR_AMMOUNT_CONFIRM = &H200
+        AMMOUNT_CONFIRMED = &H400
+        AMOUNT_CONFIRMED = &H400
+        AUTHORIZE_NET_FAILURE = &H800
+        DECLINED = &H1000
+        TEST_TRANSACTION_OK = &H2000
+        WAITING_FOR_CARD = &H4000
+        WAITING_FOR_PIN = &H8000
+        WAITING_FOR_FSB = &H10000
+        WAITING_FOR_SWEDBANK = &H10000
+        WAITING_FOR_AUTHORIZE = &H20000
+        ABORT_BY_CUSTOMER = &H40000
+        WAITING_FOR_PERSNO = &H80000
+        WAITING_FOR_AMOUNT = &H100000
+    End Enum
+
+#End Region
+
+#Region "Public interface"
+
+    'Info response functions
+
+    Public Function InfoResponse(ByVal ActionCommand As String, Optional ByVal Response As String = "") As Integer Implements _P2100.InfoResponse
+        Dim intPluginRetCode As Integer = -99
+        Return intPluginRetCode
+
+    End Function
+
+    Public Sub SetReceiptDelimiterToken(ByVal NewToken As String) Implements _P2100.SetReceiptDelimiterToken
+
+    End Sub
+
+    Public Function GetInfoEvent() As String Implements _P2100.GetInfoEvent
+        Return ""
+    End Function
+
+#End Region
+
+#Region "Not IPC related functions"
+
+    Private Function ParseDisplayText(ByVal text As String) As String
+        ' this function translates the display text string that comes as PS101 parameter data from the P2100 to a
+        ' string that can be displayed on the P2100. The problems that has to be solved is due to the various display
+        ' modes the P2100 can be set into. The string is evaluated to see if it contains any of the reserved display
+        ' variables.
+
+        Dim intLength As Integer
+
+        If text Is Nothing Then Return "                "
+        If text Is "" Then Return "                "
+        If text = String.Empty Then Return "                "
+
+        ' replace the UTF non-displayable characters with a suitable representation for the P2100 equivalent
+        text = Replace(text, ChrW(&HE5), "}") ' å
+        text = Replace(text, ChrW(&HE4), "{") ' ä
+        text = Replace(text, ChrW(&HF6), "|") ' ö
+        text = Replace(text, ChrW(&HC5), "]") ' Å
+        text = Replace(text, ChrW(&HC4), "[") ' Ä
+        text = Replace(text, ChrW(&HD6), "\") ' Ö
+        text = Replace(text, ChrW(&H20AC), ChrW(&H7F)) ' €
+        text = Replace(text, ChrW(&HE6), "{") ' æ
+        text = Replace(text, ChrW(&HF8), "|") ' ø
+        text = Replace(text, ChrW(&HC6), "[") ' Æ
+        text = Replace(text, ChrW(&HD8), "\") ' Ø
+
+        ' Replace all <date> with nothing, save in temp and measure the length.
+        ' Then replace all <time> with nothing and measure the length
+        ' If variablename is not alone on the line, return a textstring instead
+        ' Otherwise pad the variable with spaces.
+
+        If InStr(text, "<datetime>") Then Return "<datetime>"
+
+        Dim s As String
+
+        If InStr(text, "<date>") Then
+            s = Replace(text, "<date>", "")
+            If InStr(s, "<time>") Then
+                s = Replace(s, "<time>", "")
+                intLength = Len(s)
+                If intLength = 1 Then
+                    Return text
+                ElseIf intLength = 0 Then
+                    Return text + " "
+                Else
+                    Return DisplayTextFormatError
+                End If
+            Else
+                intLength = Len(s)
+                If intLength < 6 Then
+                    text = text + Space(6 - intLength)
+                ElseIf intLength > 16 Then
+                    Return Left(text, 16)
+                End If
+                Return text
+            End If
+        End If
+
+        If InStr(text, "<time>") Then
+            s = Replace(text, "<time>", "")
+            If InStr(s, "<date>") Then
+                s = Replace(s, "<date>", "")
+                intLength = Len(s)
+                If intLength = 1 Then
+                    Return text
+                ElseIf intLength = 0 Then
+                    Return text + " "
+                Else
+                    Return DisplayTextFormatError
+                End If
+            Else
+                intLength = Len(s)
+                If intLength < 11 Then
+                    text = text + Space(11 - intLength)
+                ElseIf intLength > 16 Then
+                    Return Left(text, 16)
+                End If
+                Return text
+            End If
+        End If
+
+        'If not date or time, return the text, but make sure it isn't more than 64 characters.
+        If Len(text) > 64 Then
+            text = Left(text, 64)
+        ElseIf Len(text) < 16 Then
+            'common code shall take care of the padding of text
+        End If
+
+        Return text
+    End Function
+
+    Private Function ValidateCard(ByVal strCard As String) As Boolean
+
+        ' Luhn algorithm Mod10 validation
+        strCard = StrReverse(strCard)
+        Dim i, Weight As Integer
+        Dim Sum As Integer
+        Dim Len As Integer = Strings.Len(strCard)
+        i = 1
+
+        If Strings.Left(strCard, 6) = "560194" Or Strings.Left(strCard, 8) = "97522123" Or Strings.Left(strCard, 8) = "97522130" Then
+            i = 7
+        ElseIf Strings.Left(strCard, 6) = "75260019" & " " Then
+            i = 9
+        End If
+
+        While i <= Len
+            If (i Mod 2 = 0) Then
+                Weight = 2
+            Else
+                Weight = 1
+            End If
+            Dim Prod = CInt(CDbl(Mid(strCard, i, 1)) * Weight)
+            Sum += Prod Mod 10 + Int(Prod / 10)
+            i = i + 1
+        End While
+
+        If Sum Mod 10 = 0 Then Return True Else Return False
+
+    End Function
+
+    ' Personnummer (and later PIN)
+
+
+    Private Function NoPin(Optional ByVal message As String = "") As Integer
+
+        Dim EventThread As Thread
+
+        Dim RetVal As Integer = 1
+
+        PIN = False
+        PINBLOCK = ""
+        PINSTR = ""
+        PINKEY = ""
+
+        ' Personnummer functions
+
+        If PersNo = "" Or PersNo Is Nothing Then ' If no personnummer stored then
+            If message <> "" Then
+                RetVal = SetText(message, 0, False)
+            Else
+                If GetTerminalLanguage() = 0 Then
+                    RetVal = HFT_TextTD("", "L{mna ID till", "kass|r")
+                Else
+                    RetVal = HFT_TextTD("Please give your", "ID or PASSPORT", "to the cashier!")
+                End If
+            End If
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_PERSNO
+            Dim e As New PersNoRequiredEventArgs
+            EventThread = New Thread(AddressOf RaisePersonnummerRequiredEvent)
+            EventThread.Start(e)
+            If ManagedTransaction = False Then
+                If PersNoThreadRunning = False Then
+                    PersNoThread = New Thread(AddressOf PersNo_Timer)
+                    PersNoThread.Start()
+                    Thread.Sleep(0)
+                End If
+            End If
+        Else
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_PERSNO
+            If ManagedTransaction = False Then
+                RetVal = HFT_Amount_Request("", "")
+            End If
+        End If
+        Return RetVal
+
+    End Function
+
+    ' Data Encryption
+
+    Private Function EncryptDataToFile(ByVal data As String, ByVal filename As String) As Boolean
+        Dim Seed As DateTime
+        If System.IO.Path.GetDirectoryName(filename) = String.Empty Then
+            filename = Directory.GetCurrentDirectory & "\" & filename
+
+        ElseIf Not Directory.Exists(Path.GetDirectoryName(filename)) Then
+            Try
+                Directory.CreateDirectory(Path.GetDirectoryName(filename))
+            Catch ex As Exception
+                Return False
+            End Try
+        End If
+        If (File.Exists(filename)) Then
+            Try
+                File.Delete(filename)
+            Catch ex As Exception
+                Return False
+            End Try
+        End If
+
+
+        Dim FileOut As FileStream
+        Try
+            FileOut = File.Create(filename)
+        Catch ex As Exception
+            Return False
+        End Try
+        Try
+            Seed = File.GetCreationTime(filename)
+        Catch ex As Exception
+            Return False
+        End Try
+        Dim ms As New MemoryStream()
+
+        Dim DefaultEncoding = System.Text.Encoding.Default
+        Dim KeyDataSource As String = vbLf & Mid(GetTellusPayID(), 1, 2) & Chr(230) & Format(Seed, "ss") & Chr(20) & Mid(GetTellusPayID(), 3, 2) & Format(Seed, "HH") & Chr(201) & Mid(GetTellusPayID(), 5, 2) & Format(Seed, "mm") & Chr(16) & Mid(GetTellusPayID(), 7, 2) & Chr(222) & Format(Seed, "MM") & Chr(1) & Format(Seed, "yyyy") & Chr(238) & Format(Seed, "dd") & Chr(135) & Chr(127)
+        Dim KeySource() As Byte = DefaultEncoding.GetBytes(KeyDataSource)
+        Dim doAESCrypt As New RijndaelManaged
+
+        doAESCrypt.Key = KeySource
+        doAESCrypt.GenerateIV()
+        Dim doEncode As RijndaelManagedTransform = doAESCrypt.CreateEncryptor(doAESCrypt.Key, doAESCrypt.IV)
+
+        Dim encryptStream As New CryptoStream(ms, _
+           doEncode, CryptoStreamMode.Write)
+        Try
+            encryptStream.Write(System.Text.Encoding.Default.GetBytes(data), 0, _
+            data.Length)
+        Catch ex As Exception
+            Return False
+        End Try
+
+        Try
+            encryptStream.Close()
+        Catch ex As Exception
+            Return False
+        End Try
+
+        ms.Close()
+        Dim InitVector() As Byte = doAESCrypt.IV
+        doAESCrypt.Clear()
+        Dim HashSource As String = Encoding.Default.GetString(ms.ToArray())
+        Dim hash() As Byte = Nothing
+
+
+        KeySource = Nothing
+        HashSource = Encoding.Default.GetString(InitVector) & HashSource
+
+        hash = SHA1.Create().ComputeHash(System.Text.Encoding.Default.GetBytes(HashSource))
+        Dim tempString As String = System.Text.Encoding.Default.GetString(hash)
+        HashSource = System.Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(HashSource & tempString))
+
+        FileOut.Write(System.Text.Encoding.Default.GetBytes(HashSource), 0, HashSource.Length)
+        FileOut.Flush()
+        FileOut.Close()
+
+        Return True
+    End Function
+
+    Private Function DecryptDataFromFile(ByVal filename As String) As String
+        Dim Seed As DateTime
+        Dim FileInBuffer As String
+        Dim CipherHash As String
+        Dim DataHash() As Byte
+        Dim CleanHash As String
+        If (File.Exists(filename)) Then
+            Try
+                FileInBuffer = File.ReadAllText(filename)
+            Catch ex As Exception
+                Return String.Empty
+            End Try
+        Else
+            Return String.Empty
+
+        End If
+
+        Try
+            Seed = File.GetCreationTime(filename)
+        Catch ex As Exception
+            Return String.Empty
+        End Try
+
+        FileInBuffer = Encoding.Default.GetString(System.Convert.FromBase64String(FileInBuffer))
+        CipherHash = Strings.Right(FileInBuffer, 160 \ 8)
+        FileInBuffer = Strings.Left(FileInBuffer, FileInBuffer.Length - 160 \ 8)
+        DataHash = System.Security.Cryptography.SHA1.Create().ComputeHash(Encoding.Default.GetBytes(FileInBuffer))
+        CleanHash = Encoding.Default.GetString(DataHash)
+        If Not CleanHash = CipherHash Then
+            Return String.Empty
+        Else
+            Dim DefaultEncoding = System.Text.Encoding.Default
+
+            Dim KeyDataSource As String = vbLf & Mid(GetTellusPayID(), 1, 2) & Chr(230) & Format(Seed, "ss") & Chr(20) & Mid(GetTellusPayID(), 3, 2) & Format(Seed, "HH") & Chr(201) & Mid(GetTellusPayID(), 5, 2) & Format(Seed, "mm") & Chr(16) & Mid(GetTellusPayID(), 7, 2) & Chr(222) & Format(Seed, "MM") & Chr(1) & Format(Seed, "yyyy") & Chr(238) & Format(Seed, "dd") & Chr(135) & Chr(127)
+            Dim KeySource() As Byte = DefaultEncoding.GetBytes(KeyDataSource)
+            Dim doAESCrypt As New RijndaelManaged
+
+            doAESCrypt.Key = KeySource
+            doAESCrypt.IV = System.Text.Encoding.Default.GetBytes((Strings.Left(FileInBuffer, 16)))
+            FileInBuffer = Strings.Right(FileInBuffer, FileInBuffer.Length - 16)
+            Dim doDeCode As RijndaelManagedTransform = doAESCrypt.CreateDecryptor(doAESCrypt.Key, doAESCrypt.IV)
+
+            Dim msr As New MemoryStream()
+            Dim decryptStream As New CryptoStream(msr, _
+              doDeCode, CryptoStreamMode.Write)
+
+            Try
+                decryptStream.Write(System.Text.Encoding.Default.GetBytes(FileInBuffer), 0, _
+                FileInBuffer.Length)
+            Catch ex As Exception
+                Return String.Empty
+            End Try
+
+            Try
+                decryptStream.Close()
+            Catch ex As Exception
+                Return String.Empty
+            End Try
+
+            msr.Close()
+            doAESCrypt.Clear()
+            KeySource = Nothing
+            Return Encoding.Default.GetString(msr.ToArray())
+        End If
+    End Function
+
+
+    Private Function GetOfflineTransactionID() As String
+        Return GetSetting("Talnedor POSiTION P2100", "Settings", "OfflineTransactionID", "-1")
+    End Function
+
+    Private Sub SetOfflineTransactionID(ByVal OfflineTransactionID As String)
+        SaveSetting("Talnedor POSiTION P2100", "Settings", "OfflineTransactionID", OfflineTransactionID)
+    End Sub
+
+
+#End Region
+
+#Region "Only for K1200"
+
+    Public Function UnlockPED() As Boolean Implements _P2100.UnlockPED
+
+        Dim cData As String
+        Dim blen As Integer = 0
+        cData = ""
+
+        Dim InString As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
+        Dim InLen As Integer = 0
+        Dim None As String = ""
+
+        If isK1200 = False Then
+            Return False
+        End If
+
+        ' Check that P2100 is connected
+        If CheckConnectedAndConnect() < 0 Then
+            Return False
+        End If
+
+        cData = Chr(27) & "e"
+        blen = PS101WriteString(cData, Len(cData))
+        If blen = 1 Then
+            Do While InLen <= 0
+                InLen = PS101ReadString(InString, Len(InString), 200)
+            Loop
+            If InLen > 0 Then
+                InString = Left(InString, InLen)
+                None = CStr01(InString)
+                If InString = 1 Then
+                    Return True ' unlocked
+                Else
+                    Return False ' not locked or not done
+                End If
+            End If
+        End If
+
+        Return False
+
+    End Function
+
+
+    Public Function GetLockStatus() As Boolean Implements _P2100.GetLockStatus
+
+        If isK1200 = False Then
+            Return False
+        End If
+
+        Dim DARstring As String = DAR()
+
+        ' Look for SW1 or SW2
+        Dim loc As Int32 = DARstring.IndexOf("SW")
+        If loc > 0 Then
+            Dim Status As String = DARstring.Substring(loc + 2, 1)
+            If DARstring.Substring(loc + 2, 1) = "1" Then
+                Return True
+            Else
+                Return False
+            End If
+        Else
+            Return False
+        End If
+
+    End Function
+
+
+#End Region
+
+#Region "Hidden Interfaces"
+
+    Friend Sub Log(ByVal Text As String)
+
+        Dim LogPath As String = GetSetting("Talnedor POSiTION P2100", "Settings", "LogFile", "C:\Talnedor.log")
+
+        Try
+
+            IO.File.AppendAllText(LogPath, Format(Now, "yyyy-MM-dd HH:mm:ss") & " " & Text & vbNewLine)
+
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+    Private Function LRC(ByVal strIn As String) As String
+
+        Return Comm_LRC(strIn)
+
+    End Function
+
+#End Region
+
+#Region "Raise events"
+
+    Protected Overridable Sub RaiseAuthorizeEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As AuthorizeEventArgs = DirectCast(data, AuthorizeEventArgs)
+
+        RaiseEvent AuthorizeEvent(e)
+
+        Thread.Sleep(10)
+
+    End Sub
+
+    Protected Overridable Sub RaiseCardDrawnEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As CardDrawnEventArgs = DirectCast(data, CardDrawnEventArgs)
+
+        RaiseEvent CardDrawnEvent(e)
+
+        Thread.Sleep(10)
+
+    End Sub
+
+    Protected Overridable Sub RaiseCardChoiceEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As CardChoiceEventArgs = DirectCast(data, CardChoiceEventArgs)
+
+        RaiseEvent CardChoiceEvent(e)
+
+
+        Thread.Sleep(10)
+
+    End Sub
+
+    Protected Overridable Sub RaiseAmountConfirmedEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As AmountConfirmedEventArgs = DirectCast(data, AmountConfirmedEventArgs)
+
+        RaiseEvent AmountConfirmedEvent(e)
+
+        Thread.Sleep(10)
+
+    End Sub
+
+    Protected Overridable Sub RaisePersonnummerRequiredEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As PersNoRequiredEventArgs = DirectCast(data, PersNoRequiredEventArgs)
+
+        RaiseEvent PersonnummerRequiredEvent(e)
+
+        Thread.Sleep(10)
+
+    End Sub
+
+    Protected Overridable Sub RaisePinEnteredEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As PinEnteredEventArgs = DirectCast(data, PinEnteredEventArgs)
+
+        RaiseEvent PinEnteredEvent(e)
+
+        Thread.Sleep(10)
+
+    End Sub
+
+    Protected Overridable Sub RaisePinKeyPressedEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As PinKeyPressedEventArgs = DirectCast(data, PinKeyPressedEventArgs)
+
+        RaiseEvent PinKeyPressedEvent(e)
+
+        Thread.Sleep(10)
+
+    End Sub
+
+    Protected Overridable Sub RaiseAmountRequiredEvent(ByVal data As Object)
+
+        Thread.Sleep(10)
+        Dim e As AmountRequiredEventArgs = DirectCast(data, AmountRequiredEventArgs)
+
+        RaiseEvent AmountRequiredEvent(e)
+
+        Thread.Sleep(10)
+
+    End Sub
+
+#End Region
+
+
+End Class

@@ -1,0 +1,12 @@
+Partial Public Class P2100
+    Implements _P2100
+
+    Private Sub HFT_Quit()
+        ' Clears only bit 0, the busy flag; other status bits stay set.
+        TransactionStatus = TransactionStatus And (Not &H1)
+        If Not ManagedTransaction Then
+            HFT_TextTD("", "   V[LKOMMEN", "")
+        End If
+    End Sub
+
+End Class

@@ -48,6 +48,17 @@ Partial Public Class P2100
         WAITING_FOR_AMOUNT = &H100000
     End Enum
 
+    Protected Enum TransactionStatusConstants
+        InProgress = TransactionStatusEnum.TRANSACTION_ACTIVE
+        Authorized = TransactionStatusEnum.TRANSACTION_OK
+        OnlinePINRequest = TransactionStatusEnum.REQUIRE_PIN
+        NoPINFlag = TransactionStatusEnum.NO_PIN
+        NetworkError = TransactionStatusEnum.AUTHORIZE_NET_FAILURE
+        Declined = TransactionStatusEnum.DECLINED
+        TestTransaction = TransactionStatusEnum.TEST_TRANSACTION_OK
+        Authorizing = TransactionStatusEnum.WAITING_FOR_AUTHORIZE
+    End Enum
+
 #End Region
 
 #Region "Public interface"
@@ -488,6 +499,37 @@ Partial Public Class P2100
         Return Comm_LRC(strIn)
 
     End Function
+
+    ''' <summary>
+    ''' Longitudinal redundancy check: every character of strIn XOR-ed together.
+    ''' </summary>
+    Private Function Comm_LRC(ByVal strIn As String) As String
+        Dim lrcValue As Integer = 0
+        For Each c As Char In strIn
+            lrcValue = lrcValue Xor Asc(c)
+        Next
+        Return Chr(lrcValue)
+    End Function
+
+    Private Function HFT_PIN_Request(ByVal p1 As String, ByVal retry As Boolean, ByVal p3 As Boolean, ByVal message As String, ByVal okMessage As String, ByVal pinOutputPosition As Integer) As Integer
+        Throw New NotImplementedException("issue 5")
+    End Function
+
+    Private Function HFT_Amount_Request(ByVal message As String, ByVal keyPressedMessage As String) As Integer
+        Throw New NotImplementedException("issue 5")
+    End Function
+
+    Private Sub PersNo_Timer()
+        Throw New NotImplementedException("issue 5")
+    End Sub
+
+    Private Sub Amount_Timer()
+        Throw New NotImplementedException("issue 5")
+    End Sub
+
+    Private Sub FSBtimer_Timer()
+        Throw New NotImplementedException("issue 5")
+    End Sub
 
 #End Region
 

@@ -14,6 +14,24 @@ Partial Public Class P2100
 #Region "VAC framework function calls"
 
     ' Transaction Status bitmap, flags are toggled with Or and And Not
+    Protected Enum _Res
+        wait_cr = TransactionStatusEnum.TRANSACTION_ACTIVE
+        start_FSBTimer = TransactionStatusEnum.WAITING_FOR_FSB
+        Start_Amount_Timer = TransactionStatusEnum.WAITING_FOR_AMOUNT
+        PIN_OK = TransactionStatusEnum.PIN_ENTERED
+        PIN_NOK = TransactionStatusEnum.NO_PIN
+        PIN_first = TransactionStatusEnum.ABORT_BY_CUSTOMER
+        wait_CardRemove = &H200000
+        Timeout_after_DebitCredit_answer = &H400000
+        Timeout_after_PIN_entered = &H800000
+        AMT_timer_reached_the_end = &H1000000
+    End Enum
+
+    Protected Enum _Err
+        E_NotRespondCardReader = -14
+        TE_Time_out_after_PIN_entered = -15
+        E_CPS_connection_Lost = -16
+    End Enum
 
 #End Region
 

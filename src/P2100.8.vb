@@ -1,7 +1,7 @@
 Partial Public Class P2100
     Implements _P2100
 
-    Private Sub HFT_Quit()
+    Private Sub HFT_Cancel()
         ' Clears only bit 0, the busy flag; other status bits stay set.
         TransactionStatus = TransactionStatus And (Not &H1)
         If Not ManagedTransaction Then

@@ -422,7 +422,6 @@ Partial Public Class P2100
     Protected Const TransactionStatusDefault As Integer = 0
     Protected Const WebResponseTimeout As Integer = 30000
     Protected Const SleepTime As Integer = 70
-    Protected Const ThreadWaitTime As Integer = 10 * 60 * 1000
     Protected Const RegistryPath As String = "\Software\VB and VBA Program Settings\Talnedor POSiTION P2100\Settings"
     Protected Const DisplayTextFormatError As String = "DisplayFormatErr"
     Protected Const PSCOM_FILENAME As String = "pscom.dll"

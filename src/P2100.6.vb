@@ -272,6 +272,7 @@ Dont_wait:      ' Don't wait anymore
                 "Settings", "TerminalComPort", "-1")))
     End Function
     Private Sub SetTERM_PORT(ByVal newPort As Integer)
+        SaveSetting("Talnedor POSiTION P2100", "Settings", "TerminalComPort", CStr(newPort))
     End Sub
 
 

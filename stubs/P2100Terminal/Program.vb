@@ -1,0 +1,34 @@
+' Console front of the P2100 terminal stand-in: its operator types the customer's input.
+'   P2100Terminal [--k1200] [--swipe TRACK2[,TRACK3]] [--key K] ...
+'   then on standard input: swipe TRACK2 [TRACK3] | key K | quit
+' It listens on PSCOM_BASE_PORT (default 47100), which the pscom.dll stand-in reaches as port 0.
+Module Program
+    Sub Main(ByVal args As String())
+        Dim basePort As String = Environment.GetEnvironmentVariable("PSCOM_BASE_PORT")
+        Dim terminal As New Terminal(If(String.IsNullOrEmpty(basePort), 47100, CInt(basePort)))
+        terminal.Echo = True
+        For i As Integer = 0 To args.Length - 1
+            Select Case args(i)
+                Case "--k1200" : terminal.Identification = "HFT507;SEC1;SN0012345;77;V2;SW1"
+                Case "--swipe" : i += 1 : Command(terminal, "swipe " & args(i).Replace(",", " "))
+                Case "--key" : i += 1 : Command(terminal, "key " & args(i))
+            End Select
+        Next
+        terminal.Start()
+        Console.WriteLine("[terminal] ready")
+        Do
+            Dim line As String = Console.ReadLine()
+            If line Is Nothing OrElse line = "quit" Then Exit Do
+            Command(terminal, line)
+        Loop
+        terminal.Stop()
+    End Sub
+
+    Private Sub Command(ByVal terminal As Terminal, ByVal line As String)
+        Dim words As String() = line.Split(" "c)
+        Select Case words(0)
+            Case "swipe" : terminal.Swipe(words(1), If(words.Length > 2, words(2), ""))
+            Case "key" : terminal.PressKey(words(1))
+        End Select
+    End Sub
+End Module

@@ -1,0 +1,168 @@
+' Stand-in for the P2100 card terminal (a device that can't be had here). It listens on loopback TCP,
+' where the pscom.dll stand-in carries each message as a 4-byte big-endian length and its bytes, and
+' plays the terminal: answers the commands P2100 writes, keeps what it is told to show, and sends the
+' customer's input (a swipe or a key press) that its operator or a test gives it.
+Imports System.Collections.Generic
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+Public Class Terminal
+    Private Const ESC As String = ChrW(27)
+    Private Const US As String = ChrW(31)
+    Private Const FS As String = ChrW(28)
+
+    ''' <summary>The device attributes, answered to ESC "[0c" (K1200: HFT507 and an SW field).</summary>
+    Public Property Identification As String = "HFT105;SEC1;SN0012345;77;V2"
+    ''' <summary>Echoes what the terminal shows to the console.</summary>
+    Public Property Echo As Boolean
+
+    Private ReadOnly listener As TcpListener
+    Private ReadOnly shownLines As New List(Of String)
+    Private ReadOnly pending As New Queue(Of String)
+    Private client As TcpClient
+    Private cardRequested As Boolean
+
+    Public Sub New(ByVal port As Integer)
+        listener = New TcpListener(IPAddress.Loopback, port)
+    End Sub
+
+    Public Sub Start()
+        listener.Start()
+        Dim acceptor As New Thread(AddressOf AcceptLoop)
+        acceptor.IsBackground = True
+        acceptor.Start()
+    End Sub
+
+    Public Sub [Stop]()
+        listener.Stop()
+        SyncLock Me
+            If client IsNot Nothing Then client.Close()
+        End SyncLock
+    End Sub
+
+    ''' <summary>Everything shown or done so far: display texts, screens, beeps and key actions.</summary>
+    Public ReadOnly Property Shown As String()
+        Get
+            SyncLock shownLines
+                Return shownLines.ToArray()
+            End SyncLock
+        End Get
+    End Property
+
+    ''' <summary>The customer swipes a card: sent now if a card is requested, else when one is.</summary>
+    Public Sub Swipe(ByVal track2 As String, Optional ByVal track3 As String = "")
+        Customer(";" & track2 & "?" & If(track3 = "", "", FS & track3))
+    End Sub
+
+    ''' <summary>The customer presses a key while a card is requested.</summary>
+    Public Sub PressKey(ByVal key As String)
+        Customer("0" & key)
+    End Sub
+
+    Private Sub Customer(ByVal input As String)
+        SyncLock Me
+            pending.Enqueue(input)
+            SendPending()
+        End SyncLock
+    End Sub
+
+    Private Sub SendPending()
+        If cardRequested AndAlso pending.Count > 0 Then
+            Dim input As String = pending.Dequeue()
+            ' A swipe ends the card read; a key press leaves the reader waiting.
+            cardRequested = input.StartsWith("0")
+            Send(input)
+        End If
+    End Sub
+
+    Private Sub Record(ByVal line As String)
+        SyncLock shownLines
+            shownLines.Add(line)
+        End SyncLock
+        If Echo Then Console.WriteLine("[terminal] " & line)
+    End Sub
+
+    Private Sub AcceptLoop()
+        Try
+            Do
+                Dim connection As TcpClient = listener.AcceptTcpClient()
+                SyncLock Me
+                    client = connection
+                End SyncLock
+                Serve(connection)
+            Loop
+        Catch ex As SocketException
+        Catch ex As ObjectDisposedException
+        End Try
+    End Sub
+
+    Private Sub Serve(ByVal connection As TcpClient)
+        Dim stream As NetworkStream = connection.GetStream()
+        Try
+            Do
+                Dim header As Byte() = ReadExactly(stream, 4)
+                If header Is Nothing Then Exit Do
+                Dim body As Byte() = ReadExactly(stream, IPAddress.NetworkToHostOrder(BitConverter.ToInt32(header, 0)))
+                If body Is Nothing Then Exit Do
+                SyncLock Me
+                    Handle(Encoding.GetEncoding(28591).GetString(body))
+                End SyncLock
+            Loop
+        Catch ex As Exception
+        End Try
+        connection.Close()
+    End Sub
+
+    Private Shared Function ReadExactly(ByVal stream As NetworkStream, ByVal count As Integer) As Byte()
+        Dim data(count - 1) As Byte
+        Dim done As Integer = 0
+        While done < count
+            Dim n As Integer = stream.Read(data, done, count - done)
+            If n <= 0 Then Return Nothing
+            done += n
+        End While
+        Return data
+    End Function
+
+    Private Sub Send(ByVal message As String)
+        Dim body As Byte() = Encoding.GetEncoding(28591).GetBytes(message)
+        Dim header As Byte() = BitConverter.GetBytes(IPAddress.HostToNetworkOrder(body.Length))
+        Try
+            Dim stream As NetworkStream = client.GetStream()
+            stream.Write(header, 0, 4)
+            stream.Write(body, 0, body.Length)
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>Acts on one message from P2100.</summary>
+    Private Sub Handle(ByVal message As String)
+        If message = ESC & "[0c" Then
+            Send(ESC & "[" & Identification)
+        ElseIf message = ESC & "n" Then
+            Record("keys deleted")
+            Send(ESC & "[0n")
+        ElseIf message = ESC & "I" Then
+            Send(ESC & "[" & Identification.Split(";"c)(1) & ";KEYS")
+        ElseIf message = ESC & "e" Then
+            Identification = Identification.Replace(";SW1", ";SW0")
+            Record("PED unlocked")
+            Send("1")
+        ElseIf message.Length = 4 AndAlso message.EndsWith(ESC & "#Q") Then
+            Record("beep " & message.Substring(0, 1))
+        ElseIf message.EndsWith("01R") AndAlso message.LastIndexOf(ESC & "[") = message.Length - 7 Then
+            Record(message.Substring(0, message.Length - 7))
+        ElseIf message.Contains(ESC & "[5S") OrElse message.Contains(ESC & "[ES") OrElse message.Contains(ESC & "[2S") Then
+            For Each screen As String In message.Split({US & "1"}, StringSplitOptions.RemoveEmptyEntries)
+                Dim text As String = screen.Split({US, ESC}, StringSplitOptions.None)(0).Trim()
+                If text <> "" Then Record("screen: " & text)
+            Next
+            cardRequested = True
+            SendPending()
+        Else
+            Record("unknown: " & message.Replace(ESC, "<ESC>"))
+        End If
+    End Sub
+End Class

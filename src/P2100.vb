@@ -61,10 +61,10 @@ Partial Public Class P2100
     Public Sub New()
         Try
             Dim fi As FileInfo
-            ' CodeBase is a URI. Taking its unescaped path turns "%20" back into a space, so
-            ' FileInfo gets a usable local path.
+            ' CodeBase is a URI. Its local path turns "%20" back into a space and keeps the
+            ' leading "/" of a Unix path, so FileInfo gets a usable local path.
             Dim codeBaseUri As Uri = New Uri(Assembly.GetExecutingAssembly.GetName.CodeBase)
-            fi = New FileInfo(codeBaseUri.GetComponents(UriComponents.Path, UriFormat.SafeUnescaped))
+            fi = New FileInfo(codeBaseUri.LocalPath)
             Directory.SetCurrentDirectory(fi.DirectoryName)
             ResourceExtractor.ExtractResourceToFile("Talnedor.Position.pscom.dll", fi.DirectoryName & "\pscom.dll")
         Catch ex As Exception

@@ -1,25 +1,39 @@
-' What a till does with the library: connect to the terminal, show a text, read a card.
+' What a till does with the library: connect to the terminal, show a text, read a card, authorise an amount.
 Imports System.Threading
 Imports Talnedor.Position
 
 Module Program
     Private ReadOnly cardRead As New ManualResetEvent(False)
+    Private ReadOnly authorized As New ManualResetEvent(False)
 
     Sub Main()
         Dim terminal As New P2100()
         AddHandler terminal.CardDrawnEvent, AddressOf OnCardDrawn
+        AddHandler terminal.AuthorizeEvent, AddressOf OnAuthorize
+        terminal.SetHost("localhost:47443")
         terminal.SetTerminalID("1400012")
         terminal.SetTellusPayID("10000001")
         Console.WriteLine("Connect: " & terminal.Connect())
         terminal.SetText("Welcome", 0)
         Console.WriteLine("BeginManagedTransaction: " & terminal.BeginManagedTransaction("1"))
         Console.WriteLine("RequestCard: " & terminal.RequestCard())
-        If cardRead.WaitOne(60000) Then Console.WriteLine("GetCardData: " & terminal.GetCardData())
+        If cardRead.WaitOne(60000) Then
+            Console.WriteLine("GetCardData: " & terminal.GetCardData())
+            Console.WriteLine("EnterAmount: " & terminal.EnterAmount("100.00", "25.00"))
+            Console.WriteLine("RequestAuthorize: " & terminal.RequestAuthorize())
+            authorized.WaitOne(10000)
+            Console.WriteLine("GetReceiptData: " & terminal.GetReceiptData())
+        End If
         Console.WriteLine("Disconnect: " & terminal.Disconnect())
     End Sub
 
     Private Sub OnCardDrawn(ByVal e As CardDrawnEventArgs)
         Console.WriteLine("CardDrawnEvent: card " & e.CardData & ", process code " & e.ProcessCode & ", credit card " & e.CreditCard & ", read error " & e.ReadError)
         cardRead.Set()
+    End Sub
+
+    Private Sub OnAuthorize(ByVal e As AuthorizeEventArgs)
+        Console.WriteLine("AuthorizeEvent: approved " & e.AuthorizeOK & ", response code " & e.ResponseCode & ", authorization number " & e.AuthNo)
+        authorized.Set()
     End Sub
 End Module

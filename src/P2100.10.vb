@@ -72,7 +72,7 @@ Partial Public Class P2100
     End Function
 
     Public Sub SetReceiptDelimiterToken(ByVal NewToken As String) Implements _P2100.SetReceiptDelimiterToken
-
+        ReceiptDelimiterToken = NewToken
     End Sub
 
     Public Function GetInfoEvent() As String Implements _P2100.GetInfoEvent

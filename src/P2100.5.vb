@@ -727,8 +727,10 @@ EndOfSub:
         Return LatestReceiptData
     End Function
 
+    Protected Shared ReceiptDelimiterToken As String = ","
+
     Public Function GetReceiptDelimiterToken() As String Implements _P2100.GetReceiptDelimiterToken
-        Return ","
+        Return ReceiptDelimiterToken
     End Function
 
 

@@ -691,7 +691,7 @@ Partial Public Class P2100
         End If
 
         'Write Receipt data to log
-        LatestReceiptData = LatestResponseCode & "," & LatestAuthNumber & "," & bank_auth_number & "," & bank_resp_code & "," & circuit & "," & card_type & "," & ac_type & "," & expiry
+        LatestReceiptData = LatestResponseCode & ReceiptDelimiterToken & LatestAuthNumber & ReceiptDelimiterToken & bank_auth_number & ReceiptDelimiterToken & bank_resp_code & ReceiptDelimiterToken & circuit & ReceiptDelimiterToken & card_type & ReceiptDelimiterToken & ac_type & ReceiptDelimiterToken & expiry
         Log(LatestReceiptData & vbCrLf)
 
         Select Case ans(0)

@@ -5,6 +5,7 @@
 Imports System.Collections.Generic
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Threading
 
@@ -23,6 +24,7 @@ Public Class Terminal
     Private ReadOnly pending As New Queue(Of String)
     Private client As TcpClient
     Private cardRequested As Boolean
+    Private gnLoaded, ikLoaded As Boolean
 
     Public Sub New(ByVal port As Integer)
         listener = New TcpListener(IPAddress.Loopback, port)
@@ -137,15 +139,49 @@ Public Class Terminal
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A key load: GN is key(32) KCV(8) "00000000" ESC "[H", IK is IKSN(20) key KCV(8) ESC "#J". The link
+    ''' sends "A" to "F" as ":" to "?", which is undone first. A key whose check value does not match is
+    ''' refused with "72".
+    ''' </summary>
+    Private Sub LoadKey(ByVal message As String)
+        Dim data As Byte() = Encoding.GetEncoding(28591).GetBytes(message.Substring(0, message.Length - 3))
+        For i As Integer = 0 To data.Length - 1
+            If data(i) >= &H3A AndAlso data(i) <= &H3F Then data(i) += 7
+        Next
+        Dim isGN As Boolean = message.EndsWith("[H")
+        Dim keyStart As Integer = If(isGN, 0, 20)
+        Dim keyLength As Integer = If(isGN, 32, data.Length - 28)
+        Dim key As Byte() = data.Skip(keyStart).Take(keyLength).ToArray()
+        Dim ok As Boolean = keyLength > 0 AndAlso CheckValue(key).SequenceEqual(data.Skip(keyStart + keyLength).Take(8))
+        If isGN Then gnLoaded = ok Else ikLoaded = ok
+        Record(If(isGN, "GN", "IK") & " key " & If(ok, "loaded", "refused"))
+        Send(If(ok, ESC & "[0n", "72"))
+    End Sub
+
+    ''' <summary>The key check value: the first 8 bytes of a zero block encrypted (AES) with the key.</summary>
+    Public Shared Function CheckValue(ByVal key As Byte()) As Byte()
+        Using aes As Aes = Aes.Create()
+            aes.Mode = CipherMode.ECB
+            aes.Padding = PaddingMode.None
+            aes.Key = key
+            Return aes.CreateEncryptor().TransformFinalBlock(New Byte(15) {}, 0, 16).Take(8).ToArray()
+        End Using
+    End Function
+
     ''' <summary>Acts on one message from P2100.</summary>
     Private Sub Handle(ByVal message As String)
         If message = ESC & "[0c" Then
             Send(ESC & "[" & Identification)
         ElseIf message = ESC & "n" Then
             Record("keys deleted")
+            gnLoaded = False
+            ikLoaded = False
             Send(ESC & "[0n")
         ElseIf message = ESC & "I" Then
-            Send(ESC & "[" & Identification.Split(";"c)(1) & ";KEYS")
+            Send(ESC & "[" & Identification.Split(";"c)(1) & ";GN" & If(gnLoaded, 1, 0) & ";IK" & If(ikLoaded, 1, 0))
+        ElseIf message.EndsWith(ESC & "[H") OrElse message.EndsWith(ESC & "#J") Then
+            LoadKey(message)
         ElseIf message = ESC & "e" Then
             Identification = Identification.Replace(";SW1", ";SW0")
             Record("PED unlocked")

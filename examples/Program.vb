@@ -1,4 +1,6 @@
 ' What a till does with the library: connect to the terminal, show a text, read a card, authorise an amount.
+' With "begin" it runs the whole transaction through BeginTransaction instead, the terminal asking for
+' the card, PIN and amount confirmation.
 Imports System.Threading
 Imports Talnedor.Position
 
@@ -6,7 +8,7 @@ Module Program
     Private ReadOnly cardRead As New ManualResetEvent(False)
     Private ReadOnly authorized As New ManualResetEvent(False)
 
-    Sub Main()
+    Sub Main(ByVal args As String())
         Dim terminal As New P2100()
         AddHandler terminal.CardDrawnEvent, AddressOf OnCardDrawn
         AddHandler terminal.AuthorizeEvent, AddressOf OnAuthorize
@@ -15,9 +17,15 @@ Module Program
         terminal.SetTellusPayID("10000001")
         Console.WriteLine("Connect: " & terminal.Connect())
         terminal.SetText("Welcome", 0)
-        Console.WriteLine("BeginManagedTransaction: " & terminal.BeginManagedTransaction("1"))
-        Console.WriteLine("RequestCard: " & terminal.RequestCard())
-        If cardRead.WaitOne(60000) Then
+        If args.Contains("begin") Then
+            Console.WriteLine("BeginTransaction: " & terminal.BeginTransaction("10000", "2500", "752", "1"))
+            authorized.WaitOne(60000)
+            Console.WriteLine("GetReceiptData: " & terminal.GetReceiptData())
+        Else
+            Console.WriteLine("BeginManagedTransaction: " & terminal.BeginManagedTransaction("1"))
+            Console.WriteLine("RequestCard: " & terminal.RequestCard())
+        End If
+        If Not args.Contains("begin") AndAlso cardRead.WaitOne(60000) Then
             Console.WriteLine("GetCardData: " & terminal.GetCardData())
             Console.WriteLine("EnterAmount: " & terminal.EnterAmount("100.00", "25.00"))
             Console.WriteLine("RequestAuthorize: " & terminal.RequestAuthorize())

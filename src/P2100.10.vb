@@ -235,6 +235,7 @@ Partial Public Class P2100
             EventThread.Start(e)
             If ManagedTransaction = False Then
                 If PersNoThreadRunning = False Then
+                    PersNoThreadRunning = True
                     PersNoThread = New Thread(AddressOf PersNo_Timer)
                     PersNoThread.Start()
                     Thread.Sleep(0)
@@ -511,26 +512,220 @@ Partial Public Class P2100
         Return Chr(lrcValue)
     End Function
 
+    ''' <summary>
+    ''' What the terminal sent within 50 ms, or "" when nothing came.
+    ''' </summary>
+    Private Function ReadTerminalReply() As String
+        Dim szInBuffer As String = StrDup(200, ";")
+        Dim nCount As Integer = PS101ReadString(szInBuffer, 200, 50)
+        If nCount <= 0 Then Return ""
+        Return Left(szInBuffer, nCount)
+    End Function
+
+    ''' <summary>
+    ''' Raises an event through procedure on a new thread, as the other events are raised.
+    ''' </summary>
+    Private Sub StartEventThread(ByVal procedure As ParameterizedThreadStart, ByVal argument As Object)
+        Dim EventThread As New Thread(procedure)
+        EventThread.Start(argument)
+    End Sub
+
+    ''' <summary>
+    ''' Shows the PIN screen (message, or the default) and the screen shown once the PIN is entered
+    ''' (okMessage), then has the terminal take a PIN echoed at pinOutputPosition; PINTimer reads the
+    ''' keys and the PIN data. An unmanaged transaction without PIN asks for none.
+    ''' </summary>
     Private Function HFT_PIN_Request(ByVal p1 As String, ByVal retry As Boolean, ByVal p3 As Boolean, ByVal message As String, ByVal okMessage As String, ByVal pinOutputPosition As Integer) As Integer
-        Throw New NotImplementedException("issue 5")
+        Dim szOutBuffer As String
+        Dim nCount As Integer
+
+        If Not PIN And Not ManagedTransaction Then Return 0
+        If message = "" Then
+            If GetTerminalLanguage() = 0 Then
+                message = Format(DateTime.Now, DATE_TIME_FORMAT_STRING) & Space(16) & If(retry, "Fel PIN-kod     ", "") & "Ange PIN-kod"
+            Else
+                message = Format(DateTime.Now, DATE_TIME_FORMAT_STRING) & Space(16) & If(retry, "Wrong PIN       ", "") & "Enter PIN"
+            End If
+        End If
+        If okMessage = "" Then
+            okMessage = Format(DateTime.Now, DATE_TIME_FORMAT_STRING) & Space(16) & If(GetTerminalLanguage() = 0, "Vg v{nta...", "Please wait...")
+        End If
+        szOutBuffer = Chr(31) & "1" & ReplaceDateTime(message) & Chr(31) & "1" & ReplaceDateTime(okMessage) & Chr(31)
+        szOutBuffer = szOutBuffer & Chr(27) & "[" & pinOutputPosition & "p"
+
+        TransactionStatus = (TransactionStatus Or TransactionStatusEnum.WAITING_FOR_PIN) And Not (_Res.PIN_OK Or _Res.PIN_NOK)
+        nCount = PS101WriteString(szOutBuffer, Len(szOutBuffer))
+        If nCount = OK And Not PINTimerRunning Then
+            PINTimerRunning = True
+            PINTimer = New Thread(AddressOf PINTimer_Timer)
+            PINTimer.Start()
+        End If
+        Return nCount
     End Function
 
+    ''' <summary>
+    ''' Reads the PIN entry: "*" for each digit, the cancel key "0C", ESC "[0n" when OK was pressed
+    ''' with no PIN, otherwise the PIN data (PIN block and key serial number, in hex). Unmanaged, the
+    ''' amount is asked for next.
+    ''' </summary>
+    Private Sub PINTimer_Timer()
+        Dim reply As String
+        Try
+            Do
+                reply = ReadTerminalReply()
+                If reply = "*" Then
+                    StartEventThread(AddressOf RaisePinKeyPressedEvent, New PinKeyPressedEventArgs(reply))
+                ElseIf reply <> "" Then
+                    Exit Do
+                End If
+                Thread.Sleep(SleepTime)
+            Loop
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_PIN
+            If reply = "0C" Then
+                TransactionStatus = TransactionStatus Or _Res.PIN_first
+                StartEventThread(AddressOf RaisePinEnteredEvent, New PinEnteredEventArgs("", "", False, False, True))
+            ElseIf Not Is_PINData_OK(reply) Then
+                TransactionStatus = TransactionStatus Or _Res.PIN_NOK
+                StartEventThread(AddressOf RaisePinEnteredEvent, New PinEnteredEventArgs("", "", False, True))
+                If Not ManagedTransaction Then HFT_Amount_Request("", "")
+            Else
+                SetPinData(reply, CStr01(GetMAC()))
+                TransactionStatus = TransactionStatus Or _Res.PIN_OK
+                StartEventThread(AddressOf RaisePinEnteredEvent, New PinEnteredEventArgs(RawPinData, PIN_MAC, True))
+                If Not ManagedTransaction Then
+                    If Cont_Amount = "" Then
+                        TransactionStatus = TransactionStatus Or _Res.Start_Amount_Timer
+                    Else
+                        HFT_Amount_Request("", "")
+                    End If
+                End If
+            End If
+        Catch ex As ThreadAbortException
+        End Try
+        PINTimerRunning = False
+    End Sub
+
+    ''' <summary>
+    ''' Shows the amount to confirm, "E [amount] - [vat]" (or message), and keyPressedMessage once a
+    ''' key is pressed; AMTtimer reads the key. Without an amount the till is asked for it
+    ''' (AmountRequiredEvent), and EnterAmount shows it.
+    ''' </summary>
     Private Function HFT_Amount_Request(ByVal message As String, ByVal keyPressedMessage As String) As Integer
-        Throw New NotImplementedException("issue 5")
+        Dim szOutBuffer As String
+        Dim nCount As Integer = OK
+        Dim Total As Long
+
+        If Cont_Amount = "" Then
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_AMOUNT
+            StartEventThread(AddressOf RaiseAmountRequiredEvent, New AmountRequiredEventArgs)
+        Else
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_AMOUNT
+            If message = "" Then
+                Total = Val(Cont_Amount) + Val(Cont_CashbackAmount)
+                message = Format(DateTime.Now, DATE_TIME_FORMAT_STRING) & Space(16) & Left("E " & Format(Total / 100, "0.00") & " - " & Format(Val(Cont_Moms) / 100, "0.00") & Space(16), 16) & If(GetTerminalLanguage() = 0, "OK / Avbryt", "OK / Cancel")
+            End If
+            If keyPressedMessage = "" Then
+                keyPressedMessage = Format(DateTime.Now, DATE_TIME_FORMAT_STRING) & Space(16) & If(GetTerminalLanguage() = 0, "Vg v{nta...", "Please wait...")
+            End If
+            szOutBuffer = Chr(31) & "1" & ReplaceDateTime(message) & Chr(31) & "1" & ReplaceDateTime(keyPressedMessage) & Chr(31) & Chr(27) & "#P"
+            nCount = PS101WriteString(szOutBuffer, Len(szOutBuffer))
+        End If
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_AMMOUNT_CONFIRM
+        If nCount = OK And Not AMTtimerRunning Then
+            AMTtimerRunning = True
+            AMTtimer = New Thread(AddressOf AMTtimer_Timer)
+            AMTtimer.Start()
+        End If
+        Return nCount
     End Function
 
+    ''' <summary>
+    ''' Reads the key that confirms ("0E") or refuses ("0C") the amount shown. Unmanaged, a confirmed
+    ''' amount goes to the host, unless the PIN was not entered and no personnummer is known yet.
+    ''' </summary>
+    Private Sub AMTtimer_Timer()
+        Dim reply As String = ""
+        Try
+            Do Until (reply = "0E" And Cont_Amount <> "") Or reply = "0C"
+                Thread.Sleep(SleepTime)
+                reply = ReadTerminalReply()
+            Loop
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_AMMOUNT_CONFIRM
+            If reply = "0E" Then
+                TransactionStatus = TransactionStatus Or TransactionStatusEnum.AMOUNT_CONFIRMED
+                StartEventThread(AddressOf RaiseAmountConfirmedEvent, New AmountConfirmedEventArgs(True, False, Asc("E")))
+                If Not ManagedTransaction And ((TransactionStatus And _Res.PIN_NOK) = 0 Or PersNo <> "") Then
+                    HFT_Authorize()
+                    HFT_Cancel()
+                End If
+            Else
+                StartEventThread(AddressOf RaiseAmountConfirmedEvent, New AmountConfirmedEventArgs(False, True, Asc("C")))
+                If Not ManagedTransaction Then
+                    TransactionStatus = TransactionStatus Or _Res.Timeout_after_DebitCredit_answer
+                    HFT_Cancel()
+                End If
+            End If
+        Catch ex As ThreadAbortException
+        End Try
+        AMTtimerRunning = False
+    End Sub
+
+    ''' <summary>
+    ''' Waits until the personnummer is entered (EnterPersonnummer clears WAITING_FOR_PERSNO), then,
+    ''' unmanaged, asks for the amount.
+    ''' </summary>
     Private Sub PersNo_Timer()
-        Throw New NotImplementedException("issue 5")
+        Try
+            Do While (TransactionStatus And TransactionStatusEnum.WAITING_FOR_PERSNO) <> 0
+                Thread.Sleep(SleepTime)
+            Loop
+            If Not ManagedTransaction Then HFT_Amount_Request("", "")
+        Catch ex As ThreadAbortException
+        End Try
+        PersNoThreadRunning = False
     End Sub
 
+    ''' <summary>
+    ''' Waits for the amount after the PIN: asks the till for it and goes on once EnterAmount has
+    ''' given it, to have it confirmed and sent to the host.
+    ''' </summary>
     Private Sub Amount_Timer()
-        Throw New NotImplementedException("issue 5")
+        AmountThreadRunning = True
+        Try
+            StartEventThread(AddressOf RaiseAmountRequiredEvent, New AmountRequiredEventArgs)
+            Do While (TransactionStatus And _Res.Start_Amount_Timer) <> 0
+                Thread.Sleep(SleepTime)
+            Loop
+            HFT_Amount_Request("", "")
+        Catch ex As ThreadAbortException
+        End Try
+        AmountThreadRunning = False
     End Sub
 
+    ''' <summary>
+    ''' Reads the card choice: the left soft key "01" (KONTO, an FSB account) or the right one "02"
+    ''' (KREDIT), or the cancel key "0C". Unmanaged, the PIN is asked for next.
+    ''' </summary>
     Private Sub FSBtimer_Timer()
-        Throw New NotImplementedException("issue 5")
+        Dim reply As String = ""
+        Try
+            Do Until reply = "01" Or reply = "02" Or reply = "0C"
+                Thread.Sleep(SleepTime)
+                reply = ReadTerminalReply()
+            Loop
+            If reply = "0C" Then
+                TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_FSB
+                StartEventThread(AddressOf RaiseCardChoiceEvent, New CardChoiceEventArgs(0, PROCESS_CODE, 0, True))
+                If Not ManagedTransaction Then HFT_Cancel()
+            Else
+                SetFSBChoice(reply = "01")
+                StartEventThread(AddressOf RaiseCardChoiceEvent, New CardChoiceEventArgs(If(reply = "01", 1, 0), PROCESS_CODE, CInt(reply)))
+                If Not ManagedTransaction Then HFT_PIN_Request("", False, False, "", "", 45)
+            End If
+        Catch ex As ThreadAbortException
+        End Try
+        FSBtimerRunning = False
     End Sub
-
 #End Region
 
 #Region "Raise events"

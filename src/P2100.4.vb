@@ -236,14 +236,22 @@ Partial Public Class P2100
 #Region "GetPinData / SetPinData / GetPinMac"
 
     Public Function GetPinData() As String Implements _P2100.GetPinData
-        Return String.Empty
+        Return RawPinData
     End Function
 
     Public Function GetPinMac() As String Implements _P2100.GetPinMac
-        Return String.Empty
+        Return PIN_MAC
     End Function
 
+    ''' <summary>
+    ''' pinData is the PIN block (16 hex) followed by the key serial number (hex), as the terminal
+    ''' gives it; the host gets them as TP520 and TP9569, and pinMAC as TP5201.
+    ''' </summary>
     Public Sub SetPinData(ByVal pinData As String, ByVal pinMAC As String) Implements _P2100.SetPinData
+        RawPinData = pinData
+        PINBLOCK = HexToStr(Left(pinData, 16))
+        PINSTR = Mid(pinData, 17)
+        PIN_MAC = pinMAC
     End Sub
 
 #End Region
@@ -445,8 +453,9 @@ Partial Public Class P2100
             End Try
         End If
 
-        ' The transaction handler thread is stopped after all the timer and request threads.
-        If TransactionHandlerThread IsNot Nothing AndAlso TransactionHandlerThread.IsAlive AndAlso (TransactionHandlerThread.ThreadState And System.Threading.ThreadState.AbortRequested) <> System.Threading.ThreadState.AbortRequested AndAlso (TransactionHandlerThread.ThreadState And System.Threading.ThreadState.Stopped) <> System.Threading.ThreadState.Stopped Then
+        ' The transaction handler thread is stopped after all the timer and request threads,
+        ' unless it is the one cancelling: then it goes on to its own clean-up.
+        If TransactionHandlerThread IsNot Nothing AndAlso TransactionHandlerThread IsNot Thread.CurrentThread AndAlso TransactionHandlerThread.IsAlive AndAlso (TransactionHandlerThread.ThreadState And System.Threading.ThreadState.AbortRequested) <> System.Threading.ThreadState.AbortRequested AndAlso (TransactionHandlerThread.ThreadState And System.Threading.ThreadState.Stopped) <> System.Threading.ThreadState.Stopped Then
             Try
                 TransactionHandlerThread.Abort()
             Catch ex As Exception

@@ -13,10 +13,6 @@ Public Class P2100HostTests
         p.SetReceiptDelimiterToken(",")
     End Sub
 
-    Private Function Has(ByVal bit As Status) As Boolean
-        Return (p.GetTransactionStatus() And bit) <> 0
-    End Function
-
     <Fact>
     Public Sub ManagedTransactionIsApproved()
         f.ManagedCard("4571000000000001=2912101123")
@@ -32,11 +28,11 @@ Public Class P2100HostTests
         Assert.Equal(8, receipt.Length)
         Assert.Equal(15000L, f.Gateway.Transactions.Last().Amount)
         Assert.Equal("090000", f.Gateway.Transactions.Last().ProcessCode)
-        Assert.True(Has(Status.TRANSACTION_OK))
+        Assert.True(f.Has(Status.TRANSACTION_OK))
         Assert.Equal(Convert.ToString(p.GetTransactionStatus(), 2).PadLeft(22, "0"c), p.GetTransactionStatusString())
         Assert.Equal(0, p.GetNetworkError())
         Assert.Equal(1, p.CancelManagedTransaction())
-        Assert.False(Has(Status.TRANSACTION_ACTIVE))
+        Assert.False(f.Has(Status.TRANSACTION_ACTIVE))
     End Sub
 
     <Fact>
@@ -46,7 +42,7 @@ Public Class P2100HostTests
         Dim e As AuthorizeEventArgs = f.NextAuthorizeEvent(Sub() p.RequestAuthorize("Contacting", "the", "bank", ""))
         Assert.False(e.AuthorizeOK)
         Assert.Equal("54", p.GetTransactionResponseCode())
-        Assert.True(Has(Status.DECLINED))
+        Assert.True(f.Has(Status.DECLINED))
         Assert.True(f.Showed("Contactingthebank"))
     End Sub
 
@@ -59,7 +55,7 @@ Public Class P2100HostTests
         Assert.False(e.AuthorizeOK)
         Assert.NotEqual(0, e.NetErrorCode)
         Assert.Equal(e.NetErrorCode, p.GetNetworkError())
-        Assert.True(Has(Status.AUTHORIZE_NET_FAILURE))
+        Assert.True(f.Has(Status.AUTHORIZE_NET_FAILURE))
     End Sub
 
     <Fact>

@@ -25,6 +25,11 @@ Public Class TerminalFixture
         P2100.SetTerminalID(Gateway.TerminalID)
     End Sub
 
+    ''' <summary>Whether the transaction status has bit set.</summary>
+    Public Function Has(ByVal bit As P2100.TransactionStatusEnum) As Boolean
+        Return (P2100.GetTransactionStatus() And bit) <> 0
+    End Function
+
     ''' <summary>Waits until the terminal has shown a line containing text.</summary>
     Public Function Showed(ByVal text As String) As Boolean
         For i As Integer = 1 To 100

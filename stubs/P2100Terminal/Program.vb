@@ -1,6 +1,7 @@
 ' Console front of the P2100 terminal stand-in: its operator types the customer's input.
-'   P2100Terminal [--k1200] [--swipe TRACK2[,TRACK3]] [--key K] ...
-'   then on standard input: swipe TRACK2 [TRACK3] | key K | quit
+'   P2100Terminal [--k1200] [--swipe TRACK2[,TRACK3]] [--key K] [--pin DIGITS] ...
+'   then on standard input: swipe TRACK2 [TRACK3] | key K | pin [DIGITS] | quit
+'   (keys: E = OK, C = cancel, 1 and 2 = the left and right soft keys)
 ' It listens on PSCOM_BASE_PORT (default 47100), which the pscom.dll stand-in reaches as port 0.
 Module Program
     Sub Main(ByVal args As String())
@@ -12,6 +13,7 @@ Module Program
                 Case "--k1200" : terminal.Identification = "HFT507;SEC1;SN0012345;77;V2;SW1"
                 Case "--swipe" : i += 1 : Command(terminal, "swipe " & args(i).Replace(",", " "))
                 Case "--key" : i += 1 : Command(terminal, "key " & args(i))
+                Case "--pin" : i += 1 : Command(terminal, "pin " & args(i))
             End Select
         Next
         terminal.Start()
@@ -29,6 +31,7 @@ Module Program
         Select Case words(0)
             Case "swipe" : terminal.Swipe(words(1), If(words.Length > 2, words(2), ""))
             Case "key" : terminal.PressKey(words(1))
+            Case "pin" : terminal.EnterPin(If(words.Length > 1, words(1), ""))
         End Select
     End Sub
 End Module

@@ -1,6 +1,6 @@
 ' What a till does with the library: connect to the terminal, show a text, read a card, authorise an amount.
 ' With "begin" it runs the whole transaction through BeginTransaction instead, the terminal asking for
-' the card, PIN and amount confirmation.
+' the card, PIN and amount confirmation. With "emv" it reads a card at the EMV terminal (P2100_EMV).
 Imports System.Threading
 Imports Talnedor.Position
 
@@ -9,6 +9,10 @@ Module Program
     Private ReadOnly authorized As New ManualResetEvent(False)
 
     Sub Main(ByVal args As String())
+        If args.Contains("emv") Then
+            RunEmv()
+            Return
+        End If
         Dim terminal As New P2100()
         AddHandler terminal.CardDrawnEvent, AddressOf OnCardDrawn
         AddHandler terminal.AuthorizeEvent, AddressOf OnAuthorize
@@ -32,6 +36,15 @@ Module Program
             authorized.WaitOne(10000)
             Console.WriteLine("GetReceiptData: " & terminal.GetReceiptData())
         End If
+        Console.WriteLine("Disconnect: " & terminal.Disconnect())
+    End Sub
+
+    Private Sub RunEmv()
+        Dim terminal As New P2100_EMV()
+        AddHandler terminal.CardDrawnEvent, AddressOf OnCardDrawn
+        Console.WriteLine("Connect: " & terminal.Connect())
+        Console.WriteLine("ReadCardOnly: " & terminal.ReadCardOnly("Please insert card", ""))
+        If cardRead.WaitOne(60000) Then Console.WriteLine("Card holder " & terminal.GetCardholderName() & ", expires " & terminal.GetExpireDate() & ", GetCardData " & terminal.GetCardData())
         Console.WriteLine("Disconnect: " & terminal.Disconnect())
     End Sub
 

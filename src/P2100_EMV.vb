@@ -211,6 +211,20 @@ Public Class P2100_EMV
 
 #End Region
 
+	''' <summary>
+	''' Joins the parts: the iPOS object and its reply handlers' way back to this object, the
+	''' structure layouts (tags.xml), the callback that the DLL announces each message through, and the
+	''' saved host.
+	''' </summary>
+	Public Sub New()
+		doiPOS = New iPOS
+		iPOS.myP2100 = Me
+		If tagHT.Count = 0 Then Call New XMLWorker2().XMLReader(tagHT)
+		callHandle = AddressOf doiPOS.Callback
+		ipos_Init(0, 0, callHandle, 1)
+		doiPOS.AuthHost = GetSetting(REGISTRY_SETTINGS_KEY_NAME, "Settings", "Host", "")
+	End Sub
+
 #Region "ENTRY POINTS"
 
 	''' <summary>This function starts a transaction, and puts the terminal in the RequestCard status.</summary>

@@ -138,6 +138,10 @@ Partial Friend Class iPOS
     ''' </summary>
     Friend Shared Auth As New AuthorizeEventArgs()
 
+    Friend Sub New()
+        syncObj.sync = New System.Threading.ManualResetEvent(False)
+    End Sub
+
     Friend Sub resetTransInfo()
         Dim cleared As New TransInfo("")
     End Sub
@@ -2131,6 +2135,7 @@ Partial Friend Class iPOS
 
         If tmpStr = "OK" Then
             syncObj.OK = True
+            SetState("CLOSE")
         End If
 
 

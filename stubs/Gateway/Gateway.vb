@@ -262,14 +262,15 @@ Public Class Gateway
     End Function
 
     ''' <summary>
-    ''' A certificate for localhost in folder, made with openssl on first use and trusted by Mono
-    ''' (cert-sync), so P2100's own HttpWebRequest validates it unchanged.
+    ''' A certificate for localhost and secure.gateway.example (the fixed maintenance host of P2100_EMV,
+    ''' which the hosts file points at this machine) in folder, made with openssl on first use and
+    ''' trusted by Mono (cert-sync), so the code's own HttpWebRequest validates it unchanged.
     ''' </summary>
     Public Shared Function LocalhostCertificate(ByVal folder As String) As X509Certificate2
         Dim pfx As String = Path.Combine(folder, "gateway.pfx"), pem As String = Path.Combine(folder, "gateway.pem")
         If Not File.Exists(pfx) Then
             Directory.CreateDirectory(folder)
-            Run("openssl", "req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=localhost -addext subjectAltName=DNS:localhost,IP:127.0.0.1 -keyout """ & pem & ".key"" -out """ & pem & """")
+            Run("openssl", "req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=localhost -addext subjectAltName=DNS:localhost,DNS:secure.gateway.example,IP:127.0.0.1 -keyout """ & pem & ".key"" -out """ & pem & """")
             Run("openssl", "pkcs12 -export -legacy -passout pass: -inkey """ & pem & ".key"" -in """ & pem & """ -out """ & pfx & """")
             Run("cert-sync", "--user """ & pem & """")
         End If

@@ -12,15 +12,13 @@ Imports System.Text
 Imports System.Threading
 
 Public Class EmvTerminal
+    Inherits P2100Terminal.LinkedDevice
+
     ''' <summary>The COM port number that Init must name for Connect to succeed.</summary>
     Public Property ComPort As String = "1"
     ''' <summary>DFB10E; characters 6 to 8 are the version number the till checks.</summary>
     Public Property SoftwareVersion As String = "EMV01130"
-    Public Property Echo As Boolean
 
-    Private ReadOnly listener As TcpListener
-    Private ReadOnly shownLines As New List(Of String)
-    Private client As TcpClient
     Private state As String = "CLOSE"
     Private initPort As String = ""
     Private sequence As Integer = 900
@@ -30,37 +28,7 @@ Public Class EmvTerminal
     Private purchaseAmount, refundAmount As Long
 
     Public Sub New(ByVal port As Integer)
-        listener = New TcpListener(IPAddress.Loopback, port)
-    End Sub
-
-    Public Sub Start()
-        listener.Start()
-        Dim acceptor As New Thread(AddressOf AcceptLoop)
-        acceptor.IsBackground = True
-        acceptor.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
-        SyncLock Me
-            If client IsNot Nothing Then client.Close()
-        End SyncLock
-    End Sub
-
-    ''' <summary>What the terminal showed and what the till answered or sent.</summary>
-    Public ReadOnly Property Shown As String()
-        Get
-            SyncLock shownLines
-                Return shownLines.ToArray()
-            End SyncLock
-        End Get
-    End Property
-
-    Private Sub Record(ByVal line As String)
-        SyncLock shownLines
-            shownLines.Add(line)
-        End SyncLock
-        If Echo Then Console.WriteLine("[emv terminal] " & line)
+        MyBase.New(port, "emv terminal")
     End Sub
 
     ''' <summary>
@@ -97,60 +65,6 @@ Public Class EmvTerminal
             SendDisplay(Field("FFE108", Field("DFE109", "03")))
             Record("card inserted: " & track2)
         End If
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim connection As TcpClient = listener.AcceptTcpClient()
-                SyncLock Me
-                    client = connection
-                End SyncLock
-                Serve(connection)
-            Loop
-        Catch ex As SocketException
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Private Sub Serve(ByVal connection As TcpClient)
-        Dim stream As NetworkStream = connection.GetStream()
-        Try
-            Do
-                Dim header As Byte() = ReadExactly(stream, 4)
-                If header Is Nothing Then Exit Do
-                Dim body As Byte() = ReadExactly(stream, IPAddress.NetworkToHostOrder(BitConverter.ToInt32(header, 0)))
-                If body Is Nothing Then Exit Do
-                SyncLock Me
-                    Handle(Encoding.GetEncoding(28591).GetString(body))
-                End SyncLock
-            Loop
-        Catch ex As Exception
-            If Echo Then Console.WriteLine("[emv terminal] " & ex.Message)
-        End Try
-        connection.Close()
-    End Sub
-
-    Private Shared Function ReadExactly(ByVal stream As NetworkStream, ByVal count As Integer) As Byte()
-        Dim data(count - 1) As Byte
-        Dim done As Integer = 0
-        While done < count
-            Dim n As Integer = stream.Read(data, done, count - done)
-            If n <= 0 Then Return Nothing
-            done += n
-        End While
-        Return data
-    End Function
-
-    Private Sub Send(ByVal message As String)
-        Dim body As Byte() = Encoding.GetEncoding(28591).GetBytes(message)
-        Dim header As Byte() = BitConverter.GetBytes(IPAddress.HostToNetworkOrder(body.Length))
-        Try
-            Dim stream As NetworkStream = client.GetStream()
-            stream.Write(header, 0, 4)
-            stream.Write(body, 0, body.Length)
-        Catch ex As Exception
-        End Try
     End Sub
 
     ''' <summary>One TLV: a 3-byte tag (in hex), its length and value (one character a byte).</summary>
@@ -202,7 +116,7 @@ Public Class EmvTerminal
     End Sub
 
     ''' <summary>Acts on one message from the till.</summary>
-    Private Sub Handle(ByVal message As String)
+    Protected Overrides Sub Handle(ByVal message As String)
         Dim header As List(Of KeyValuePair(Of String, String)) = Fields(Fields(message)(0).Value)
         Dim command As KeyValuePair(Of String, String) = header.Last()
         Dim seq As String = Value(header, "DFF003"), echo As String = Value(header, "DFF005")

@@ -13,19 +13,16 @@ Imports System.Text.RegularExpressions
 Imports System.Threading
 
 Public Class Terminal
+    Inherits LinkedDevice
+
     Private Const ESC As String = ChrW(27)
     Private Const US As String = ChrW(31)
     Private Const FS As String = ChrW(28)
 
     ''' <summary>The device attributes, answered to ESC "[0c" (K1200: HFT507 and an SW field).</summary>
     Public Property Identification As String = "HFT105;SEC1;SN0012345;77;V2"
-    ''' <summary>Echoes what the terminal shows to the console.</summary>
-    Public Property Echo As Boolean
 
-    Private ReadOnly listener As TcpListener
-    Private ReadOnly shownLines As New List(Of String)
     Private ReadOnly pending As New Queue(Of String)
-    Private client As TcpClient
     ''' <summary>The input the terminal asks for: "card", "key", "pin" or none.</summary>
     Private prompt As String = ""
     Private gnLoaded, ikLoaded As Boolean
@@ -33,31 +30,8 @@ Public Class Terminal
     Private keySerialNumber As String = New String("F"c, 20)
 
     Public Sub New(ByVal port As Integer)
-        listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port, "terminal")
     End Sub
-
-    Public Sub Start()
-        listener.Start()
-        Dim acceptor As New Thread(AddressOf AcceptLoop)
-        acceptor.IsBackground = True
-        acceptor.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
-        SyncLock Me
-            If client IsNot Nothing Then client.Close()
-        End SyncLock
-    End Sub
-
-    ''' <summary>Everything shown or done so far: display texts, screens, beeps and key actions.</summary>
-    Public ReadOnly Property Shown As String()
-        Get
-            SyncLock shownLines
-                Return shownLines.ToArray()
-            End SyncLock
-        End Get
-    End Property
 
     ''' <summary>The customer swipes a card: sent now if a card is requested, else when one is.</summary>
     Public Sub Swipe(ByVal track2 As String, Optional ByVal track3 As String = "")
@@ -107,66 +81,6 @@ Public Class Terminal
     Private Shared Function Hex(ByVal data As Byte()) As String
         Return BitConverter.ToString(data).Replace("-", "")
     End Function
-
-    Private Sub Record(ByVal line As String)
-        SyncLock shownLines
-            shownLines.Add(line)
-        End SyncLock
-        If Echo Then Console.WriteLine("[terminal] " & line)
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim connection As TcpClient = listener.AcceptTcpClient()
-                SyncLock Me
-                    client = connection
-                End SyncLock
-                Serve(connection)
-            Loop
-        Catch ex As SocketException
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Private Sub Serve(ByVal connection As TcpClient)
-        Dim stream As NetworkStream = connection.GetStream()
-        Try
-            Do
-                Dim header As Byte() = ReadExactly(stream, 4)
-                If header Is Nothing Then Exit Do
-                Dim body As Byte() = ReadExactly(stream, IPAddress.NetworkToHostOrder(BitConverter.ToInt32(header, 0)))
-                If body Is Nothing Then Exit Do
-                SyncLock Me
-                    Handle(Encoding.GetEncoding(28591).GetString(body))
-                End SyncLock
-            Loop
-        Catch ex As Exception
-        End Try
-        connection.Close()
-    End Sub
-
-    Private Shared Function ReadExactly(ByVal stream As NetworkStream, ByVal count As Integer) As Byte()
-        Dim data(count - 1) As Byte
-        Dim done As Integer = 0
-        While done < count
-            Dim n As Integer = stream.Read(data, done, count - done)
-            If n <= 0 Then Return Nothing
-            done += n
-        End While
-        Return data
-    End Function
-
-    Private Sub Send(ByVal message As String)
-        Dim body As Byte() = Encoding.GetEncoding(28591).GetBytes(message)
-        Dim header As Byte() = BitConverter.GetBytes(IPAddress.HostToNetworkOrder(body.Length))
-        Try
-            Dim stream As NetworkStream = client.GetStream()
-            stream.Write(header, 0, 4)
-            stream.Write(body, 0, body.Length)
-        Catch ex As Exception
-        End Try
-    End Sub
 
     ''' <summary>Shows the first screens of a prompt and waits for the customer's input of that kind.</summary>
     Private Sub ShowScreens(ByVal message As String, ByVal kind As String)
@@ -222,7 +136,7 @@ Public Class Terminal
     End Function
 
     ''' <summary>Acts on one message from P2100.</summary>
-    Private Sub Handle(ByVal message As String)
+    Protected Overrides Sub Handle(ByVal message As String)
         If message = ESC & "[0c" Then
             Send(ESC & "[" & Identification)
         ElseIf message = ESC & "n" Then

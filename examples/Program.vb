@@ -1,6 +1,7 @@
 ' What a till does with the library: connect to the terminal, show a text, read a card, authorise an amount.
 ' With "begin" it runs the whole transaction through BeginTransaction instead, the terminal asking for
-' the card, PIN and amount confirmation. With "emv" it reads a card at the EMV terminal (P2100_EMV).
+' the card, PIN and amount confirmation. With "emv" it reads a card at the EMV terminal (P2100_EMV), then
+' pays with it.
 Imports System.Threading
 Imports Talnedor.Position
 
@@ -42,9 +43,14 @@ Module Program
     Private Sub RunEmv()
         Dim terminal As New P2100_EMV()
         AddHandler terminal.CardDrawnEvent, AddressOf OnCardDrawn
+        AddHandler terminal.AuthorizeEvent, AddressOf OnAuthorize
+        terminal.SetHost("127.0.0.1:47600")
         Console.WriteLine("Connect: " & terminal.Connect())
         Console.WriteLine("ReadCardOnly: " & terminal.ReadCardOnly("Please insert card", ""))
         If cardRead.WaitOne(60000) Then Console.WriteLine("Card holder " & terminal.GetCardholderName() & ", expires " & terminal.GetExpireDate() & ", GetCardData " & terminal.GetCardData())
+        Console.WriteLine("BeginTransaction: " & terminal.BeginTransaction("10000", "2500", "752", "1"))
+        authorized.WaitOne(60000)
+        Console.WriteLine("GetReceiptData: " & terminal.GetReceiptData())
         Console.WriteLine("Disconnect: " & terminal.Disconnect())
     End Sub
 

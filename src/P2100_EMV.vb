@@ -484,7 +484,9 @@ Public Class P2100_EMV
 		End If
 
 		If Len(currency) < 2 Then
-			If Not Cont_Curr Is Nothing AndAlso Cont_Curr.Length <> 3 Then
+			If Not Cont_Curr Is Nothing AndAlso Cont_Curr.Length = 3 Then
+				currency = Cont_Curr
+			Else
 				currency = "752"
 			End If
 		End If
@@ -751,9 +753,8 @@ Public Class P2100_EMV
 	''' <param name="val4">TY event: IsInserted, AU event: ReponseError</param>
 	''' <param name="val5">TY event: OnlineAuthNeeded, AU event: ResponseAuth</param>
 	''' <param name="val6">TY event: ReaderDetectsCardholderPersNo.</param>
-	''' <param name="val7">TY event: RequiresCardCodes.</param>
-	''' <param name="val9">For AuthorizeEvent only. Network Error Code.</param>
-	''' <param name="val10">For AuthorizeEvent only. Expiry date of the card used for current transaction.</param>
+	''' <param name="val7">TY event: RequiresCardCodes. AU event: Network Error Code.</param>
+	''' <param name="val8">AU event: Network Error Message.</param>
 	<CodeAnalysis.SuppressMessage("Microsoft.Globalization", "CA1309:UseOrdinalStringComparison")> _
 	Friend Sub FireEvent(ByVal eType As FireEventETypes, ByVal DelayMS As Integer, Optional ByVal val1 As Object = "", Optional ByVal val2 As Object = "", Optional ByVal val3 As Object = "", Optional ByVal val4 As Object = "", Optional ByVal val5 As Object = "", Optional ByVal val6 As Object = "", Optional ByVal val7 As Object = "", Optional ByVal val8 As Object = "", Optional ByVal val9 As Object = "", Optional ByVal val10 As Object = "")
 
@@ -808,15 +809,15 @@ Public Class P2100_EMV
 				End If
 
 				Dim nb As Integer = 0
-				If IsNumeric(val9) Then
-					nb = Convert.ToInt32(val9)
+				If IsNumeric(val7) Then
+					nb = Convert.ToInt32(val7)
 				End If
 				If nb <> 0 Then
 					NetError = nb
 					TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
 				End If
 
-				Dim args As New AuthorizeEventArgs(Convert.ToBoolean(val1), Convert.ToString(val2), Convert.ToString(val3), Convert.ToString(val4), Convert.ToString(val5), Convert.ToString(val6), Convert.ToString(val7), Convert.ToString(val8), nb, Convert.ToString(val10))
+				Dim args As New AuthorizeEventArgs(Convert.ToBoolean(val1), Convert.ToString(val2), Convert.ToString(val3), Convert.ToString(val4), Convert.ToString(val5), Convert.ToString(val6), Convert.ToString(val9), Convert.ToString(val10), nb, Convert.ToString(val8))
 				Dim t As New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
 				parameters(1) = args
 				t.Start(parameters)

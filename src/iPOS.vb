@@ -146,30 +146,6 @@ Partial Friend Class iPOS
         Dim cleared As New TransInfo("")
     End Sub
 
-    Public Function iPOS_Pay(ByVal amount As String, ByVal vat As String, ByVal currency As String, ByVal cashBack As String, ByVal cashier As String, ByVal invoiceID As String, ByVal extra As String) As Integer
-        Throw New NotImplementedException("issue 7")
-    End Function
-
-    Public Function iPOS_Refund(ByVal amount As String, ByVal vat As String, ByVal currency As String, ByVal cashier As String, ByVal invoiceID As String) As Integer
-        Throw New NotImplementedException("issue 7")
-    End Function
-
-    Public Function iPOS_Corr(ByVal authNo As String) As Integer
-        Throw New NotImplementedException("issue 7")
-    End Function
-
-    Private Sub response_Card_Read(ByVal data As Object)
-        Throw New NotImplementedException("issue 7")
-    End Sub
-
-    Private Sub response_Send_host(ByVal data As Object)
-        Throw New NotImplementedException("issue 7")
-    End Sub
-
-    Private Sub response_Receive_Data(ByVal data As Object)
-        Throw New NotImplementedException("issue 7")
-    End Sub
-
     ''' <summary>
     ''' Read only through incNum, which increments it first.
     ''' </summary>

@@ -70,7 +70,7 @@ Public Class EmvJobTests
         Assert.Equal(1, emv.RequestCard())
         Assert.True(f.Showed("new customer P"))
         Assert.NotEqual(0, emv.GetTransactionStatus() And P2100_EMV.TransactionStatusEnum.WAITING_FOR_CARD)
-        f.Terminal.PresentCard("4571000000000001=2912101123")
+        f.Terminal.PresentCard("4571000000000001=2912101123", "", True)
         Assert.True(SpinWait.SpinUntil(Function() info IsNot Nothing, 10000))
         Assert.Equal(5, info.ActionType)
         Assert.Equal(1, emv.CancelRequestCard())

@@ -4,6 +4,9 @@
 ' (DFF004), echo (DFF005) and, last, the command TLV, whose value holds the fields (3-byte tags; a length
 ' of 1 byte, or 82 and 2 bytes). It answers each command, sends display messages and card events, and
 ' takes the till's answers; the card and the customer's input come from its operator or a test.
+' For a purchase, refund or correction it reads the PIN of an inserted card, builds the bank message
+' from the amount and the card, has the till relay it to the bank (FFC901), and acts on the bank's
+' answer: the receipt data (FFC301), the result shown (text 82) and the answer to the command.
 Imports System.Collections.Generic
 Imports System.Net
 Imports System.Net.Sockets
@@ -22,7 +25,13 @@ Public Class EmvTerminal
     Private state As String = "CLOSE"
     Private initPort As String = ""
     Private sequence As Integer = 900
-    Private pendingCard As String()
+    Private ReadOnly pendingCards As New Queue(Of String())
+    Private pendingPin As String
+    Private card As String()
+    Private terminalId As String = ""
+    Private hostReply As String
+    Private hostOk As Boolean
+    Private ReadOnly hostAnswered As New ManualResetEvent(False)
     Private readRequested As Boolean
     Private purchases, refunds As Integer
     Private purchaseAmount, refundAmount As Long
@@ -32,14 +41,19 @@ Public Class EmvTerminal
     End Sub
 
     ''' <summary>
-    ''' The customer presents a card: it answers a pending card read, is reported as inserted to a new
-    ''' customer, or waits for either.
+    ''' The customer presents a card: it answers a pending card read, is read for a new customer, or
+    ''' waits for either; cards presented before are used first.
     ''' </summary>
-    Public Sub PresentCard(ByVal track2 As String, Optional ByVal holderName As String = "")
+    Public Sub PresentCard(ByVal track2 As String, Optional ByVal holderName As String = "", Optional ByVal inserted As Boolean = False)
         SyncLock Me
-            pendingCard = {track2, holderName}
+            pendingCards.Enqueue({track2, holderName, If(inserted, "05", "90")})
             CardIfAsked()
         End SyncLock
+    End Sub
+
+    ''' <summary>The customer enters the PIN when the terminal asks for it.</summary>
+    Public Sub EnterPin(ByVal digits As String)
+        pendingPin = digits
     End Sub
 
     ''' <summary>Shows a prompt that the till must answer (InfoEvent, then InfoResponse).</summary>
@@ -52,7 +66,8 @@ Public Class EmvTerminal
     End Sub
 
     Private Sub CardIfAsked()
-        If pendingCard Is Nothing Then Return
+        If pendingCards.Count = 0 Then Return
+        Dim pendingCard As String() = pendingCards.Peek()
         Dim track2 As String = pendingCard(0)
         If readRequested Then
             readRequested = False
@@ -60,10 +75,15 @@ Public Class EmvTerminal
             Dim hash As Byte() = SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(track2))
             Reply("FFBA01", "", "", True, Field("DFA603", track2) & Field("DFD10B", pendingCard(1)) & Field("DFC30A", expiry) & Field("DFD10F", Encoding.GetEncoding(28591).GetString(hash)))
             Record("card read: " & track2)
-            pendingCard = Nothing
+            pendingCards.Dequeue()
         ElseIf state = "NEW_CUSTOMER" Then
-            SendDisplay(Field("FFE108", Field("DFE109", "03")))
-            Record("card inserted: " & track2)
+            card = pendingCards.Dequeue()
+            If card(2) = "05" Then SendDisplay(Field("FFE108", Field("DFE109", "03")))
+            Dim hash As Byte() = SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(track2))
+            Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") &
+                 Field("FFD101", Field("DFD103", "VISA") & Field("DFD10E", track2.Split("="c)(0)) & Field("DFC30A", track2.Split("="c)(1).Substring(0, 4)) &
+                                 Field("DFD10B", card(1)) & Field("DFC30D", card(2)) & Field("DFD10F", Encoding.GetEncoding(28591).GetString(hash)))))
+            Record(If(card(2) = "05", "card inserted: ", "card swiped: ") & track2)
         End If
     End Sub
 
@@ -111,8 +131,61 @@ Public Class EmvTerminal
 
     ''' <summary>An unsolicited display message (FFE101): type, sequence number and echo, then the fields.</summary>
     Private Sub SendDisplay(ByVal body As String)
+        Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "DI1") & Field("FFE101", body)))
+    End Sub
+
+    Private Function NextSequence() As Integer
         sequence += 1
-        Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(sequence)) & Field("DFF005", "DI1") & Field("FFE101", body)))
+        Return sequence
+    End Function
+
+    ''' <summary>
+    ''' Runs a purchase (00), refund (20) or correction (11) with the bank through the till, then answers
+    ''' the command.
+    ''' </summary>
+    Private Sub RunTransaction(ByVal code As String, ByVal command As String, ByVal seq As String, ByVal echo As String, ByVal amount As String, ByVal authNo As String)
+        If code <> "11" AndAlso card(2) = "05" Then
+            SyncLock Me
+                Record("PIN asked")
+                SendDisplay(Field("DFE104", "Ange PIN-kod") & Field("DFC102", "73"))
+            End SyncLock
+            SpinWait.SpinUntil(Function() pendingPin IsNot Nothing, 60000)
+            SyncLock Me
+                For Each digit As Char In If(pendingPin, "")
+                    SendDisplay(Field("FFE105", Field("DFE106", "*")))
+                Next
+                pendingPin = Nothing
+            End SyncLock
+        End If
+        Dim request As String = "01" & "01" & terminalId.PadRight(16).Substring(0, 16) & "000000" & Now.ToString("yyMMddHHmmss") & "FO" & code & "000" & "000" &
+                                ChrW(28) & "B" & amount & ChrW(28) & "q;" & card(0) & "?" & If(authNo = "", "", ChrW(28) & "F" & authNo)
+        hostAnswered.Reset()
+        SyncLock Me
+            Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") & Field("FFC901", Field("DFC902", request) & Field("DFC708", "1"))))
+        End SyncLock
+        If Not hostAnswered.WaitOne(30000) Then hostOk = False
+        Dim response As String = If(hostOk AndAlso hostReply.Length >= 48, hostReply.Substring(45, 3), "")
+        Dim approved As Boolean = response = "000"
+        Dim bankAuthNo As String = If(hostOk, hostReply.Split(ChrW(28)).Where(Function(f) f.StartsWith("F")).Select(Function(f) f.Substring(1)).DefaultIfEmpty("").First(), "")
+        SyncLock Me
+            Record("bank " & code & ": " & If(hostOk, response & " " & bankAuthNo, "no contact"))
+            If approved AndAlso code = "00" Then
+                purchases += 1
+                purchaseAmount += CLng(amount)
+            ElseIf approved AndAlso code = "20" Then
+                refunds += 1
+                refundAmount += CLng(amount)
+            End If
+            If hostOk AndAlso code <> "11" Then
+                Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") &
+                     Field("FFC301", Field("FFC302", Field("DFC310", response) & Field("DFC329", bankAuthNo) & Field("DFC31E", "VISA") & Field("DFC31A", terminalId) &
+                                                    Field("DFC322", Now.ToString("yyMMdd")) & Field("DFC323", Now.ToString("HHmmss")) & Field("DFC319", seq)))))
+            End If
+            If code <> "11" Then SendDisplay(Field("DFE104", If(approved, "Godk{nt", If(hostOk, "Nekat", "Ingen kontakt"))) & Field("DFC102", "82"))
+            Reply(command, seq, echo, approved, "")
+            If code <> "11" AndAlso card(2) = "05" Then SendDisplay(Field("FFE108", Field("DFE109", "02")))
+            state = "OPEN"
+        End SyncLock
     End Sub
 
     ''' <summary>Acts on one message from the till.</summary>
@@ -127,6 +200,7 @@ Public Class EmvTerminal
                 state = "INIT"
                 Reply(command.Key, seq, echo, True, Field("DF8208", "HFT128") & Field("DF8209", "PED0001") & Field("DFB114", state))
             Case "FF8201"
+                terminalId = Value(Fields(Value(request, "FF8202")), "DF8203")
                 Dim ok As Boolean = initPort = ComPort
                 Record("connect on port " & initPort & If(ok, "", " refused"))
                 Reply(command.Key, seq, echo, ok, Field("DFB10E", SoftwareVersion) & Field("DFB114", state))
@@ -162,6 +236,16 @@ Public Class EmvTerminal
                 CardIfAsked()
             Case "FFE101"
                 Record("answer " & Value(request, "DFB202") & " " & Value(request, "DFB208"))
+            Case "FF9201", "FF9801", "FFA401"
+                state = "TRANSACTION"
+                Dim code As String = If(command.Key = "FF9201", "00", If(command.Key = "FF9801", "20", "11"))
+                Record("transaction " & code & " " & Value(request, "DFAF11"))
+                Dim runner As New Thread(Sub() RunTransaction(code, command.Key, seq, echo, Value(request, "DFAF11"), Value(request, "DFC329")))
+                runner.Start()
+            Case "FFC901"
+                hostReply = Value(request, "DFC902")
+                hostOk = Value(header, "DFF004") = "OK "
+                hostAnswered.Set()
         End Select
     End Sub
 

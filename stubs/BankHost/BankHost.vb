@@ -1,0 +1,128 @@
+' Stand-in for the bank host (a server that can't be had here). It listens on loopback TCP for the
+' messages that P2100_EMV relays from the EMV terminal, each way as a 2-byte big-endian length and the
+' message. A message is a 48-character header (device type 2, transaction number 2, terminal 16,
+' employee 6, date 6, time 6, message type 1, subtype 1, transaction code 2, three flags, response
+' code 3) and fields after FS characters, each named by its first character: B the amount, q the
+' track 2, F the authorisation code. It decides from the message: purchase (00) by card (Luhn,
+' expiry) and amount, refund (20) of a purchase it approved for that card, correction (11) of an
+' authorisation it knows; and answers with the same header, its response code and the authorisation
+' code.
+Imports System.Collections.Generic
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+Public Class BankHost
+    Public Class Transaction
+        Public AuthNo, PAN As String
+        Public Amount, Refunded As Long
+        Public Voided As Boolean
+    End Class
+
+    ''' <summary>Purchases above this (in öre) are declined.</summary>
+    Public Property AmountLimit As Long = 5000000
+    Public Property Echo As Boolean
+    Public ReadOnly Purchases As New List(Of Transaction)
+
+    Private ReadOnly listener As TcpListener
+    Private nextAuthNo As Integer = 500000
+
+    Public Sub New(ByVal port As Integer)
+        listener = New TcpListener(IPAddress.Loopback, port)
+    End Sub
+
+    Public Sub Start()
+        listener.Start()
+        Dim acceptor As New Thread(AddressOf AcceptLoop)
+        acceptor.IsBackground = True
+        acceptor.Start()
+    End Sub
+
+    Public Sub [Stop]()
+        listener.Stop()
+    End Sub
+
+    Private Sub AcceptLoop()
+        Try
+            Do
+                Using client As TcpClient = listener.AcceptTcpClient()
+                    Dim stream As NetworkStream = client.GetStream()
+                    Dim length As Byte() = ReadExactly(stream, 2)
+                    Dim request As String = Encoding.GetEncoding(28591).GetString(ReadExactly(stream, length(0) * 256 + length(1)))
+                    Dim reply As Byte() = Encoding.GetEncoding(28591).GetBytes(Answer(request))
+                    stream.Write({CByte(reply.Length \ 256), CByte(reply.Length Mod 256)}, 0, 2)
+                    stream.Write(reply, 0, reply.Length)
+                End Using
+            Loop
+        Catch ex As SocketException
+        Catch ex As ObjectDisposedException
+        End Try
+    End Sub
+
+    Private Shared Function ReadExactly(ByVal stream As NetworkStream, ByVal count As Integer) As Byte()
+        Dim data(count - 1) As Byte
+        Dim done As Integer = 0
+        While done < count
+            Dim n As Integer = stream.Read(data, done, count - done)
+            If n <= 0 Then Throw New SocketException()
+            done += n
+        End While
+        Return data
+    End Function
+
+    ''' <summary>The reply to one message: its header with the response code, and the authorisation code.</summary>
+    Public Function Answer(ByVal request As String) As String
+        Dim fields As New Dictionary(Of Char, String)
+        For Each field As String In request.Split(ChrW(28)).Skip(1)
+            If field <> "" Then fields(field(0)) = field.Substring(1)
+        Next
+        Dim track As String = If(fields.ContainsKey("q"c), fields("q"c).Trim(";"c, "?"c), "")
+        Dim pan As String = track.Split("="c)(0)
+        Dim amount As Long
+        Long.TryParse(If(fields.ContainsKey("B"c), fields("B"c), ""), amount)
+        Dim code As String = "000"
+        Dim authNo As String = ""
+        SyncLock Purchases
+            Select Case request.Substring(40, 2)
+                Case "00"
+                    Dim expiry As String = If(track.Contains("="), track.Split("="c)(1).PadRight(4).Substring(0, 4), "")
+                    If Not Gateway.Gateway.Luhn(pan) Then
+                        code = "105"
+                    ElseIf expiry < Now.ToString("yyMM") Then
+                        code = "101"
+                    ElseIf amount <= 0 OrElse amount > AmountLimit Then
+                        code = "100"
+                    Else
+                        authNo = NewAuthNo()
+                        Purchases.Add(New Transaction With {.AuthNo = authNo, .PAN = pan, .Amount = amount})
+                    End If
+                Case "20"
+                    Dim purchase As Transaction = Purchases.Find(Function(t) t.PAN = pan AndAlso Not t.Voided AndAlso t.Amount - t.Refunded >= amount)
+                    If purchase Is Nothing OrElse amount <= 0 Then
+                        code = "100"
+                    Else
+                        purchase.Refunded += amount
+                        authNo = NewAuthNo()
+                    End If
+                Case "11"
+                    Dim purchase As Transaction = Purchases.Find(Function(t) fields.ContainsKey("F"c) AndAlso t.AuthNo = fields("F"c) AndAlso Not t.Voided)
+                    If purchase Is Nothing Then
+                        code = "100"
+                    Else
+                        purchase.Voided = True
+                        authNo = purchase.AuthNo
+                    End If
+                Case Else
+                    code = "902"
+            End Select
+        End SyncLock
+        If Echo Then Console.WriteLine("[bank] " & request.Substring(40, 2) & " " & pan & " " & amount & " -> " & code & " " & authNo)
+        Return request.Substring(0, 45) & code & ChrW(28) & "F" & authNo
+    End Function
+
+    Private Function NewAuthNo() As String
+        nextAuthNo += 1
+        Return CStr(nextAuthNo)
+    End Function
+End Class

@@ -61,6 +61,8 @@ Public Class TerminalFixture
                           P2100.RequestCard()
                           Terminal.Swipe(track2)
                       End Sub)
+        ' The card is read once its process code is set (an event of an earlier card may come first).
+        SpinWait.SpinUntil(Function() P2100.GetProcessCode() <> "", 5000)
     End Sub
 
     ''' <summary>Runs action and returns the next CardDrawnEvent, or Nothing after 5 s.</summary>

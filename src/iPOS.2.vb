@@ -14,17 +14,18 @@ Partial Friend Class iPOS
     Public Function iPOS_Pay(ByVal amount As String, ByVal vat As String, ByVal currency As String, ByVal cashBack As String, ByVal cashier As String, ByVal invoiceID As String, ByVal extra As String) As Integer
         tInfo.cashBack = cashBack
         AuthCalled = True
-        Return SendTransaction(cdoOP_PAY, CallingFunctionEnum.iPOS_Pay, "iPOS_Pay", False, amount, vat, currency, cashier, invoiceID)
+        Return SendTransaction(cdoOP_PAY, CallingFunctionEnum.iPOS_Pay, "iPOS_Pay", 0, amount, vat, currency, cashier, invoiceID)
     End Function
 
     ''' <summary>
-    ''' Asks the terminal for a refund, as iPOS_Pay, and waits for its answer: 1 when the host
+    ''' Asks the terminal for a refund, as iPOS_Pay, and waits as long as a transaction may take
+    ''' (transactionTimeout: the customer's PIN and the host) for its answer: 1 when the host
     ''' approved it, -1 when not, -10 on a failed send, -40 on timeout.
     ''' </summary>
     Public Function iPOS_Refund(ByVal amount As String, ByVal vat As String, ByVal currency As String, ByVal cashier As String, ByVal invoiceID As String) As Integer
         tInfo.cashBack = ""
         AuthCalled = True
-        Return SendTransaction(cdoOP_REFUND, CallingFunctionEnum.iPOS_Refund, "iPOS_Refund", True, amount, vat, currency, cashier, invoiceID)
+        Return SendTransaction(cdoOP_REFUND, CallingFunctionEnum.iPOS_Refund, "iPOS_Refund", transactionTimeout, amount, vat, currency, cashier, invoiceID)
     End Function
 
     ''' <summary>
@@ -33,10 +34,10 @@ Partial Friend Class iPOS
     ''' </summary>
     Public Function iPOS_Corr(ByVal authNo As String) As Integer
         Dim Hx As New Hexxa
-        Return SendAndWait(TLVFactory(cdoOP_CORR, TLVFactory(pdoAuthorisationCode, Hx.StrToHex(authNo))), CallingFunctionEnum.iPOS_Corr, "iPOS_Corr", True)
+        Return SendAndWait(TLVFactory(cdoOP_CORR, TLVFactory(pdoAuthorisationCode, Hx.StrToHex(authNo))), CallingFunctionEnum.iPOS_Corr, "iPOS_Corr", syncTimeout)
     End Function
 
-    Private Function SendTransaction(ByVal command As String, ByVal calling As CallingFunctionEnum, ByVal echo As String, ByVal wait As Boolean, ByVal amount As String, ByVal vat As String, ByVal currency As String, ByVal cashier As String, ByVal invoiceID As String) As Integer
+    Private Function SendTransaction(ByVal command As String, ByVal calling As CallingFunctionEnum, ByVal echo As String, ByVal timeout As Integer, ByVal amount As String, ByVal vat As String, ByVal currency As String, ByVal cashier As String, ByVal invoiceID As String) As Integer
         Dim Hx As New Hexxa
         Dim SendVar As String
 
@@ -49,21 +50,21 @@ Partial Friend Class iPOS
         If tInfo.cashBack <> "" Then SendVar += TLVFactory(pdoCashBackAmount, Hx.StrToHex(tInfo.cashBack))
         If cashier <> "" Then SendVar += TLVFactory(pdoCashierId, Hx.StrToHex(cashier))
         If invoiceID <> "" Then SendVar += TLVFactory(pdoOpenTransactionNumber, Hx.StrToHex(invoiceID))
-        Return SendAndWait(TLVFactory(command, SendVar), calling, echo, wait)
+        Return SendAndWait(TLVFactory(command, SendVar), calling, echo, timeout)
     End Function
 
-    ''' <summary>Sends a command and, if wait, waits for its reply as the other commands do.</summary>
-    Private Function SendAndWait(ByVal command As String, ByVal calling As CallingFunctionEnum, ByVal echo As String, ByVal wait As Boolean) As Integer
+    ''' <summary>Sends a command and waits up to timeout ms (0: not at all) for its reply as the other commands do.</summary>
+    Private Function SendAndWait(ByVal command As String, ByVal calling As CallingFunctionEnum, ByVal echo As String, ByVal timeout As Integer) As Integer
         syncObj.callingFunction = calling
         syncObj.OK = False
         If Not send_iPOS(getHeader(sendType.CMDBeg, CStr(incNum), command, echo)) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
-        If Not wait Then Return 1
+        If timeout = 0 Then Return 1
 
         syncObj.sync.Reset()
-        If syncObj.sync.WaitOne(syncTimeout, True) Then
+        If syncObj.sync.WaitOne(timeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
         Else
             syncObj.callingFunction = CallingFunctionEnum.NONE

@@ -83,6 +83,10 @@ Public Class EmvJobTests
         Assert.Equal(1, emv.SetCardNumberManual("4571000000000001", "1229"))
         Assert.Equal(1, emv.SetCardNumberManual("4571000000000001=2912101123", ""))
         Assert.True(f.Showed("card data entered: 4571000000000001=2912101123"))
+        Assert.Equal(1, emv.BeginManagedTransaction("2"))
+        emv.SetCardNumberManual("4571000000000001=2912101123", "")
+        Assert.Equal(1, emv.CancelManagedTransaction())
+        Assert.Equal(1, emv.Disconnect())
     End Sub
 
     <Fact>

@@ -2,8 +2,9 @@
 ' the FG197045.dll stand-in carries each message as a 4-byte big-endian length and its bytes, and speaks
 ' the terminal's message layout: an outer TLV holding the type (DFF002), sequence number (DFF003), result
 ' (DFF004), echo (DFF005) and, last, the command TLV, whose value holds the fields (3-byte tags; a length
-' of 1 byte, or 82 and 2 bytes). It answers each command, sends display messages and card events, and
-' takes the till's answers; the card and the customer's input come from its operator or a test.
+' of 1 byte, or 82 and 2 bytes). It answers each command, announces its state changes, sends display
+' messages and card events, and takes the till's answers; the card and the customer's input come from
+' its operator or a test.
 ' For a purchase, refund or correction it reads the PIN of an inserted card, builds the bank message
 ' from the amount and the card, has the till relay it to the bank (FFC901), and acts on the bank's
 ' answer: the receipt data (FFC301), the result shown (text 82) and the answer to the command.
@@ -139,6 +140,13 @@ Public Class EmvTerminal
         Return sequence
     End Function
 
+    ''' <summary>Takes the new state and, when it changes, announces it (FFD301 with DFD302) as the terminal does.</summary>
+    Private Sub ChangeState(ByVal newState As String)
+        If newState = state Then Return
+        state = newState
+        Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SC1") & Field("FFD301", Field("DFD302", state))))
+    End Sub
+
     ''' <summary>
     ''' Runs a purchase (00), refund (20) or correction (11) with the bank through the till, then answers
     ''' the command.
@@ -184,7 +192,7 @@ Public Class EmvTerminal
             If code <> "11" Then SendDisplay(Field("DFE104", If(approved, "Godk{nt", If(hostOk, "Nekat", "Ingen kontakt"))) & Field("DFC102", "82"))
             Reply(command, seq, echo, approved, "")
             If code <> "11" AndAlso card(2) = "05" Then SendDisplay(Field("FFE108", Field("DFE109", "02")))
-            state = "OPEN"
+            ChangeState("OPEN")
         End SyncLock
     End Sub
 
@@ -197,7 +205,7 @@ Public Class EmvTerminal
         Select Case command.Key
             Case "FF8101"
                 initPort = Value(Fields(Value(request, "FF810A")), "DF810B")
-                state = "INIT"
+                ChangeState("INIT")
                 Reply(command.Key, seq, echo, True, Field("DF8208", "HFT128") & Field("DF8209", "PED0001") & Field("DFB114", state))
             Case "FF8201"
                 terminalId = Value(Fields(Value(request, "FF8202")), "DF8203")
@@ -205,17 +213,17 @@ Public Class EmvTerminal
                 Record("connect on port " & initPort & If(ok, "", " refused"))
                 Reply(command.Key, seq, echo, ok, Field("DFB10E", SoftwareVersion) & Field("DFB114", state))
             Case "FF8601", "FF9001", "FF8A01"
-                state = "OPEN"
+                ChangeState("OPEN")
                 readRequested = False
                 Reply(command.Key, seq, echo, True, "")
             Case "FF8801"
-                state = "CLOSE"
+                ChangeState("CLOSE")
                 Record("closed")
                 Reply(command.Key, seq, echo, True, "")
             Case "FFB001"
                 Reply(command.Key, seq, echo, True, Field("DFB114", state))
             Case "FF8C01"
-                state = "NEW_CUSTOMER"
+                ChangeState("NEW_CUSTOMER")
                 Record("new customer " & Value(request, "DF8C06"))
                 Reply(command.Key, seq, echo, True, "")
                 CardIfAsked()
@@ -223,7 +231,7 @@ Public Class EmvTerminal
                 Record("parameters loaded")
                 Reply(command.Key, seq, echo, True, "")
             Case "FFA801"
-                state = "TRANSACTION"
+                ChangeState("TRANSACTION")
                 Record("card data entered: " & Value(request, "DFA603"))
                 Reply(command.Key, seq, echo, True, "")
             Case "FFB301"
@@ -237,7 +245,7 @@ Public Class EmvTerminal
             Case "FFE101"
                 Record("answer " & Value(request, "DFB202") & " " & Value(request, "DFB208"))
             Case "FF9201", "FF9801", "FFA401"
-                state = "TRANSACTION"
+                ChangeState("TRANSACTION")
                 Dim code As String = If(command.Key = "FF9201", "00", If(command.Key = "FF9801", "20", "11"))
                 Record("transaction " & code & " " & Value(request, "DFAF11"))
                 Dim runner As New Thread(Sub() RunTransaction(code, command.Key, seq, echo, Value(request, "DFAF11"), Value(request, "DFC329")))

@@ -59,17 +59,33 @@ Public Class EmvPaymentTests
         Assert.True(drawn.CreditCard)
         Assert.Equal(-1, emv.RequestAuthorize())
         Assert.True(SpinWait.SpinUntil(Function() amountAsked, 5000))
-        Assert.Equal(1, emv.EnterAmount("50.00", "10.00"))
+        Assert.Equal(1, emv.EnterAmount("75.00", "15.00"))
         Assert.Equal(1, emv.EnterCashbackAmount("2000"))
         Dim e As AuthorizeEventArgs = f.NextAuthorizeEvent(Sub() Assert.Equal(1, emv.RequestAuthorize()))
         Assert.True(e.AuthorizeOK)
-        Assert.Equal(5000L, f.Bank.Purchases.Last().Amount)
+        Assert.Equal(9500L, f.Bank.Purchases.Last().Amount)
         emv.BeginManagedTransaction("34")
         emv.RequestCard()
         Assert.Equal(1, emv.CancelManagedTransaction())
         emv.RequestCard()
         emv.CancelTransaction()
         Assert.True(emv.IsConnected())
+    End Sub
+
+    <Fact>
+    Public Sub ManagedTransactionPaysWithAKeyedInCard()
+        Dim drawn As CardDrawnEventArgs = Nothing
+        Dim handler As CardDrawnEventHandler = Sub(c) drawn = c
+        AddHandler emv.CardDrawnEvent, handler
+        Assert.Equal(1, emv.BeginManagedTransaction("40"))
+        Assert.Equal(1, emv.SetCardNumberManual("4571000000000001", "1229"))
+        Assert.True(SpinWait.SpinUntil(Function() drawn IsNot Nothing, 10000))
+        RemoveHandler emv.CardDrawnEvent, handler
+        Assert.Equal(1, emv.EnterAmount("100.00", "25.00"))
+        Dim e As AuthorizeEventArgs = f.NextAuthorizeEvent(Sub() Assert.Equal(1, emv.RequestAuthorize()))
+        Assert.True(e.AuthorizeOK)
+        Assert.Equal("4571000000000001", f.Bank.Purchases.Last().PAN)
+        Assert.Equal(10000L, f.Bank.Purchases.Last().Amount)
     End Sub
 
     <Fact>
@@ -104,9 +120,42 @@ Public Class EmvPaymentTests
                                                                emv.BeginTransaction("20000", "4000", "752", "38")
                                                                f.Terminal.PresentCard("4571000000000001=2912101123")
                                                            End Sub)
+        f.NextAuthorizeEvent(Sub()
+                                 emv.BeginTransaction("30000", "6000", "752", "38")
+                                 f.Terminal.PresentCard("5500000000000004=2912101123")
+                             End Sub)
+        ' The bank host voids an authorisation only for its card and amount.
         Assert.Equal("1", emv.VoidTransaction(e.AuthNo))
         Assert.True(f.Bank.Purchases.Find(Function(t) t.AuthNo = e.AuthNo).Voided)
         Assert.Equal("-1", emv.VoidTransaction(e.AuthNo))
+        Assert.Equal("-1", emv.VoidTransaction("999999"))
+    End Sub
+
+    <Fact>
+    Public Sub SettlesTheTerminalsAndTheHostsTotals()
+        emv.SettleAll()
+        Dim voided As AuthorizeEventArgs = f.NextAuthorizeEvent(Sub()
+                                                                    emv.BeginTransaction("10000", "2500", "752", "42")
+                                                                    f.Terminal.PresentCard("4571000000000001=2912101123")
+                                                                End Sub)
+        emv.BeginManagedTransaction("43")
+        emv.RequestCard()
+        f.Terminal.PresentCard("5500000000000004=2912101123")
+        Thread.Sleep(500)
+        emv.EnterAmount("75.00", "15.00")
+        emv.EnterCashbackAmount("2000")
+        f.NextAuthorizeEvent(Sub() emv.RequestAuthorize())
+        emv.VoidTransaction(voided.AuthNo)
+        emv.Refund("1234", "", "", "", "", "44")
+        emv.RequestCard()
+        f.Terminal.PresentCard("5500000000000004=2912101123")
+        Thread.Sleep(500)
+        emv.EnterAmount("30.00", "6.00")
+        f.NextAuthorizeEvent(Sub() emv.RequestAuthorize())
+        Dim totals As String = "0001;0000000000000009500;0001;0000000000000003000"
+        Assert.Equal(totals & ";" & totals, emv.SettleAll())
+        totals = "0000;0000000000000000000;0000;0000000000000000000"
+        Assert.Equal(totals & ";" & totals, emv.SettleAll())
     End Sub
 
     <Fact>

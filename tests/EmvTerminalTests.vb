@@ -80,21 +80,17 @@ Public Class EmvJobTests
     <Fact>
     Public Sub TakesAManualCardNumber()
         Assert.Equal(-2, emv.SetCardNumberManual("4571000000000001", "1201"))
-        Assert.Equal(1, emv.SetCardNumberManual("4571000000000001", "1229"))
+        Assert.Equal(1, emv.BeginManagedTransaction("2"))
         Assert.Equal(1, emv.SetCardNumberManual("4571000000000001=2912101123", ""))
         Assert.True(f.Showed("card data entered: 4571000000000001=2912101123"))
-        Assert.Equal(1, emv.BeginManagedTransaction("2"))
-        emv.SetCardNumberManual("4571000000000001=2912101123", "")
         Assert.Equal(1, emv.CancelManagedTransaction())
         Assert.Equal(1, emv.Disconnect())
     End Sub
 
     <Fact>
-    Public Sub LoadsKeysAndSettles()
+    Public Sub LoadsKeys()
         Assert.Equal(1, emv.LoadKeys())
         Assert.True(f.Showed("parameters loaded"))
-        Assert.Equal("0000;0000000000000000000;0000;0000000000000000000;0000;0000000000000000000;0000;0000000000000000000", emv.SettleAll())
-        Assert.True(f.Showed("maintenance C"))
     End Sub
 
     <Fact>

@@ -5,8 +5,9 @@
 ' code 3) and fields after FS characters, each named by its first character: B the amount, q the
 ' track 2, F the authorisation code. It decides from the message: purchase (00) by card (Luhn,
 ' expiry) and amount, refund (20) of a purchase it approved for that card, correction (11) of an
-' authorisation it knows; and answers with the same header, its response code and the authorisation
-' code.
+' authorisation it knows for that card and amount; and answers with the same header, its response
+' code and the authorisation code. A reconciliation (50) is answered with its totals since the last
+' one in field T, in the terminal's layout (purchases: count 4, amount 19; refunds: the same).
 Imports System.Collections.Generic
 Imports System.Net
 Imports System.Net.Sockets
@@ -27,6 +28,8 @@ Public Class BankHost
 
     Private ReadOnly listener As TcpListener
     Private nextAuthNo As Integer = 500000
+    Private purchaseCount, refundCount As Integer
+    Private purchaseTotal, refundTotal As Long
 
     Public Sub New(ByVal port As Integer)
         listener = New TcpListener(IPAddress.Loopback, port)
@@ -83,6 +86,7 @@ Public Class BankHost
         Long.TryParse(If(fields.ContainsKey("B"c), fields("B"c), ""), amount)
         Dim code As String = "000"
         Dim authNo As String = ""
+        Dim totals As String = ""
         SyncLock Purchases
             Select Case request.Substring(40, 2)
                 Case "00"
@@ -96,6 +100,8 @@ Public Class BankHost
                     Else
                         authNo = NewAuthNo()
                         Purchases.Add(New Transaction With {.AuthNo = authNo, .PAN = pan, .Amount = amount})
+                        purchaseCount += 1
+                        purchaseTotal += amount
                     End If
                 Case "20"
                     Dim purchase As Transaction = Purchases.Find(Function(t) t.PAN = pan AndAlso Not t.Voided AndAlso t.Amount - t.Refunded >= amount)
@@ -104,21 +110,29 @@ Public Class BankHost
                     Else
                         purchase.Refunded += amount
                         authNo = NewAuthNo()
+                        refundCount += 1
+                        refundTotal += amount
                     End If
                 Case "11"
-                    Dim purchase As Transaction = Purchases.Find(Function(t) fields.ContainsKey("F"c) AndAlso t.AuthNo = fields("F"c) AndAlso Not t.Voided)
+                    Dim purchase As Transaction = Purchases.Find(Function(t) fields.ContainsKey("F"c) AndAlso t.AuthNo = fields("F"c) AndAlso t.PAN = pan AndAlso t.Amount = amount AndAlso Not t.Voided)
                     If purchase Is Nothing Then
                         code = "100"
                     Else
                         purchase.Voided = True
                         authNo = purchase.AuthNo
+                        purchaseCount -= 1
+                        purchaseTotal -= amount
                     End If
+                Case "50"
+                    totals = ChrW(28) & "T" & purchaseCount.ToString("0000") & purchaseTotal.ToString(New String("0"c, 19)) & refundCount.ToString("0000") & refundTotal.ToString(New String("0"c, 19))
+                    purchaseCount = 0 : refundCount = 0
+                    purchaseTotal = 0 : refundTotal = 0
                 Case Else
                     code = "902"
             End Select
         End SyncLock
         If Echo Then Console.WriteLine("[bank] " & request.Substring(40, 2) & " " & pan & " " & amount & " -> " & code & " " & authNo)
-        Return request.Substring(0, 45) & code & ChrW(28) & "F" & authNo
+        Return request.Substring(0, 45) & code & ChrW(28) & "F" & authNo & totals
     End Function
 
     Private Function NewAuthNo() As String

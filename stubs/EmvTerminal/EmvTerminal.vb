@@ -6,8 +6,10 @@
 ' messages and card events, and takes the till's answers; the card and the customer's input come from
 ' its operator or a test.
 ' For a purchase, refund or correction it reads the PIN of an inserted card, builds the bank message
-' from the amount and the card, has the till relay it to the bank (FFC901), and acts on the bank's
-' answer: the receipt data (FFC301), the result shown (text 82) and the answer to the command.
+' from the amount (with the cashback) and the card, or for a correction from the purchase it names,
+' has the till relay it to the bank (FFC901), and acts on the bank's answer: the receipt data (FFC301),
+' the result shown (text 82) and the answer to the command. A settlement asks the bank for its totals
+' the same way. A card keyed in without track 2 it asks the till for (texts 60 and 260).
 Imports System.Collections.Generic
 Imports System.Net
 Imports System.Net.Sockets
@@ -36,6 +38,10 @@ Public Class EmvTerminal
     Private readRequested As Boolean
     Private purchases, refunds As Integer
     Private purchaseAmount, refundAmount As Long
+    ''' <summary>The purchases approved, by authorisation code: track 2 and amount.</summary>
+    Private ReadOnly approvedPurchases As New Dictionary(Of String, String())
+    ''' <summary>The till's answers to the manual card prompts (60 the expiry, 260 the number), while asked.</summary>
+    Private manualAnswers As List(Of String)
 
     Public Sub New(ByVal port As Integer)
         MyBase.New(port, "emv terminal")
@@ -80,13 +86,24 @@ Public Class EmvTerminal
         ElseIf state = "NEW_CUSTOMER" Then
             card = pendingCards.Dequeue()
             If card(2) = "05" Then SendDisplay(Field("FFE108", Field("DFE109", "03")))
-            Dim hash As Byte() = SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(track2))
-            Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") &
-                 Field("FFD101", Field("DFD103", "VISA") & Field("DFD10E", track2.Split("="c)(0)) & Field("DFC30A", track2.Split("="c)(1).Substring(0, 4)) &
-                                 Field("DFD10B", card(1)) & Field("DFC30D", card(2)) & Field("DFD10F", Encoding.GetEncoding(28591).GetString(hash)))))
-            Record(If(card(2) = "05", "card inserted: ", "card swiped: ") & track2)
+            SendCardRead()
         End If
     End Sub
+
+    ''' <summary>Reports the card read (FFD101): its name, number, expiry, holder, entry mode and hash.</summary>
+    Private Sub SendCardRead()
+        Dim track2 As String = card(0)
+        Dim hash As Byte() = SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(track2))
+        Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") &
+             Field("FFD101", Field("DFD103", CardName(track2)) & Field("DFD10E", track2.Split("="c)(0)) & Field("DFC30A", Left(track2.Split("="c)(1), 4)) &
+                             Field("DFD10B", card(1)) & Field("DFC30D", card(2)) & Field("DFD10F", Encoding.GetEncoding(28591).GetString(hash)))))
+        Record(If(card(2) = "05", "card inserted: ", If(card(2) = "01", "card entered: ", "card swiped: ")) & track2)
+    End Sub
+
+    ''' <summary>The card product name by the card number's first digit.</summary>
+    Private Shared Function CardName(ByVal track2 As String) As String
+        Return If(track2.StartsWith("4"), "VISA", If(track2.StartsWith("5"), "MASTERCARD", "KORT"))
+    End Function
 
     ''' <summary>One TLV: a 3-byte tag (in hex), its length and value (one character a byte).</summary>
     Public Shared Function Field(ByVal tag As String, ByVal value As String) As String
@@ -148,11 +165,30 @@ Public Class EmvTerminal
     End Sub
 
     ''' <summary>
-    ''' Runs a purchase (00), refund (20) or correction (11) with the bank through the till, then answers
-    ''' the command.
+    ''' Has the till relay a bank message with transaction code and fields (FFC901), and waits for the
+    ''' bank's answer (hostReply): False when the till had no contact.
     ''' </summary>
-    Private Sub RunTransaction(ByVal code As String, ByVal command As String, ByVal seq As String, ByVal echo As String, ByVal amount As String, ByVal authNo As String)
-        If code <> "11" AndAlso card(2) = "05" Then
+    Private Function AskBank(ByVal code As String, ByVal fields As String) As Boolean
+        Dim request As String = "01" & "01" & terminalId.PadRight(16).Substring(0, 16) & "000000" & Now.ToString("yyMMddHHmmss") & "FO" & code & "000" & "000" & fields
+        hostAnswered.Reset()
+        SyncLock Me
+            Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") & Field("FFC901", Field("DFC902", request) & Field("DFC708", "1"))))
+        End SyncLock
+        If Not hostAnswered.WaitOne(30000) Then hostOk = False
+        Return hostOk
+    End Function
+
+    ''' <summary>The field of the bank's answer that starts with name, without it.</summary>
+    Private Function BankField(ByVal name As String) As String
+        Return hostReply.Split(ChrW(28)).Skip(1).Where(Function(f) f.StartsWith(name)).Select(Function(f) f.Substring(1)).DefaultIfEmpty("").First()
+    End Function
+
+    ''' <summary>
+    ''' Runs a purchase (00), refund (20) or correction (11) of track2 and amount with the bank through
+    ''' the till, then answers the command.
+    ''' </summary>
+    Private Sub RunTransaction(ByVal code As String, ByVal command As String, ByVal seq As String, ByVal echo As String, ByVal track2 As String, ByVal amount As Long, ByVal authNo As String, ByVal chip As Boolean)
+        If chip Then
             SyncLock Me
                 Record("PIN asked")
                 SendDisplay(Field("DFE104", "Ange PIN-kod") & Field("DFC102", "73"))
@@ -165,34 +201,47 @@ Public Class EmvTerminal
                 pendingPin = Nothing
             End SyncLock
         End If
-        Dim request As String = "01" & "01" & terminalId.PadRight(16).Substring(0, 16) & "000000" & Now.ToString("yyMMddHHmmss") & "FO" & code & "000" & "000" &
-                                ChrW(28) & "B" & amount & ChrW(28) & "q;" & card(0) & "?" & If(authNo = "", "", ChrW(28) & "F" & authNo)
-        hostAnswered.Reset()
-        SyncLock Me
-            Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") & Field("FFC901", Field("DFC902", request) & Field("DFC708", "1"))))
-        End SyncLock
-        If Not hostAnswered.WaitOne(30000) Then hostOk = False
-        Dim response As String = If(hostOk AndAlso hostReply.Length >= 48, hostReply.Substring(45, 3), "")
+        Dim contact As Boolean = AskBank(code, ChrW(28) & "B" & amount & ChrW(28) & "q;" & track2 & "?" & If(authNo = "", "", ChrW(28) & "F" & authNo))
+        Dim response As String = If(contact AndAlso hostReply.Length >= 48, hostReply.Substring(45, 3), "")
         Dim approved As Boolean = response = "000"
-        Dim bankAuthNo As String = If(hostOk, hostReply.Split(ChrW(28)).Where(Function(f) f.StartsWith("F")).Select(Function(f) f.Substring(1)).DefaultIfEmpty("").First(), "")
+        Dim bankAuthNo As String = If(contact, BankField("F"), "")
         SyncLock Me
-            Record("bank " & code & ": " & If(hostOk, response & " " & bankAuthNo, "no contact"))
+            Record("bank " & code & ": " & If(contact, response & " " & bankAuthNo, "no contact"))
             If approved AndAlso code = "00" Then
                 purchases += 1
-                purchaseAmount += CLng(amount)
+                purchaseAmount += amount
+                approvedPurchases(bankAuthNo) = {track2, CStr(amount)}
             ElseIf approved AndAlso code = "20" Then
                 refunds += 1
-                refundAmount += CLng(amount)
+                refundAmount += amount
+            ElseIf approved Then
+                purchases -= 1
+                purchaseAmount -= amount
+                approvedPurchases.Remove(authNo)
             End If
-            If hostOk AndAlso code <> "11" Then
+            If contact AndAlso code <> "11" Then
                 Send(Field("FFF10A", Field("DFF002", "A") & Field("DFF003", CStr(NextSequence())) & Field("DFF005", "SR1") &
-                     Field("FFC301", Field("FFC302", Field("DFC310", response) & Field("DFC329", bankAuthNo) & Field("DFC31E", "VISA") & Field("DFC31A", terminalId) &
+                     Field("FFC301", Field("FFC302", Field("DFC310", response) & Field("DFC329", bankAuthNo) & Field("DFC31E", CardName(track2)) & Field("DFC31A", terminalId) &
                                                     Field("DFC322", Now.ToString("yyMMdd")) & Field("DFC323", Now.ToString("HHmmss")) & Field("DFC319", seq)))))
             End If
-            If code <> "11" Then SendDisplay(Field("DFE104", If(approved, "Godk{nt", If(hostOk, "Nekat", "Ingen kontakt"))) & Field("DFC102", "82"))
+            If code <> "11" Then SendDisplay(Field("DFE104", If(approved, "Godk{nt", If(contact, "Nekat", "Ingen kontakt"))) & Field("DFC102", "82"))
             Reply(command, seq, echo, approved, "")
-            If code <> "11" AndAlso card(2) = "05" Then SendDisplay(Field("FFE108", Field("DFE109", "02")))
+            If chip Then SendDisplay(Field("FFE108", Field("DFE109", "02")))
             ChangeState("OPEN")
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Settles (maintenance C): asks the bank for its totals through the till (50), answers with the
+    ''' terminal's totals and the bank's, and starts the terminal's totals over.
+    ''' </summary>
+    Private Sub Settle(ByVal command As String, ByVal seq As String, ByVal echo As String)
+        Dim hostTotals As String = If(AskBank("50", ""), BankField("T"), "")
+        SyncLock Me
+            Reply(command, seq, echo, True, Field("DFB302", "C") & Field("DFB121", Totals(purchases.ToString("0000") & purchaseAmount.ToString(New String("0"c, 19)) & refunds.ToString("0000") & refundAmount.ToString(New String("0"c, 19)))) &
+                                           Field("DFB122", If(hostTotals = "", "", Totals(hostTotals))))
+            purchases = 0 : refunds = 0
+            purchaseAmount = 0 : refundAmount = 0
         End SyncLock
     End Sub
 
@@ -234,22 +283,50 @@ Public Class EmvTerminal
                 ChangeState("TRANSACTION")
                 Record("card data entered: " & Value(request, "DFA603"))
                 Reply(command.Key, seq, echo, True, "")
+                ' Without track 2 the card is keyed in: the terminal asks for its expiry, then its number.
+                If Value(request, "DFA603") = "" Then
+                    manualAnswers = New List(Of String)
+                    SendDisplay(Field("DFE104", "Giltig till MMAA") & Field("DFC102", "60"))
+                End If
             Case "FFB301"
                 Dim kind As String = Value(request, "DFB302")
                 Record("maintenance " & kind)
-                Reply(command.Key, seq, echo, True, Field("DFB302", kind) & If(kind = "L", Field("DFB306", "LOGON OK " & Now.ToString("yyyyMMddHHmmss")), Field("DFB121", Totals()) & Field("DFB122", Totals())))
+                If kind = "L" Then
+                    Reply(command.Key, seq, echo, True, Field("DFB302", kind) & Field("DFB306", "LOGON OK " & Now.ToString("yyyyMMddHHmmss")))
+                Else
+                    Dim settler As New Thread(Sub() Settle(command.Key, seq, echo))
+                    settler.Start()
+                End If
             Case "FFBA01"
                 readRequested = True
                 Record("card read requested")
                 CardIfAsked()
             Case "FFE101"
                 Record("answer " & Value(request, "DFB202") & " " & Value(request, "DFB208"))
+                If manualAnswers IsNot Nothing Then
+                    manualAnswers.Add(Value(request, "DFB208"))
+                    If manualAnswers.Count = 1 Then
+                        SendDisplay(Field("DFE104", "Ange kortnummer") & Field("DFC102", "260"))
+                    Else
+                        card = {manualAnswers(1) & "=" & Right(manualAnswers(0), 2) & Left(manualAnswers(0), 2), "", "01"}
+                        manualAnswers = Nothing
+                        SendCardRead()
+                    End If
+                End If
             Case "FF9201", "FF9801", "FFA401"
-                ChangeState("TRANSACTION")
                 Dim code As String = If(command.Key = "FF9201", "00", If(command.Key = "FF9801", "20", "11"))
-                Record("transaction " & code & " " & Value(request, "DFAF11"))
-                Dim runner As New Thread(Sub() RunTransaction(code, command.Key, seq, echo, Value(request, "DFAF11"), Value(request, "DFC329")))
-                runner.Start()
+                Dim authNo As String = Value(request, "DFC329")
+                ' A purchase or refund is of the card presented (the cashback added), a correction of the purchase it names.
+                Dim sale As String() = If(code = "11", If(approvedPurchases.ContainsKey(authNo), approvedPurchases(authNo), Nothing),
+                                          {card(0), CStr(Val(Value(request, "DFAF11")) + Val(Value(request, "DFC306")))})
+                Record("transaction " & code & " " & If(sale Is Nothing, "of unknown " & authNo, sale(1)))
+                If sale Is Nothing Then
+                    Reply(command.Key, seq, echo, False, "")
+                Else
+                    ChangeState("TRANSACTION")
+                    Dim runner As New Thread(Sub() RunTransaction(code, command.Key, seq, echo, sale(0), CLng(sale(1)), authNo, code <> "11" AndAlso card(2) = "05"))
+                    runner.Start()
+                End If
             Case "FFC901"
                 hostReply = Value(request, "DFC902")
                 hostOk = Value(header, "DFF004") = "OK "
@@ -257,8 +334,8 @@ Public Class EmvTerminal
         End Select
     End Sub
 
-    ''' <summary>The totals: "TOTALS", purchases (count 4, amount 19), refunds (count 4, amount 19), padded.</summary>
-    Private Function Totals() As String
-        Return ("TOTALS" & purchases.ToString("0000") & purchaseAmount.ToString(New String("0"c, 19)) & refunds.ToString("0000") & refundAmount.ToString(New String("0"c, 19))).PadRight(60)
+    ''' <summary>Totals as the till reads them: "TOTALS", then counts: purchases (count 4, amount 19), refunds (count 4, amount 19), padded.</summary>
+    Private Shared Function Totals(ByVal counts As String) As String
+        Return ("TOTALS" & counts).PadRight(60)
     End Function
 End Class

@@ -216,6 +216,8 @@ Partial Public Class P2100
         PINBLOCK = ""
         PINSTR = ""
         PINKEY = ""
+        RawPinData = ""
+        PIN_MAC = ""
 
         ' Personnummer functions
 

@@ -664,6 +664,7 @@ Partial Public Class P2100
 
             TransactionStatus = TransactionStatus And -16385
             CCTimerRunning = False
+            HFT_TextTD("", "Please wait...", "")
         End If
 
         Return 1
@@ -703,6 +704,7 @@ Partial Public Class P2100
                 End Try
 
                 TransactionStatus = TransactionStatus And -65537
+                HFT_TextTD("", "Please wait...", "")
             End If
         End If
 

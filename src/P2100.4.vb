@@ -194,6 +194,7 @@ Partial Public Class P2100
             Catch ex As Exception
             End Try
             TransactionStatus = TransactionStatus And Not 32768
+            HFT_TextTD("", "Please wait...", "")
         End If
     End Sub
 
@@ -229,6 +230,7 @@ Partial Public Class P2100
             Catch ex As Exception
             End Try
             TransactionStatus = TransactionStatus And Not 524288
+            HFT_TextTD("", "Please wait...", "")
         End If
     End Sub
 #End Region
@@ -313,6 +315,7 @@ Partial Public Class P2100
             Catch ex As Exception
             End Try
             TransactionStatus = TransactionStatus And Not 512
+            HFT_TextTD("", "Please wait...", "")
         End If
     End Sub
 #End Region

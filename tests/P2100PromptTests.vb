@@ -48,6 +48,15 @@ Public Class P2100PromptTests
         p.RequestPin()
         p.CancelRequestPin()
         Assert.False(f.Has(Status.WAITING_FOR_PIN))
+        ' The customer still types a PIN, at a field that is gone: the next card read gets the swipe.
+        Thread.Sleep(500)
+        f.Terminal.EnterPin("1234")
+        Dim drawn As CardDrawnEventArgs = f.NextCardEvent(Sub()
+                                                              p.RequestCard()
+                                                              f.Terminal.Swipe("4571000000000001=2912101123")
+                                                          End Sub)
+        Assert.Equal("************0001=2912", drawn.CardData)
+        Assert.Equal("************0001=2912", p.GetCardData())
         p.SetPinData("00112233445566778899", "MAC1")
         Assert.Equal("00112233445566778899", p.GetPinData()) : Assert.Equal("MAC1", p.GetPinMac())
     End Sub
@@ -127,6 +136,7 @@ Public Class P2100PromptTests
         p.CancelRequestPersonnummer()
         Assert.False(f.Has(Status.WAITING_FOR_PERSNO))
         asked.Reset()
+        p.SetPinData("00112233445566778899", "MAC1")
         p.BeginTransaction("", "", "752", "23", False)
         f.Terminal.Swipe("4571000000000001=2001101123")
         Assert.True(asked.WaitOne(5000))
@@ -139,6 +149,8 @@ Public Class P2100PromptTests
                                                                 End Sub)
         Assert.False(declined.AuthorizeOK)
         Assert.Equal("54", p.GetTransactionResponseCode())
+        Assert.Equal("", f.Gateway.Transactions.Last().PinMac)
+        Assert.Equal("", p.GetPinData()) : Assert.Equal("", p.GetPinMac())
     End Sub
 
     <Fact>

@@ -92,6 +92,9 @@ Public Class P2100TerminalTests
         Assert.True(key.ReadError)
         Assert.Equal(1, p.CancelRequestCard())
         Assert.Equal(0, p.GetTransactionStatus() And P2100.TransactionStatusEnum.WAITING_FOR_CARD)
+        Threading.Thread.Sleep(500)
+        Assert.Null(f.NextCardEvent(Sub() f.Terminal.Swipe("4571000000000001=2912101123")))
+        Assert.Equal("************0001=2912", f.NextCardEvent(Sub() p.RequestCard()).CardData)
     End Sub
 
     <Fact>
@@ -141,11 +144,11 @@ Public Class P2100TerminalTests
 
     <Fact>
     Public Sub UnlocksAK1200()
-        f.Terminal.Identification = "HFT507;SEC1;SN0012345;77;V2;SW1"
+        f.Terminal.Identification = "HFT507;SEC1;SN0012345;77;V2;SW0"
         Assert.Equal(1, p.Connect())
-        Assert.True(p.GetLockStatus())
-        Assert.True(p.UnlockPED())
         Assert.False(p.GetLockStatus())
+        Assert.True(p.UnlockPED())
+        Assert.True(p.GetLockStatus())
     End Sub
 
     <Fact>

@@ -15,7 +15,7 @@ Imports System.Threading
 
 Public Class Gateway
     Public Class Transaction
-        Public AuthNo, TellusPayID, TerminalID, PAN, Currency, ProcessCode, Reply As String
+        Public AuthNo, TellusPayID, TerminalID, PAN, Currency, ProcessCode, PinMac, Reply As String
         Public Amount As Long
         Public Approved, Captured, Voided, Settled As Boolean
     End Class
@@ -127,7 +127,7 @@ Public Class Gateway
     Private Function Authorize(ByVal query As Dictionary(Of String, String)) As String
         Dim t As New Transaction With {
             .TellusPayID = Value(query, "TP700"), .TerminalID = Value(query, "TP410"),
-            .Currency = Value(query, "TP490"), .ProcessCode = Value(query, "TP30")}
+            .Currency = Value(query, "TP490"), .ProcessCode = Value(query, "TP30"), .PinMac = Value(query, "TP5201")}
         Dim track As String = Value(query, "TP350")
         t.PAN = track.Split("="c)(0)
         Dim expiry As String = If(track.Contains("="), Mid(track, track.IndexOf("="c) + 2, 4), "")

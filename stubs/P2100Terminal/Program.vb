@@ -10,7 +10,7 @@ Module Program
         terminal.Echo = True
         For i As Integer = 0 To args.Length - 1
             Select Case args(i)
-                Case "--k1200" : terminal.Identification = "HFT507;SEC1;SN0012345;77;V2;SW1"
+                Case "--k1200" : terminal.Identification = "HFT507;SEC1;SN0012345;77;V2;SW0"
                 Case "--swipe" : i += 1 : Command(terminal, "swipe " & args(i).Replace(",", " "))
                 Case "--key" : i += 1 : Command(terminal, "key " & args(i))
                 Case "--pin" : i += 1 : Command(terminal, "pin " & args(i))

@@ -19,7 +19,7 @@ Public Class Terminal
     Private Const US As String = ChrW(31)
     Private Const FS As String = ChrW(28)
 
-    ''' <summary>The device attributes, answered to ESC "[0c" (K1200: HFT507 and an SW field).</summary>
+    ''' <summary>The device attributes, answered to ESC "[0c" (K1200: HFT507 and an SW field, SW0 while the PED is locked, SW1 once unlocked).</summary>
     Public Property Identification As String = "HFT105;SEC1;SN0012345;77;V2"
 
     Private ReadOnly pending As New Queue(Of String)
@@ -56,10 +56,13 @@ Public Class Terminal
     End Sub
 
     Private Sub SendPending()
-        If prompt = "" OrElse pending.Count = 0 Then Return
-        Dim item As String() = pending.Peek().Split({":"c}, 2)
-        If item(0) <> "key" AndAlso item(0) <> prompt Then Return
-        pending.Dequeue()
+        If prompt = "" Then Return
+        ' Input waiting ahead of another kind than asked for was typed at a prompt that has ended: it is lost.
+        While pending.Count > 0 AndAlso Not pending.Peek().StartsWith("key:") AndAlso Not pending.Peek().StartsWith(prompt & ":")
+            pending.Dequeue()
+        End While
+        If pending.Count = 0 Then Return
+        Dim item As String() = pending.Dequeue().Split({":"c}, 2)
         ' A key press leaves the card reader waiting; any other input ends the prompt.
         If prompt <> "card" OrElse item(0) <> "key" Then prompt = ""
         If item(0) = "pin" Then
@@ -149,7 +152,7 @@ Public Class Terminal
         ElseIf message.EndsWith(ESC & "[H") OrElse message.EndsWith(ESC & "#J") Then
             LoadKey(message)
         ElseIf message = ESC & "e" Then
-            Identification = Identification.Replace(";SW1", ";SW0")
+            Identification = Identification.Replace(";SW0", ";SW1")
             Record("PED unlocked")
             Send("1")
         ElseIf message.Length = 4 AndAlso message.EndsWith(ESC & "#Q") Then
@@ -157,7 +160,7 @@ Public Class Terminal
         ElseIf message.EndsWith("01R") AndAlso message.LastIndexOf(ESC & "[") = message.Length - 7 Then
             Record(message.Substring(0, message.Length - 7))
             ' A text where input is expected interrupts the prompt.
-            If prompt <> "card" Then prompt = ""
+            prompt = ""
         ElseIf message.EndsWith(ESC & "[2A") OrElse message.EndsWith(ESC & "[1A") Then
             Send(Hex(Encrypt(pinKey, Encoding.GetEncoding(28591).GetBytes(message.PadRight(16).Substring(0, 16)))))
         ElseIf message.Contains(ESC & "[5S") OrElse message.Contains(ESC & "[ES") OrElse message.Contains(ESC & "[2S") Then

@@ -86,6 +86,19 @@ Public Class EmvPaymentTests
         Assert.True(e.AuthorizeOK)
         Assert.Equal("4571000000000001", f.Bank.Purchases.Last().PAN)
         Assert.Equal(10000L, f.Bank.Purchases.Last().Amount)
+        ' Keyed in as a full track 2, the card is read as swiped.
+        drawn = Nothing
+        AddHandler emv.CardDrawnEvent, handler
+        Assert.Equal(1, emv.BeginManagedTransaction("41"))
+        Assert.Equal(1, emv.RequestCard())
+        Assert.Equal(1, emv.SetCardNumberManual("5412750000000001=2808201456", ""))
+        Assert.True(SpinWait.SpinUntil(Function() drawn IsNot Nothing, 10000))
+        RemoveHandler emv.CardDrawnEvent, handler
+        Assert.Equal("************0001=2808", drawn.CardData)
+        Assert.Equal(1, emv.EnterAmount("50.00", "10.00"))
+        Assert.True(f.NextAuthorizeEvent(Sub() Assert.Equal(1, emv.RequestAuthorize())).AuthorizeOK)
+        Assert.Equal("5412750000000001", f.Bank.Purchases.Last().PAN)
+        Assert.Equal(5000L, f.Bank.Purchases.Last().Amount)
     End Sub
 
     <Fact>

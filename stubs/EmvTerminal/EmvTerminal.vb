@@ -284,9 +284,13 @@ Public Class EmvTerminal
                 Record("card data entered: " & Value(request, "DFA603"))
                 Reply(command.Key, seq, echo, True, "")
                 ' Without track 2 the card is keyed in: the terminal asks for its expiry, then its number.
+                ' With track 2 the card is read as swiped.
                 If Value(request, "DFA603") = "" Then
                     manualAnswers = New List(Of String)
                     SendDisplay(Field("DFE104", "Giltig till MMAA") & Field("DFC102", "60"))
+                Else
+                    card = {Value(request, "DFA603"), "", "90"}
+                    SendCardRead()
                 End If
             Case "FFB301"
                 Dim kind As String = Value(request, "DFB302")

@@ -9,12 +9,12 @@
 ' code and the authorisation code. A reconciliation (50) is answered with its totals since the last
 ' one in field T, in the terminal's layout (purchases: count 4, amount 19; refunds: the same).
 Imports System.Collections.Generic
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports System.Threading
 
 Public Class BankHost
+    Inherits P2100Terminal.LoopbackServer
+
     Public Class Transaction
         Public AuthNo, PAN As String
         Public Amount, Refunded As Long
@@ -23,56 +23,28 @@ Public Class BankHost
 
     ''' <summary>Purchases above this (in öre) are declined.</summary>
     Public Property AmountLimit As Long = 5000000
-    Public Property Echo As Boolean
     Public ReadOnly Purchases As New List(Of Transaction)
 
-    Private ReadOnly listener As TcpListener
     Private nextAuthNo As Integer = 500000
     Private purchaseCount, refundCount As Integer
     Private purchaseTotal, refundTotal As Long
 
     Public Sub New(ByVal port As Integer)
-        listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
     End Sub
 
-    Public Sub Start()
-        listener.Start()
-        Dim acceptor As New Thread(AddressOf AcceptLoop)
-        acceptor.IsBackground = True
-        acceptor.Start()
+    ''' <summary>Answers one message on the connection; a connection that ends before its message gets no answer.</summary>
+    Protected Overrides Sub Serve(ByVal connection As TcpClient)
+        Using connection
+            Dim stream As NetworkStream = connection.GetStream()
+            Dim length As Byte() = ReadExactly(stream, 2)
+            Dim message As Byte() = If(length Is Nothing, Nothing, ReadExactly(stream, length(0) * 256 + length(1)))
+            If message Is Nothing Then Return
+            Dim reply As Byte() = Encoding.GetEncoding(28591).GetBytes(Answer(Encoding.GetEncoding(28591).GetString(message)))
+            stream.Write({CByte(reply.Length \ 256), CByte(reply.Length Mod 256)}, 0, 2)
+            stream.Write(reply, 0, reply.Length)
+        End Using
     End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Using client As TcpClient = listener.AcceptTcpClient()
-                    Dim stream As NetworkStream = client.GetStream()
-                    Dim length As Byte() = ReadExactly(stream, 2)
-                    Dim request As String = Encoding.GetEncoding(28591).GetString(ReadExactly(stream, length(0) * 256 + length(1)))
-                    Dim reply As Byte() = Encoding.GetEncoding(28591).GetBytes(Answer(request))
-                    stream.Write({CByte(reply.Length \ 256), CByte(reply.Length Mod 256)}, 0, 2)
-                    stream.Write(reply, 0, reply.Length)
-                End Using
-            Loop
-        Catch ex As SocketException
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Private Shared Function ReadExactly(ByVal stream As NetworkStream, ByVal count As Integer) As Byte()
-        Dim data(count - 1) As Byte
-        Dim done As Integer = 0
-        While done < count
-            Dim n As Integer = stream.Read(data, done, count - done)
-            If n <= 0 Then Throw New SocketException()
-            done += n
-        End While
-        Return data
-    End Function
 
     ''' <summary>The reply to one message: its header with the response code, and the authorisation code.</summary>
     Public Function Answer(ByVal request As String) As String

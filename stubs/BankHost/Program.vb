@@ -4,12 +4,7 @@ Module Program
     Sub Main(ByVal args As String())
         Dim host As New BankHost(If(args.Length > 0, CInt(args(0)), 47600))
         host.Echo = True
-        host.Start()
-        Console.WriteLine("[bank] ready")
-        Do
-            Dim line As String = Console.ReadLine()
-            If line Is Nothing OrElse line = "quit" Then Exit Do
-        Loop
-        host.Stop()
+        host.RunConsole("[bank] ready", Sub(line)
+                                        End Sub)
     End Sub
 End Module

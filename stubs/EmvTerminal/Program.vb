@@ -17,14 +17,7 @@ Module Program
                 Case "--pin" : i += 1 : Command(terminal, "pin " & args(i))
             End Select
         Next
-        terminal.Start()
-        Console.WriteLine("[emv terminal] ready")
-        Do
-            Dim line As String = Console.ReadLine()
-            If line Is Nothing OrElse line = "quit" Then Exit Do
-            Command(terminal, line)
-        Loop
-        terminal.Stop()
+        terminal.RunConsole("[emv terminal] ready", Sub(line) Command(terminal, line))
     End Sub
 
     Private Sub Command(ByVal terminal As EmvTerminal, ByVal line As String)

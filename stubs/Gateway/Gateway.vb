@@ -5,7 +5,6 @@
 ' ReversalLast, Capture, Void and SettleAll act on those transactions.
 Imports System.Collections.Generic
 Imports System.IO
-Imports System.Net
 Imports System.Net.Security
 Imports System.Net.Sockets
 Imports System.Security.Authentication
@@ -14,6 +13,8 @@ Imports System.Text
 Imports System.Threading
 
 Public Class Gateway
+    Inherits P2100Terminal.LoopbackServer
+
     Public Class Transaction
         Public AuthNo, TellusPayID, TerminalID, PAN, Currency, ProcessCode, PinMac, Reply As String
         Public Amount As Long
@@ -27,47 +28,28 @@ Public Class Gateway
     Public Property AmountLimit As Long = 5000000
     ''' <summary>The maintenance notice: "inMaintenance,count,shortText,longText".</summary>
     Public Property Maintenance As String = "0,0,,"
-    Public Property Echo As Boolean
 
     Public ReadOnly Transactions As New List(Of Transaction)
     ''' <summary>The keys of the latest GetKeys, and what the terminal reported back with Update.</summary>
     Public KeyReply, KeyUpdate As String
 
-    Private ReadOnly listener As TcpListener
     Private ReadOnly certificate As X509Certificate2
     Private ReadOnly random As New Random()
     Private nextAuthNo As Integer = 100000
 
     Public Sub New(ByVal port As Integer, ByVal certificate As X509Certificate2)
-        listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
         Me.certificate = certificate
     End Sub
 
-    Public Sub Start()
-        listener.Start()
-        Dim acceptor As New Thread(AddressOf AcceptLoop)
-        acceptor.IsBackground = True
-        acceptor.Start()
+    ''' <summary>Serves each connection on a thread of its own.</summary>
+    Protected Overrides Sub Serve(ByVal connection As TcpClient)
+        Dim worker As New Thread(Sub() ServeRequest(connection))
+        worker.IsBackground = True
+        worker.Start()
     End Sub
 
-    Public Sub [Stop]()
-        listener.Stop()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim client As TcpClient = listener.AcceptTcpClient()
-                Dim worker As New Thread(Sub() Serve(client))
-                worker.IsBackground = True
-                worker.Start()
-            Loop
-        Catch ex As SocketException
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Private Sub Serve(ByVal client As TcpClient)
+    Private Sub ServeRequest(ByVal client As TcpClient)
         Try
             Using ssl As New SslStream(client.GetStream())
                 ssl.AuthenticateAsServer(certificate, False, SslProtocols.Tls12, False)

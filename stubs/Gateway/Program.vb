@@ -8,16 +8,12 @@ Module Program
         Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".talnedor-gateway")
         Dim gateway As New Gateway(port, Gateway.LocalhostCertificate(folder))
         gateway.Echo = True
-        gateway.Start()
-        Console.WriteLine("[gateway] ready on localhost:" & port)
-        Do
-            Dim line As String = Console.ReadLine()
-            If line Is Nothing OrElse line = "quit" Then Exit Do
-            Dim words As String() = line.Split({" "c}, 3)
-            If words(0) = "maintenance" Then
-                gateway.Maintenance = If(words(1) = "off", "0,0,,", "1,1," & words(1) & "," & If(words.Length > 2, words(2), ""))
-            End If
-        Loop
-        gateway.Stop()
+        gateway.RunConsole("[gateway] ready on localhost:" & port,
+                           Sub(line)
+                               Dim words As String() = line.Split({" "c}, 3)
+                               If words(0) = "maintenance" Then
+                                   gateway.Maintenance = If(words(1) = "off", "0,0,,", "1,1," & words(1) & "," & If(words.Length > 2, words(2), ""))
+                               End If
+                           End Sub)
     End Sub
 End Module

@@ -1,35 +1,25 @@
-' Base of the terminal stand-ins: listens on loopback TCP, where a stand-in for the device's native
-' library carries each message as a 4-byte big-endian length and its bytes (one character a byte),
-' hands each message to Handle, and keeps what the device showed.
+' Base of the terminal stand-ins: a loopback server where a stand-in for the device's native library
+' carries each message as a 4-byte big-endian length and its bytes (one character a byte); it hands
+' each message to Handle, and keeps what the device showed.
 Imports System.Collections.Generic
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports System.Threading
 
 Public MustInherit Class LinkedDevice
-    ''' <summary>Echoes what the device shows to the console.</summary>
-    Public Property Echo As Boolean
+    Inherits LoopbackServer
 
-    Private ReadOnly listener As TcpListener
     Private ReadOnly shownLines As New List(Of String)
     Private ReadOnly name As String
     Private client As TcpClient
 
     Protected Sub New(ByVal port As Integer, ByVal name As String)
-        listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
         Me.name = name
     End Sub
 
-    Public Sub Start()
-        listener.Start()
-        Dim acceptor As New Thread(AddressOf AcceptLoop)
-        acceptor.IsBackground = True
-        acceptor.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
+    Public Overrides Sub [Stop]()
+        MyBase.Stop()
         SyncLock Me
             If client IsNot Nothing Then client.Close()
         End SyncLock
@@ -54,21 +44,10 @@ Public MustInherit Class LinkedDevice
     ''' <summary>Acts on one message from the till; called while holding the device's lock.</summary>
     Protected MustOverride Sub Handle(ByVal message As String)
 
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim connection As TcpClient = listener.AcceptTcpClient()
-                SyncLock Me
-                    client = connection
-                End SyncLock
-                Serve(connection)
-            Loop
-        Catch ex As SocketException
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Private Sub Serve(ByVal connection As TcpClient)
+    Protected Overrides Sub Serve(ByVal connection As TcpClient)
+        SyncLock Me
+            client = connection
+        End SyncLock
         Dim stream As NetworkStream = connection.GetStream()
         Try
             Do
@@ -85,17 +64,6 @@ Public MustInherit Class LinkedDevice
         End Try
         connection.Close()
     End Sub
-
-    Private Shared Function ReadExactly(ByVal stream As NetworkStream, ByVal count As Integer) As Byte()
-        Dim data(count - 1) As Byte
-        Dim done As Integer = 0
-        While done < count
-            Dim n As Integer = stream.Read(data, done, count - done)
-            If n <= 0 Then Return Nothing
-            done += n
-        End While
-        Return data
-    End Function
 
     Protected Sub Send(ByVal message As String)
         Dim body As Byte() = Encoding.GetEncoding(28591).GetBytes(message)

@@ -16,14 +16,7 @@ Module Program
                 Case "--pin" : i += 1 : Command(terminal, "pin " & args(i))
             End Select
         Next
-        terminal.Start()
-        Console.WriteLine("[terminal] ready")
-        Do
-            Dim line As String = Console.ReadLine()
-            If line Is Nothing OrElse line = "quit" Then Exit Do
-            Command(terminal, line)
-        Loop
-        terminal.Stop()
+        terminal.RunConsole("[terminal] ready", Sub(line) Command(terminal, line))
     End Sub
 
     Private Sub Command(ByVal terminal As Terminal, ByVal line As String)

@@ -50,6 +50,17 @@ Public Class EmvFixture
         RemoveHandler Emv.AuthorizeEvent, handler
         Return received
     End Function
+
+    ''' <summary>Runs action and returns the next CardDrawnEvent, or Nothing after 10 s.</summary>
+    Public Function NextCardEvent(ByVal action As Action) As CardDrawnEventArgs
+        Dim received As CardDrawnEventArgs = Nothing
+        Dim handler As CardDrawnEventHandler = Sub(e) received = e
+        AddHandler Emv.CardDrawnEvent, handler
+        action()
+        SpinWait.SpinUntil(Function() received IsNot Nothing, 10000)
+        RemoveHandler Emv.CardDrawnEvent, handler
+        Return received
+    End Function
 End Class
 
 <CollectionDefinition("EMV")>

@@ -49,13 +49,14 @@ Public Class EmvPaymentTests
 
     <Fact>
     Public Sub ManagedTransactionAsksForTheAmountThenPays()
-        Dim drawn As CardDrawnEventArgs = Nothing, amountAsked As Boolean
-        AddHandler emv.CardDrawnEvent, Sub(c) drawn = c
+        Dim amountAsked As Boolean
         AddHandler emv.AmountRequiredEvent, Sub(a) amountAsked = True
         Assert.Equal(1, emv.BeginManagedTransaction("33"))
-        Assert.Equal(1, emv.RequestCard())
-        f.Terminal.PresentCard("4571000000000001=2912101123")
-        Assert.True(SpinWait.SpinUntil(Function() drawn IsNot Nothing, 10000))
+        Dim drawn As CardDrawnEventArgs = f.NextCardEvent(Sub()
+                                                              Assert.Equal(1, emv.RequestCard())
+                                                              f.Terminal.PresentCard("4571000000000001=2912101123")
+                                                          End Sub)
+        Assert.NotNull(drawn)
         Assert.True(drawn.CreditCard)
         Assert.Equal(-1, emv.RequestAuthorize())
         Assert.True(SpinWait.SpinUntil(Function() amountAsked, 5000))
@@ -74,26 +75,18 @@ Public Class EmvPaymentTests
 
     <Fact>
     Public Sub ManagedTransactionPaysWithAKeyedInCard()
-        Dim drawn As CardDrawnEventArgs = Nothing
-        Dim handler As CardDrawnEventHandler = Sub(c) drawn = c
-        AddHandler emv.CardDrawnEvent, handler
         Assert.Equal(1, emv.BeginManagedTransaction("40"))
-        Assert.Equal(1, emv.SetCardNumberManual("4571000000000001", "1229"))
-        Assert.True(SpinWait.SpinUntil(Function() drawn IsNot Nothing, 10000))
-        RemoveHandler emv.CardDrawnEvent, handler
+        Assert.NotNull(f.NextCardEvent(Sub() Assert.Equal(1, emv.SetCardNumberManual("4571000000000001", "1229"))))
         Assert.Equal(1, emv.EnterAmount("100.00", "25.00"))
         Dim e As AuthorizeEventArgs = f.NextAuthorizeEvent(Sub() Assert.Equal(1, emv.RequestAuthorize()))
         Assert.True(e.AuthorizeOK)
         Assert.Equal("4571000000000001", f.Bank.Purchases.Last().PAN)
         Assert.Equal(10000L, f.Bank.Purchases.Last().Amount)
         ' Keyed in as a full track 2, the card is read as swiped.
-        drawn = Nothing
-        AddHandler emv.CardDrawnEvent, handler
         Assert.Equal(1, emv.BeginManagedTransaction("41"))
         Assert.Equal(1, emv.RequestCard())
-        Assert.Equal(1, emv.SetCardNumberManual("5412750000000001=2808201456", ""))
-        Assert.True(SpinWait.SpinUntil(Function() drawn IsNot Nothing, 10000))
-        RemoveHandler emv.CardDrawnEvent, handler
+        Dim drawn As CardDrawnEventArgs = f.NextCardEvent(Sub() Assert.Equal(1, emv.SetCardNumberManual("5412750000000001=2808201456", "")))
+        Assert.NotNull(drawn)
         Assert.Equal("************0001=2808", drawn.CardData)
         Assert.Equal(1, emv.EnterAmount("50.00", "10.00"))
         Assert.True(f.NextAuthorizeEvent(Sub() Assert.Equal(1, emv.RequestAuthorize())).AuthorizeOK)

@@ -27,17 +27,11 @@ Public Class EmvTerminalTests
     <Fact>
     Public Sub ReadsACardOnly()
         emv.Connect(1)
-        Dim drawn As CardDrawnEventArgs = Nothing
-        Dim read As New ManualResetEvent(False)
-        Dim handler As CardDrawnEventHandler = Sub(e)
-                                                   drawn = e
-                                                   read.Set()
-                                               End Sub
-        AddHandler emv.CardDrawnEvent, handler
-        Assert.Equal(1, emv.ReadCardOnly("Dra kortet", ""))
-        f.Terminal.PresentCard("4571000000000001=2912101123", "DOE/JOHN")
-        Assert.True(read.WaitOne(10000))
-        RemoveHandler emv.CardDrawnEvent, handler
+        Dim drawn As CardDrawnEventArgs = f.NextCardEvent(Sub()
+                                                              Assert.Equal(1, emv.ReadCardOnly("Dra kortet", ""))
+                                                              f.Terminal.PresentCard("4571000000000001=2912101123", "DOE/JOHN")
+                                                          End Sub)
+        Assert.NotNull(drawn)
         Assert.Equal("4571000000000001=2912101123", drawn.CardData)
         Dim hash As Byte() = Security.Cryptography.SHA1.Create().ComputeHash(Text.Encoding.ASCII.GetBytes("4571000000000001=2912101123"))
         Assert.Equal(BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant(), emv.GetTrack2Hash())

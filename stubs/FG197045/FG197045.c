@@ -5,6 +5,7 @@
  * and, once ipos_Write has returned, announces it through the callback (lParam = its length);
  * ipos_Read, called from inside the callback, hands it over. ipos_Close closes the connection. */
 #include <arpa/inet.h>
+#include <errno.h>
 #include <netinet/in.h>
 #include <pthread.h>
 #include <stdint.h>
@@ -24,6 +25,7 @@ static uint32_t message_len;
 static int recv_all(int fd, unsigned char *data, size_t len) {
     while (len > 0) {
         ssize_t n = recv(fd, data, len, 0);
+        if (n < 0 && errno == EINTR) continue; /* a signal of the runtime, not the end of the link */
         if (n <= 0) return 0;
         data += n;
         len -= (size_t)n;

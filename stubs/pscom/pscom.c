@@ -4,11 +4,13 @@
  * sends. Each message goes as a 4-byte big-endian length and its bytes. Mono hands strings over as UTF-8:
  * they are turned back into the one-byte characters the code wrote. */
 #include <arpa/inet.h>
+#include <errno.h>
 #include <netinet/in.h>
 #include <poll.h>
 #include <stdlib.h>
 #include <string.h>
 #include <sys/socket.h>
+#include <time.h>
 #include <unistd.h>
 
 #define OK 1
@@ -23,6 +25,7 @@ static int protocol;
 static int send_all(const unsigned char *data, size_t len) {
     while (len > 0) {
         ssize_t n = send(sock, data, len, MSG_NOSIGNAL);
+        if (n < 0 && errno == EINTR) continue;
         if (n <= 0) return 0;
         data += n;
         len -= (size_t)n;
@@ -33,11 +36,29 @@ static int send_all(const unsigned char *data, size_t len) {
 static int recv_all(unsigned char *data, size_t len) {
     while (len > 0) {
         ssize_t n = recv(sock, data, len, 0);
+        if (n < 0 && errno == EINTR) continue;
         if (n <= 0) return 0;
         data += n;
         len -= (size_t)n;
     }
     return 1;
+}
+
+/* Whether data comes within ms. The runtime's signals (Mono sends them to every thread) interrupt
+ * poll: it is then called again for the time that is left, so a signal cuts no wait short. */
+static int data_within(int ms) {
+    struct pollfd pfd;
+    struct timespec start, now;
+    int left = ms, ready;
+    pfd.fd = sock;
+    pfd.events = POLLIN;
+    clock_gettime(CLOCK_MONOTONIC, &start);
+    while ((ready = poll(&pfd, 1, left)) < 0 && errno == EINTR) {
+        clock_gettime(CLOCK_MONOTONIC, &now);
+        left = ms - (int)((now.tv_sec - start.tv_sec) * 1000 + (now.tv_nsec - start.tv_nsec) / 1000000);
+        if (left < 0) left = 0;
+    }
+    return ready > 0;
 }
 
 int PS101SetProtocol(int iProtocol) {
@@ -97,13 +118,10 @@ int PS101WriteString(const char *lpOutBuffer, int dwOutBufferSize) {
 }
 
 int PS101ReadString(char *lpInBuffer, int lpInBufferSize, int dwWaitTime) {
-    struct pollfd pfd;
     uint32_t header, len, i;
     unsigned char c;
     if (sock < 0) return READ_ERROR;
-    pfd.fd = sock;
-    pfd.events = POLLIN;
-    if (poll(&pfd, 1, dwWaitTime) <= 0) return NO_DATA_RECEIVED;
+    if (!data_within(dwWaitTime)) return NO_DATA_RECEIVED;
     if (!recv_all((unsigned char *)&header, 4)) {
         PS101ComClose();
         return READ_ERROR;

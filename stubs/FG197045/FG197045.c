@@ -2,8 +2,10 @@
  * ipos_Init keeps the callback. ipos_Write carries each message to the EMV terminal stand-in
  * (stubs/EmvTerminal) over loopback TCP port FG197045_PORT (default 47200), as a 4-byte big-endian
  * length and its bytes, connecting on first use. A reader thread takes each whole message coming back
- * and, once ipos_Write has returned, announces it through the callback (lParam = its length);
- * ipos_Read, called from inside the callback, hands it over. ipos_Close closes the connection. */
+ * and, once ipos_Write has returned, announces it through the callback (lParam = its length) from a
+ * short-lived thread that it creates and joins at once: the reader itself never enters the runtime, which
+ * lets go of a native thread when that thread ends, so a program ends when its Main returns, link open or
+ * not. ipos_Read, called from inside the callback, hands it over. ipos_Close closes the connection. */
 #include <arpa/inet.h>
 #include <errno.h>
 #include <netinet/in.h>
@@ -33,9 +35,15 @@ static int recv_all(int fd, unsigned char *data, size_t len) {
     return 1;
 }
 
+static void *announce(void *arg) {
+    callback(0, message_len);
+    return NULL;
+}
+
 static void *reader(void *arg) {
     int fd = (int)(intptr_t)arg;
     uint32_t header;
+    pthread_t announcer;
     while (recv_all(fd, (unsigned char *)&header, 4)) {
         uint32_t len = ntohl(header);
         unsigned char *body = malloc(len ? len : 1);
@@ -49,7 +57,7 @@ static void *reader(void *arg) {
         pthread_mutex_unlock(&write_lock);
         message = body;
         message_len = len;
-        if (callback != NULL) callback(0, len);
+        if (callback != NULL && pthread_create(&announcer, NULL, announce, NULL) == 0) pthread_join(announcer, NULL);
         message = NULL;
         free(body);
     }

@@ -176,7 +176,6 @@ Partial Public Class P2100
     Private Function ValidateCard(ByVal strCard As String) As Boolean
 
         ' Luhn algorithm Mod10 validation
-        strCard = StrReverse(strCard)
         Dim i, Weight As Integer
         Dim Sum As Integer
         Dim Len As Integer = Strings.Len(strCard)
@@ -184,9 +183,10 @@ Partial Public Class P2100
 
         If Strings.Left(strCard, 6) = "560194" Or Strings.Left(strCard, 8) = "97522123" Or Strings.Left(strCard, 8) = "97522130" Then
             i = 7
-        ElseIf Strings.Left(strCard, 6) = "75260019" & " " Then
+        ElseIf Strings.Left(strCard, 8) = "75260019" Then
             i = 9
         End If
+        strCard = StrReverse(strCard)
 
         While i <= Len
             If (i Mod 2 = 0) Then
@@ -436,13 +436,15 @@ Partial Public Class P2100
         cData = Chr(27) & "e"
         blen = PS101WriteString(cData, Len(cData))
         If blen = 1 Then
-            Do While InLen <= 0
+            ' The terminal is polled for its answer for at most a minute; a read error ends the wait.
+            Dim wait_end As DateTime = Now.AddMinutes(1)
+            Do While (InLen = 0 Or InLen = NO_DATA_RECEIVED) And Now < wait_end
                 InLen = PS101ReadString(InString, Len(InString), 200)
             Loop
             If InLen > 0 Then
                 InString = Left(InString, InLen)
                 None = CStr01(InString)
-                If InString = 1 Then
+                If None = "1" Then
                     Return True ' unlocked
                 Else
                     Return False ' not locked or not done

@@ -179,8 +179,6 @@ Partial Public Class P2100
 
         Dim res As Integer
 
-        ManagedTransaction = False
-
         ' These fields are overwritten before FindTerminal runs, so on a terminal error they
         ' already hold the new values even though no handler starts.
         Cont_Amount = amount
@@ -225,6 +223,7 @@ Partial Public Class P2100
                 End If
             End If
         End If
+        ManagedTransaction = False
 
         res = FindTerminal(True)
 
@@ -320,13 +319,12 @@ Partial Public Class P2100
     Public Function BeginManualTransaction(ByVal amount As String, ByVal vat As String, ByVal personnummer As String, ByVal cardNumber As String, ByVal validMMYY As String, ByVal ID As String, Optional ByVal currency As String = "", Optional ByVal DirectCapture As Boolean = True) As String Implements _P2100.BeginManualTransaction
 
 
-        ManagedTransaction = True
-
         If (ManagedTransaction = False) Then
             CancelTransaction()
         Else
             CancelManagedTransaction()
         End If
+        ManagedTransaction = True
 
         PIN = False
         DIRECT_CAPTURE = DirectCapture
@@ -402,7 +400,6 @@ Partial Public Class P2100
     ''' <remarks></remarks>
     Public Function Capture(ByVal AuthNo As String, Optional ByVal NewAmount As String = "", Optional ByVal EmployeeNo As String = "", Optional ByVal BankRefNbr As String = "") As String Implements _P2100.Capture
 
-        Dim ba() As Byte
         Dim args As AuthorizeEventArgs
         Dim eventThread As System.Threading.Thread
         Dim query As String
@@ -462,12 +459,9 @@ Partial Public Class P2100
             Return CStr(-10)
         End Try
 
-        ' At most 1000 bytes are read. The reply is split on commas and its first field is taken
-        ' as the response code.
-        ba = New Byte(1000) {}
-        response.GetResponseStream.Read(ba, 0, 1000)
-        parts = Split(System.Text.Encoding.ASCII.GetString(ba), ",")
-        ba = Nothing
+        ' The whole reply is read. It is split on commas and its first field is taken as the
+        ' response code.
+        parts = Split(New System.IO.StreamReader(response.GetResponseStream, System.Text.Encoding.ASCII).ReadToEnd(), ",")
         Try
             response.Close()
         Catch
@@ -486,7 +480,6 @@ Partial Public Class P2100
         LatestResponseCode = responseCode
         TransactionStatus = TransactionStatus And (Not 131072)
         args = New AuthorizeEventArgs(False, responseCode, "", "", "", "", "", "", 0, "")
-        RaiseEvent AuthorizeEvent(args)
         eventThread = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
         eventThread.Start(args)
         Return responseCode

@@ -60,7 +60,6 @@ Partial Public Class P2100
 
         Dim AMT As String
         Dim ResultPath As String
-        Dim Response As Byte()
         Dim AuthID As String
         Dim CurrCode As String
         Dim DirectCapture As String
@@ -327,7 +326,7 @@ Partial Public Class P2100
                         End If
 
                         NetError = ex.Status
-                        TransactionStatus = TransactionStatus And 2048
+                        TransactionStatus = TransactionStatus Or 2048
                         TransactionStatus = TransactionStatus And -2
 
                         Log("Network error: " & ex.Status & "," & ex.Message)
@@ -372,7 +371,7 @@ Partial Public Class P2100
                     Catch ex3 As Exception
 
                         NetError = -1
-                        TransactionStatus = TransactionStatus And 2048
+                        TransactionStatus = TransactionStatus Or 2048
                         TransactionStatus = TransactionStatus And -2
 
                         Log("Unknown Error: " & ex3.Message)
@@ -384,14 +383,8 @@ Partial Public Class P2100
 
             End Try
 
-            ' Only what one Read returns is parsed, up to 1000 bytes. Unused bytes stay zero and
-            ' decode as NUL characters at the end of the last field. The reply is split on commas,
-            ' and the first field is the result code.
-            ReDim Response(1000)
-            hwRs.GetResponseStream.Read(Response, 0, 1000)
-
-            Dim l() As String = Split(Encoding.ASCII.GetString(Response), ",")
-            Response = Nothing
+            ' The whole reply is read and split on commas, and the first field is the result code.
+            Dim l() As String = Split(New System.IO.StreamReader(hwRs.GetResponseStream, Encoding.ASCII).ReadToEnd(), ",")
 
             Try
                 hwRs.Close()
@@ -426,10 +419,7 @@ Partial Public Class P2100
                     Continue Do
                 End Try
 
-                ReDim Response(1000)
-                hwRs.GetResponseStream.Read(Response, 0, 1000)
-
-                l = Split(Encoding.ASCII.GetString(Response), ",")
+                l = Split(New System.IO.StreamReader(hwRs.GetResponseStream, Encoding.ASCII).ReadToEnd(), ",")
                 Try
                     hwRs.Close()
                 Catch ex2 As Exception
@@ -447,9 +437,9 @@ Partial Public Class P2100
                 Log(l(0) & "," & l(1) & vbCrLf)
 
                 If l(0) = "00" Then
-                    TransactionStatus = TransactionStatus And 2
+                    TransactionStatus = TransactionStatus Or 2
                 ElseIf l(0) = "T0" Then
-                    TransactionStatus = TransactionStatus And 8192
+                    TransactionStatus = TransactionStatus Or 8192
                 End If
 
             Else

@@ -561,7 +561,6 @@ EndOfSub:
         httpReq = WebRequest.Create("https://" & GetHost() & "/POS/reversal" & msgA)
         httpReq.Timeout = GetWebTimeout()
         Dim returnCode As String
-        Dim ReadBuff() As Byte
 
         NetError = 0
         Try
@@ -594,11 +593,7 @@ EndOfSub:
             Return -10
         End Try
 
-        ReDim ReadBuff(1000)
-        WEBObject.GetResponseStream.Read(ReadBuff, 0, 1000)
-        lines = Split(System.Text.Encoding.ASCII.GetString(ReadBuff), ",")
-
-        ReadBuff = Nothing
+        lines = Split(New System.IO.StreamReader(WEBObject.GetResponseStream, System.Text.Encoding.ASCII).ReadToEnd(), ",")
 
 
         Try
@@ -647,7 +642,6 @@ EndOfSub:
 
         httpReq = WebRequest.Create("https://" & GetHost() & msgA)
         httpReq.Timeout = GetWebTimeout()
-        Dim ReadBuff() As Byte
 
         NetError = 0
         TransactionStatus = TransactionStatus And (Not 2048)
@@ -684,11 +678,7 @@ EndOfSub:
 
         End Try
 
-        ReDim ReadBuff(1000)
-        WEBObject.GetResponseStream.Read(ReadBuff, 0, 1000)
-        lines = Split(System.Text.Encoding.ASCII.GetString(ReadBuff), ",")
-
-        ReadBuff = Nothing
+        lines = Split(New System.IO.StreamReader(WEBObject.GetResponseStream, System.Text.Encoding.ASCII).ReadToEnd(), ",")
 
         Try
             WEBObject.Close()

@@ -9,7 +9,6 @@ Partial Public Class P2100
         'If startMessage is empty, we should show "contacting bank" message,
         'If startMessage is not empty, we should display it until the bank accept is displayed
         Dim URL As String
-        Dim TempBuffer() As Byte
         Dim KC_TYPE As String
         Dim webRequest As System.Net.HttpWebRequest
         Dim auth_number As String
@@ -88,6 +87,7 @@ Partial Public Class P2100
         Try
             webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
         Catch webEx As WebException
+            webResp = webEx.Response
             If webResp Is Nothing = False Then
                 'So we did get a response back from the server (actually, the WebException gives us access to that)
                 'Dispose off the response!
@@ -107,6 +107,7 @@ Partial Public Class P2100
             Try
                 webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
             Catch webEx2 As WebException
+                webResp = webEx2.Response
 
                 If webResp Is Nothing = False Then
                     'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -127,6 +128,7 @@ Partial Public Class P2100
                 Try
                     webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                 Catch webEx3 As WebException
+                    webResp = webEx3.Response
 
                     If webResp Is Nothing = False Then
                         'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -147,6 +149,7 @@ Partial Public Class P2100
                     Try
                         webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                     Catch webEx4 As WebException
+                        webResp = webEx4.Response
 
                         If webResp Is Nothing = False Then
                             'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -167,6 +170,7 @@ Partial Public Class P2100
                         Try
                             webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                         Catch webEx5 As WebException
+                            webResp = webEx5.Response
 
                             If webResp Is Nothing = False Then
                                 'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -187,6 +191,7 @@ Partial Public Class P2100
                             Try
                                 webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                             Catch webEx6 As WebException
+                                webResp = webEx6.Response
 
                                 'WebEX CATCH POINT 1
                                 If ManagedTransaction = False Then
@@ -372,16 +377,14 @@ Partial Public Class P2100
 
         End Try
 
-        TempBuffer = New Byte(1000) {}
-        webResp.GetResponseStream().Read(TempBuffer, 0, 1000)
-        ans = Split(System.Text.Encoding.ASCII.GetString(TempBuffer), ",")
+        ans = Split(New System.IO.StreamReader(webResp.GetResponseStream(), System.Text.Encoding.ASCII).ReadToEnd(), ",")
         Try
             webResp.Close()
         Catch ex As Exception
 
         End Try
 
-        If ans.Length < 1 Then
+        If ans.Length < 2 Then
             webRequest = HttpWebRequest.Create("https://" & GetHost() & "/POS/StatusLast" & URL)
             webRequest.Timeout = GetWebTimeout()
 
@@ -390,6 +393,7 @@ Partial Public Class P2100
             Try
                 webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
             Catch webEx2a As WebException
+                webResp = webEx2a.Response
 
                 If webResp Is Nothing = False Then
                     'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -410,6 +414,7 @@ Partial Public Class P2100
                 Try
                     webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                 Catch webEx3a As WebException
+                    webResp = webEx3a.Response
 
                     If webResp Is Nothing = False Then
                         'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -430,6 +435,7 @@ Partial Public Class P2100
                     Try
                         webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                     Catch webEx4 As WebException
+                        webResp = webEx4.Response
 
                         If webResp Is Nothing = False Then
                             'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -450,6 +456,7 @@ Partial Public Class P2100
                         Try
                             webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                         Catch webEx5 As WebException
+                            webResp = webEx5.Response
 
                             If webResp Is Nothing = False Then
                                 'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -470,6 +477,7 @@ Partial Public Class P2100
                             Try
                                 webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                             Catch webEx6 As WebException
+                                webResp = webEx6.Response
 
                                 'WEBEX CATCH POINT 2
                                 If ManagedTransaction = False Then
@@ -511,8 +519,7 @@ Partial Public Class P2100
                 End Try
 
             End Try
-            webResp.GetResponseStream().Read(TempBuffer, 0, 1000)
-            ans = Split(System.Text.Encoding.ASCII.GetString(TempBuffer), ",")
+            ans = Split(New System.IO.StreamReader(webResp.GetResponseStream(), System.Text.Encoding.ASCII).ReadToEnd(), ",")
             Try
                 webResp.Close()
             Catch ex As Exception
@@ -551,8 +558,7 @@ Partial Public Class P2100
                 End If
                 Continue Do
             End Try
-            webResp.GetResponseStream().Read(TempBuffer, 0, 1000)
-            ans = Split(System.Text.Encoding.ASCII.GetString(TempBuffer), ",")
+            ans = Split(New System.IO.StreamReader(webResp.GetResponseStream(), System.Text.Encoding.ASCII).ReadToEnd(), ",")
             Try
                 webResp.Close()
             Catch ex As Exception
@@ -576,6 +582,7 @@ Partial Public Class P2100
             Try
                 webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
             Catch webEx As WebException
+                webResp = webEx.Response
 
                 If webResp Is Nothing = False Then
                     'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -596,6 +603,7 @@ Partial Public Class P2100
                 Try
                     webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                 Catch webEx2 As WebException
+                    webResp = webEx2.Response
 
                     If webResp Is Nothing = False Then
                         'So we did get a response back from the server (actually, the WebException gives us access to that)
@@ -616,6 +624,7 @@ Partial Public Class P2100
                     Try
                         webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                     Catch webEx3a As WebException
+                        webResp = webEx3a.Response
                         'WebEX catch point 2.5
 
                         If ManagedTransaction = False Then
@@ -654,8 +663,7 @@ Partial Public Class P2100
 
             End Try
 
-            webResp.GetResponseStream().Read(TempBuffer, 0, 1000)
-            ans = Split(System.Text.Encoding.ASCII.GetString(TempBuffer), ",")
+            ans = Split(New System.IO.StreamReader(webResp.GetResponseStream(), System.Text.Encoding.ASCII).ReadToEnd(), ",")
             Try
                 webResp.Close()
             Catch ex As Exception
@@ -669,7 +677,6 @@ Partial Public Class P2100
 
         LatestResponseCode = resp_code
         LatestAuthNumber = auth_number
-        TempBuffer = Nothing
 
         If ans.Length > 2 Then
             bank_auth_number = ans(2)

@@ -26,6 +26,7 @@ Public Class P2100HostTests
         Dim receipt As String() = p.GetReceiptData().Split(";"c)
         Assert.Equal({"00", e.AuthNo, "B" & e.AuthNo}, receipt.Take(3))
         Assert.Equal(8, receipt.Length)
+        Assert.Equal("2912", receipt(7))
         Assert.Equal(15000L, f.Gateway.Transactions.Last().Amount)
         Assert.Equal("090000", f.Gateway.Transactions.Last().ProcessCode)
         Assert.True(f.Has(Status.TRANSACTION_OK))
@@ -84,9 +85,16 @@ Public Class P2100HostTests
         Dim held As String = f.NextAuthorizeEvent(Sub() p.RequestAuthorize()).AuthNo
         p.BeginManualTransaction("40000", "8000", "811218-9876", "4571000000000001", "1229", "11")
         Dim other As String = f.NextAuthorizeEvent(Sub() p.RequestAuthorize()).AuthNo
+        Dim raised As Integer
+        Dim counter As AuthorizeEventHandler = Sub(e) Threading.Interlocked.Increment(raised)
+        AddHandler p.AuthorizeEvent, counter
         Assert.Equal("00", p.Capture(held, "25000"))
+        Threading.Thread.Sleep(500)
+        RemoveHandler p.AuthorizeEvent, counter
+        Assert.Equal(1, raised)
         Assert.Equal("00", p.VoidTransaction(other))
         Assert.Equal("25", p.VoidTransaction(other))
+        Assert.Equal("25", p.Capture(other))
         Assert.Equal("-1", p.Capture(""))
         Assert.StartsWith("00,1,25000,0,", p.SettleAll())
     End Sub

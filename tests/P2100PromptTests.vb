@@ -162,4 +162,14 @@ Public Class P2100PromptTests
         Assert.False(f.Has(Status.TRANSACTION_ACTIVE))
         Assert.True(f.Showed("V[LKOMMEN"))
     End Sub
+
+    <Fact>
+    Public Sub BeginManualTransactionCancelsTheRunningTransaction()
+        p.BeginTransaction("10000", "2500", "752", "25")
+        f.Terminal.Swipe("4571000000000001=2912101123")
+        Assert.True(Eventually(Function() f.Has(Status.WAITING_FOR_PIN)))
+        Dim welcomes As Integer = f.Terminal.Shown.Count(Function(line) line.Contains("V[LKOMMEN"))
+        Assert.Equal("1", p.BeginManualTransaction("20000", "4000", "811218-9876", "4571000000000001", "1229", "26"))
+        Assert.True(Eventually(Function() f.Terminal.Shown.Count(Function(line) line.Contains("V[LKOMMEN")) > welcomes))
+    End Sub
 End Class

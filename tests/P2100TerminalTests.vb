@@ -106,6 +106,8 @@ Public Class P2100TerminalTests
         Assert.Equal(-2, p.SetCardNumberManual("4571000000000001", "0120"))
         Assert.Equal(-1, p.SetCardNumberManual("4583000000000007", "1229"))
         Assert.Equal(-10, p.SetCardNumberManual("4539040000000008", "1229"))
+        Assert.Equal(1, p.SetCardNumberManual("5601940009000001", "1229"))
+        Assert.Equal(1, p.SetCardNumberManual("752600190900000001", "1229"))
     End Sub
 
     <Fact>

@@ -89,7 +89,7 @@ Public Class Gateway
                 Case "/pos/change/capturenet.asp" : reply = Capture(query)
                 Case "/pos/reversal" : reply = Void(query)
                 Case "/pos/settleall" : reply = SettleAll(query)
-                Case "/pos/maintenance" : reply = Maintenance & ","
+                Case "/pos/maintenance" : reply = Maintenance
                 Case "/pos/ppl/index2.asp" : reply = GetKeys(query)
                 Case "/pos/ppl"
                     KeyUpdate = "SvarGN=" & Value(query, "SvarGN") & ";SvarIK=" & Value(query, "SvarIK") & ";ActiveKeys=" & Value(query, "ActiveKeys")
@@ -138,7 +138,7 @@ Public Class Gateway
         t.Approved = (code = "00")
         t.Captured = t.Approved AndAlso Value(query, "TP01") <> "0"
         t.AuthNo = If(t.Approved, CStr(Interlocked.Increment(nextAuthNo)), "")
-        t.Reply = code & "," & t.AuthNo & "," & If(t.Approved, "B" & t.AuthNo, "") & "," & code & ",VISA,CREDIT,ACCOUNT," & expiry & ","
+        t.Reply = code & "," & t.AuthNo & "," & If(t.Approved, "B" & t.AuthNo, "") & "," & code & ",VISA,CREDIT,ACCOUNT," & expiry
         Transactions.Add(t)
         Return t.Reply
     End Function
@@ -165,10 +165,10 @@ Public Class Gateway
 
     Private Function Capture(ByVal query As Dictionary(Of String, String)) As String
         Dim t As Transaction = Find(query)
-        If t Is Nothing Then Return "25,"
+        If t Is Nothing Then Return "25"
         Dim newAmount As Long
         If Long.TryParse(Value(query, "TP40"), newAmount) Then
-            If newAmount > t.Amount Then Return "13,"
+            If newAmount > t.Amount Then Return "13"
             t.Amount = newAmount
         End If
         t.Captured = True
@@ -177,7 +177,7 @@ Public Class Gateway
 
     Private Function Void(ByVal query As Dictionary(Of String, String)) As String
         Dim t As Transaction = Find(query)
-        If t Is Nothing OrElse t.Settled Then Return "25,"
+        If t Is Nothing OrElse t.Settled Then Return "25"
         t.Voided = True
         Return "00," & t.AuthNo & ","
     End Function

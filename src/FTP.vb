@@ -156,9 +156,9 @@ Friend Class FTP
                         FtpComponent.Disconnect()
                     Catch ex As Exception
                     End Try
-                    ' Success is judged only by the local file existing after the thread ends,
-                    ' because the worker thread reports no result.
-                    If File.Exists(strLoPath & "\" & strLoFile) Then
+                    ' Success needs the worker thread to have finished the transfer (isReady), so a
+                    ' local file left from an earlier run does not count.
+                    If isReady AndAlso File.Exists(strLoPath & "\" & strLoFile) Then
                         Return True
                     Else
                         Return False
@@ -219,8 +219,8 @@ Friend Class FTP
     End Sub
 
     ''' <summary>
-    ''' Runs on the worker thread. Exceptions are swallowed, so failures show up only as a missing
-    ''' file or a timed-out join.
+    ''' Runs on the worker thread. Exceptions are swallowed, so failures show up only as isReady
+    ''' left False or a timed-out join.
     ''' </summary>
     Protected Sub GetFile(ByVal data As Object)
         Dim arg As GetFileStruct = CType(data, GetFileStruct)
@@ -228,6 +228,7 @@ Friend Class FTP
         Try
             If FtpComponent.IsConnected Then
                 FtpComponent.GetFile(arg.RemoteFile, arg.LocalPath, arg.LocalFile)
+                isReady = True
 
             Else
                 ' Ombytta autentiseringsuppgifter betr anledning ändring i FTP-versionen

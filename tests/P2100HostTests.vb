@@ -129,4 +129,41 @@ Public Class P2100HostTests
         Assert.Matches("^\d{6,}$", id)
         Assert.True(IO.File.Exists(p.GetOfflinePath() & id & ".off"))
     End Sub
+
+    <Fact>
+    Public Sub FailedDownloadIsNotTakenForTheOldFile()
+        IO.File.WriteAllText(IO.Path.Combine(IO.Path.GetTempPath(), "talnedor-ftp.txt"), "from an earlier run")
+        ' An FTP server that logs in but has no file to send.
+        Dim server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 47021)
+        server.Start()
+        Dim serve As New Threading.Thread(Sub()
+                                              Try
+                                                  Do
+                                                      Using client As Net.Sockets.TcpClient = server.AcceptTcpClient(), reader As New IO.StreamReader(client.GetStream()), writer As New IO.StreamWriter(client.GetStream())
+                                                          writer.AutoFlush = True
+                                                          writer.Write("220 ready" & vbCrLf)
+                                                          Dim line As String = reader.ReadLine()
+                                                          While line IsNot Nothing
+                                                              Select Case line.Split(" "c)(0)
+                                                                  Case "USER" : writer.Write("331 password" & vbCrLf)
+                                                                  Case "PASS" : writer.Write("230 in" & vbCrLf)
+                                                                  Case "PWD" : writer.Write("257 ""/""" & vbCrLf)
+                                                                  Case "PASV", "EPSV", "RETR" : writer.Write("550 no" & vbCrLf)
+                                                                  Case Else : writer.Write("200 ok" & vbCrLf)
+                                                              End Select
+                                                              line = reader.ReadLine()
+                                                          End While
+                                                      End Using
+                                                  Loop
+                                              Catch ex As Exception
+                                              End Try
+                                          End Sub)
+        serve.IsBackground = True
+        serve.Start()
+        Try
+            Assert.False(New FTP().downloadFile("127.0.0.1:47021", "till", "secret", "5000", "new.txt", IO.Path.GetTempPath(), "talnedor-ftp.txt"))
+        Finally
+            server.Stop()
+        End Try
+    End Sub
 End Class

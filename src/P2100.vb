@@ -280,8 +280,7 @@ Partial Public Class P2100
                 If Return_Val = OK Then
                     Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                     If Return_Val > 0 Then
-                        TerminalString = Left(TerminalString, Return_Val)
-                        Dim Return_Val_Str As String = CStr01(TerminalString)
+                        Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
                         If InStr(Return_Val_Str, "HFT") > 0 Then
                             foundPort = portNbr
                             ' isK1200 is Shared. It is set when "HFT507" is seen but is never
@@ -316,8 +315,7 @@ Partial Public Class P2100
                     If Return_Val = OK Then
                         Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                         If Return_Val > 0 Then
-                            TerminalString = Left(TerminalString, Return_Val)
-                            Dim Return_Val_Str As String = CStr01(TerminalString)
+                            Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
                             If InStr(Return_Val_Str, "HFT") > 0 Then
                                 foundPort = portNbr
                                 If InStr(Return_Val_Str, "HFT507") > 0 Then
@@ -350,8 +348,7 @@ Partial Public Class P2100
                 If Return_Val = OK Then
                     Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                     If Return_Val > 0 Then
-                        TerminalString = Left(TerminalString, Return_Val)
-                        Dim Return_Val_Str As String = CStr01(TerminalString)
+                        Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
                         If InStr(Return_Val_Str, "HFT") > 0 Then
                             foundPort = portNbr
                             If InStr(Return_Val_Str, "HFT507") > 0 Then
@@ -381,8 +378,7 @@ Partial Public Class P2100
                     If Return_Val = OK Then
                         Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                         If Return_Val > 0 Then
-                            TerminalString = Left(TerminalString, Return_Val)
-                            Dim Return_Val_Str As String = CStr01(TerminalString)
+                            Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
                             If InStr(Return_Val_Str, "HFT") > 0 Then
                                 foundPort = portNbr
                                 If InStr(Return_Val_Str, "HFT507") > 0 Then
@@ -526,8 +522,7 @@ Partial Public Class P2100
                     Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
 
                     If Return_Val > 0 Then ' If read succeeds
-                        TerminalString = Left(TerminalString, Return_Val)
-                        Dim Return_Val_Str As String = CStr01(TerminalString)
+                        Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
 
 
                         ' This is checked before the "HFT" test, so a HFT507 reply both marks
@@ -559,8 +554,7 @@ Partial Public Class P2100
                         Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
 
                         If Return_Val > 0 Then ' If read succeeds
-                            TerminalString = Left(TerminalString, Return_Val)
-                            Dim Return_Val_Str As String = CStr01(TerminalString)
+                            Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
 
                             If InStr(Return_Val_Str, "HFT507") > 0 Then
                                 isK1200 = True

@@ -28,6 +28,14 @@ Public Class P2100TerminalTests
     End Sub
 
     <Fact>
+    Public Sub FindsAndConnectsAfterAShortReply()
+        f.Terminal.NextAttributes = "?"
+        Assert.Equal(0, p.FindTerminal(False))
+        f.Terminal.NextAttributes = "?"
+        Assert.Equal(1, p.Connect(0))
+    End Sub
+
+    <Fact>
     Public Sub StoresTheTerminalPort()
         p.SetTerminalComPort(0)
         Assert.Equal(0, p.GetTerminalComPort())

@@ -21,6 +21,8 @@ Public Class Terminal
 
     ''' <summary>The device attributes, answered to ESC "[0c" (K1200: HFT507 and an SW field, SW0 while the PED is locked, SW1 once unlocked).</summary>
     Public Property Identification As String = "HFT105;SEC1;SN0012345;77;V2"
+    ''' <summary>When set, answered once to the next ESC "[0c" instead ("" is an empty answer, read as none).</summary>
+    Public Property NextAttributes As String
 
     Private ReadOnly pending As New Queue(Of String)
     ''' <summary>The input the terminal asks for: "card", "key", "pin" or none.</summary>
@@ -141,7 +143,8 @@ Public Class Terminal
     ''' <summary>Acts on one message from P2100.</summary>
     Protected Overrides Sub Handle(ByVal message As String)
         If message = ESC & "[0c" Then
-            Send(ESC & "[" & Identification)
+            Send(If(NextAttributes, ESC & "[" & Identification))
+            NextAttributes = Nothing
         ElseIf message = ESC & "n" Then
             Record("keys deleted")
             gnLoaded = False

@@ -268,9 +268,9 @@ Partial Public Class P2100
         'Try XML protocol first
         If ports.Length = 1 Then
             portName = ports(0)
-            ' Only the last character of the name is read and made zero-based, e.g. "COM3"
-            ' gives 2.
-            portNbr = CInt(Val(Right(portName, 1)) - 1)
+            ' Only the number at the end of the name is read and made zero-based, e.g. "COM3"
+            ' gives 2 and "COM10" gives 9.
+            portNbr = CInt(Val(RegularExpressions.Regex.Match(portName, "\d+$").Value) - 1)
             ' Protocol 1 is the XML protocol and 0 is STX-ASCII, as the section comments name
             ' them. It is set before the port is opened.
             Return_Val = PS101SetProtocol(1)
@@ -307,7 +307,7 @@ Partial Public Class P2100
             ' Ports are tried from the last listed to the first.
             For i = ports.Length - 1 To 0 Step -1
                 portName = ports(i)
-                portNbr = CInt(Val(Right(portName, 1)) - 1)
+                portNbr = CInt(Val(RegularExpressions.Regex.Match(portName, "\d+$").Value) - 1)
                 Return_Val = PS101SetProtocol(1)
                 Return_Val = PS101ComSetupAndOpen(portNbr, BAUD_RATE, DATA_BITS, PARITY, 0)
                 If Return_Val = OK Then
@@ -340,7 +340,7 @@ Partial Public Class P2100
         'Then try STX-ASCII
         If ports.Length = 1 Then
             portName = ports(0)
-            portNbr = CInt(Val(Right(portName, 1)) - 1)
+            portNbr = CInt(Val(RegularExpressions.Regex.Match(portName, "\d+$").Value) - 1)
             Return_Val = PS101SetProtocol(0)
             Return_Val = PS101ComSetupAndOpen(portNbr, BAUD_RATE, DATA_BITS, PARITY, 0)
             If Return_Val = OK Then
@@ -370,7 +370,7 @@ Partial Public Class P2100
         Else
             For i = ports.Length - 1 To 0 Step -1
                 portName = ports(i)
-                portNbr = CInt(Val(Right(portName, 1)) - 1)
+                portNbr = CInt(Val(RegularExpressions.Regex.Match(portName, "\d+$").Value) - 1)
                 Return_Val = PS101SetProtocol(0)
                 Return_Val = PS101ComSetupAndOpen(portNbr, BAUD_RATE, DATA_BITS, PARITY, 0)
                 If Return_Val = OK Then

@@ -36,6 +36,22 @@ Public Class P2100TerminalTests
     End Sub
 
     <Fact>
+    Public Sub FindsATerminalOnPortTen()
+        Dim tenth As New P2100Terminal.Terminal(47109)
+        tenth.Start()
+        Process.Start("ln", "-s /dev/null /dev/ttyUSB10").WaitForExit()
+        ' Port 0 does not answer the first probe, so whichever port is probed first, port 9 is found.
+        f.Terminal.NextAttributes = ""
+        Try
+            Assert.Equal(9, p.FindTerminal(False))
+        Finally
+            f.Terminal.NextAttributes = Nothing
+            IO.File.Delete("/dev/ttyUSB10")
+            tenth.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StoresTheTerminalPort()
         p.SetTerminalComPort(0)
         Assert.Equal(0, p.GetTerminalComPort())

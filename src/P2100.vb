@@ -630,7 +630,7 @@ Partial Public Class P2100
                 ' The serial number is the third ";" field with its first two characters
                 ' dropped, e.g. "a;b;SN0012" gives "0012".
                 Dim TerminalCollection As String() = Strings.Split(TerminalString, ";")
-                cmdValue = TerminalCollection(2)
+                If TerminalCollection.Length > 2 Then cmdValue = TerminalCollection(2)
             End If
         Else
             ' This placeholder has exactly two characters, so a failed write returns "".
@@ -639,8 +639,8 @@ Partial Public Class P2100
         If Not wasConnectedAtStart Then
             Call Disconnect()
         End If
-        ' Drops the first two characters of the chosen field.
-        Return Right(cmdValue, (Len(cmdValue) - 2))
+        ' Drops the first two characters of the chosen field; a shorter field gives "".
+        Return Mid(cmdValue, 3)
     End Function
 
     Public Function Beep(ByVal time100ms As Integer) As Integer Implements _P2100.Beep

@@ -66,6 +66,11 @@ Public Class P2100TerminalTests
         Assert.False(p.IsConnected())
         Assert.Matches("^\d+\.\d+\.\d+\.\d+,SWE$", p.GetVersion())
         Assert.EndsWith("TalnedorPosition.dll", p.GetLocationOnDisk())
+        p.Connect()
+        f.Terminal.NextAttributes = ""
+        Assert.Equal("", p.GetTerminalSerial())
+        f.Terminal.NextAttributes = ChrW(27) & "[HFT105"
+        Assert.Equal("", p.GetTerminalSerial())
     End Sub
 
     <Fact>

@@ -2063,11 +2063,11 @@ Partial Friend Class iPOS
             myP2100.Log("SwVer: " + cdoSTRUCTUREVALUE(pdoSWVer).ToString())
             Dim verStr As String = cdoSTRUCTUREVALUE(pdoSWVer).ToString()
             ' Characters 6 to 8 of the software version are read as a number; "ABCDE130X" gives
-            ' 130, which passes. A value below 127 clears OK even after an OK result. The version
-            ' text must be at least eight characters long, and those three characters must be
-            ' digits.
-            verStr = verStr.Substring(5, 3)
-            Dim verInt As Integer = System.Convert.ToInt16(verStr)
+            ' 130, which passes. A value below 127 clears OK even after an OK result. A version
+            ' too short to hold them, or not digits there, reads as 0.
+            verStr = Mid(verStr, 6, 3)
+            Dim verInt As Integer
+            Integer.TryParse(verStr, verInt)
             If verInt < 127 Then
                 syncObj.OK = False
                 myP2100.Log("NOT ALLOWED TO USE OLDER SOFTWARE IN THIS VERSION OF TALNEDOR.POSITION DLL")

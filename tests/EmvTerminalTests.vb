@@ -25,6 +25,17 @@ Public Class EmvTerminalTests
     End Sub
 
     <Fact>
+    Public Sub RefusesATerminalWithAShortSoftwareVersion()
+        ' Refused at once by the reply's handler, not after the 10 s wait for a handler that failed.
+        f.Terminal.SoftwareVersion = "EMV01"
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Dim result As Integer = emv.Connect(1)
+        f.Terminal.SoftwareVersion = "EMV01130"
+        Assert.Equal(-30, result)
+        Assert.InRange(watch.ElapsedMilliseconds, 0, 5000)
+    End Sub
+
+    <Fact>
     Public Sub ReadsACardOnly()
         emv.Connect(1)
         Dim drawn As CardDrawnEventArgs = f.NextCardEvent(Sub()

@@ -57,13 +57,13 @@ Partial Friend Class iPOS
     Private Function SendAndWait(ByVal command As String, ByVal calling As CallingFunctionEnum, ByVal echo As String, ByVal timeout As Integer) As Integer
         syncObj.callingFunction = calling
         syncObj.OK = False
+        syncObj.sync.Reset()
         If Not send_iPOS(getHeader(sendType.CMDBeg, CStr(incNum), command, echo)) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
         If timeout = 0 Then Return 1
 
-        syncObj.sync.Reset()
         If syncObj.sync.WaitOne(timeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
         Else

@@ -660,12 +660,14 @@ Partial Friend Class iPOS
         SendVar = getHeader(sendType.CMDBeg, CStr(incNum), SendVar, "iPOS_Init")
 
 
-        ' This pattern is used by every waiting command. The caller is named and OK is cleared
-        ' before sending, because the handler sets OK whenever the reply says OK. Every exit path
-        ' below sets callingFunction back to NONE, so a late reply to this command finds no
-        ' waiter.
+        ' This pattern is used by every waiting command. The caller is named, OK is cleared and
+        ' sync is reset before sending, because the handler sets OK whenever the reply says OK,
+        ' and may set sync before send_iPOS returns. Every exit path below sets callingFunction
+        ' back to NONE, so a late reply to this command finds no waiter.
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Init
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
 
         Try
             If Not send_iPOS(SendVar) Then
@@ -676,9 +678,6 @@ Partial Friend Class iPOS
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -30
         End Try
-
-        ' Reset sync object
-        syncObj.sync.Reset()
 
         If Not syncObj.sync.WaitOne(syncTimeout, True) Then
 
@@ -764,6 +763,8 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Connect
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
         ' Cleared before sending, so only an update reported during this call extends the wait.
         Updating = False
         If Not send_iPOS(SendVar) Then
@@ -771,8 +772,6 @@ Partial Friend Class iPOS
             Return -10
         End If
 
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -809,14 +808,14 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Open
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
 
         If Not send_iPOS(SendVar) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
 
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -844,14 +843,14 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Status
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
 
         If Not send_iPOS(SendVar) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
 
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -887,14 +886,14 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_New_Customer
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
 
         If Not send_iPOS(SendVar) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
 
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -926,15 +925,15 @@ Partial Friend Class iPOS
 
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Close
+        syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
         If Not send_iPOS(SendVar) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
 
-        ' Reset sync object
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Close
-        syncObj.OK = False
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -987,14 +986,14 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_End
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
 
         If Not send_iPOS(SendVar) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
 
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -1032,12 +1031,12 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_New_Parameters
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
         If Not send_iPOS(SendVar) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -1171,14 +1170,14 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Put_Card_Data
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
 
         If Not send_iPOS(SendVar) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
             Return -10
         End If
 
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(syncTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE
@@ -1219,6 +1218,8 @@ Partial Friend Class iPOS
 
         syncObj.callingFunction = CallingFunctionEnum.iPOS_Maintenance
         syncObj.OK = False
+        ' Reset sync object
+        syncObj.sync.Reset()
         ' transactionTimeout is raised for the length of this call and put back on every exit.
         transactionTimeout = MAINTENANCE_TRANSACTION_TIMEOUT_MS
 
@@ -1228,8 +1229,6 @@ Partial Friend Class iPOS
             Return -10
         End If
 
-        ' Reset sync object
-        syncObj.sync.Reset()
         ' wait for a reply
         If syncObj.sync.WaitOne(maintenanceTimeout, True) Then
             syncObj.callingFunction = CallingFunctionEnum.NONE

@@ -1970,7 +1970,7 @@ Partial Friend Class iPOS
                     SetState("")
                 End If
 
-                If (syncObj.callingFunction = CallingFunctionEnum.iPOS_Connect) Then
+                If (syncObj.callingFunction = CallingFunctionEnum.iPOS_Init) Then
 
                     syncObj.sync.Set()
                 End If

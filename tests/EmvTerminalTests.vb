@@ -36,6 +36,14 @@ Public Class EmvTerminalTests
     End Sub
 
     <Fact>
+    Public Sub InitRefusedByTheTerminalFails()
+        f.Terminal.InitOk = False
+        Dim result As Integer = P2100_EMV.doiPOS.iPOS_Init(IO.Path.GetTempPath() & "iPOS", "1", iPOS.comTypes.iPOS_COM, False)
+        f.Terminal.InitOk = True
+        Assert.Equal(-1, result)
+    End Sub
+
+    <Fact>
     Public Sub ReadsACardOnly()
         emv.Connect(1)
         Dim drawn As CardDrawnEventArgs = f.NextCardEvent(Sub()

@@ -22,6 +22,8 @@ Public Class EmvTerminal
 
     ''' <summary>The COM port number that Init must name for Connect to succeed.</summary>
     Public Property ComPort As String = "1"
+    ''' <summary>Whether Init is answered OK.</summary>
+    Public Property InitOk As Boolean = True
     ''' <summary>DFB10E; characters 6 to 8 are the version number the till checks.</summary>
     Public Property SoftwareVersion As String = "EMV01130"
 
@@ -255,7 +257,7 @@ Public Class EmvTerminal
             Case "FF8101"
                 initPort = Value(Fields(Value(request, "FF810A")), "DF810B")
                 ChangeState("INIT")
-                Reply(command.Key, seq, echo, True, Field("DF8208", "HFT128") & Field("DF8209", "PED0001") & Field("DFB114", state))
+                Reply(command.Key, seq, echo, InitOk, Field("DF8208", "HFT128") & Field("DF8209", "PED0001") & Field("DFB114", state))
             Case "FF8201"
                 terminalId = Value(Fields(Value(request, "FF8202")), "DF8203")
                 Dim ok As Boolean = initPort = ComPort

@@ -31,6 +31,14 @@ Public Class ParsingTests
     End Sub
 
     <Fact>
+    Public Sub SplitterLooksUpATagWithALongFormLength()
+        Dim tags As New Hashtable From {{"DFC31E", ""}, {"DFC310", ""}}
+        Dim values As New Hashtable
+        Assert.True(New splitter().getStructure(tags, values, "DFC31E8103" & "414243" & "DFC31002" & "3030"))
+        Assert.Equal("ABC", values("DFC31E")) : Assert.Equal("00", values("DFC310"))
+    End Sub
+
+    <Fact>
     Public Sub SplitSPDHReadsHeaderAndRecords()
         Dim header As String = "01" & "07" & "TERM000000000001" & "000042" & "261216" & "120000" & "1" & "1" & "00" & "0" & "0" & "0" & "000"
         Dim values As New Hashtable

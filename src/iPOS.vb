@@ -1904,8 +1904,8 @@ Partial Friend Class iPOS
         End If
         Try
             ' The default reply is the first code of the end-function list, so "EB,NO" gives "EB".
-            ' Without a list the reply is "EB" with no key text.
-            If cdoDIRESPONSECONTROL.ContainsKey(pdoKbdEndFnc) Then
+            ' Without a list the reply is "EB" with no key text. A NO chosen above is kept.
+            If strCodeToReturn = "EB" AndAlso cdoDIRESPONSECONTROL.ContainsKey(pdoKbdEndFnc) Then
                 strCodeToReturn = CStr(cdoDIRESPONSECONTROL(pdoKbdEndFnc))
                 If strCodeToReturn.Contains(",") Then
                     strCodeToReturn = strCodeToReturn.Split(CChar(","))(0)

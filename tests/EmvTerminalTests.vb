@@ -120,6 +120,10 @@ Public Class EmvJobTests
         Assert.True(f.Showed("answer EB 1234"))
         Assert.Equal(1, emv.EnterPersonnummer(""))
         Assert.True(f.Showed("answer NO "))
+        ' Asked to open the cash drawer, the library itself answers NO.
+        f.Terminal.Prompt("Open drawer?", "61", forced:=False)
+        Assert.True(SpinWait.SpinUntil(Function() f.Terminal.Shown.Last().StartsWith("answer"), 10000))
+        Assert.Equal("answer NO ", f.Terminal.Shown.Last())
     End Sub
 
     <Fact>

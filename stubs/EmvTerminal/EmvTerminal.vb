@@ -65,12 +65,15 @@ Public Class EmvTerminal
         pendingPin = digits
     End Sub
 
-    ''' <summary>Shows a prompt that the till must answer (InfoEvent, then InfoResponse).</summary>
-    Public Sub Prompt(ByVal text As String, Optional ByVal textId As String = "80", Optional ByVal answers As String = "EB,NO", Optional ByVal validKeys As String = "0123456789", Optional ByVal maxLength As String = "4")
+    ''' <summary>
+    ''' Shows a prompt that the till must answer (InfoEvent, then InfoResponse); not forced, the till's
+    ''' library answers it itself.
+    ''' </summary>
+    Public Sub Prompt(ByVal text As String, Optional ByVal textId As String = "80", Optional ByVal answers As String = "EB,NO", Optional ByVal validKeys As String = "0123456789", Optional ByVal maxLength As String = "4", Optional ByVal forced As Boolean = True)
         SyncLock Me
             Record("prompt: " & text)
             SendDisplay(Field("DFE104", text) & Field("DFE104", "") & Field("DFE104", "") & Field("DFE104", "") & Field("DFC102", textId) &
-                        Field("DFB60C", answers) & Field("DFB608", validKeys) & Field("DFB60B", maxLength) & Field("DFE103", ChrW(255)))
+                        Field("DFB60C", answers) & Field("DFB608", validKeys) & Field("DFB60B", maxLength) & If(forced, Field("DFE103", ChrW(255)), ""))
         End SyncLock
     End Sub
 

@@ -1120,11 +1120,8 @@ Public Class P2100_EMV
 		End Try
 
 		'Get the stream object
-		Dim bytesTest(1000) As Byte
 		Dim resStream = HTTP_TALNEDOR_Response.GetResponseStream()
-		resStream.Read(bytesTest, 0, 1000)
-		responseOutput = Split(System.Text.Encoding.ASCII.GetString(bytesTest), ",")
-		bytesTest = Nothing
+		responseOutput = Split(New StreamReader(resStream, System.Text.Encoding.ASCII).ReadToEnd(), ",")
 
 		'Close the response.
 		Try

@@ -157,6 +157,9 @@ Public Class EmvJobTests
     Public Sub ChecksTheMaintenanceNotice()
         f.Gateway.Maintenance = "1,1,Service,Tonight"
         Assert.StartsWith("1,1,Service,Tonight", emv.CheckTalnedorMaintenance())
+        ' A long text is read whole.
+        f.Gateway.Maintenance = "1,1,Service," & New String("x"c, 1200)
+        Assert.Equal("1,1,Service," & New String("x"c, 1200), emv.CheckTalnedorMaintenance())
         f.Gateway.Maintenance = "0,0,,"
     End Sub
 End Class

@@ -442,7 +442,7 @@ Public Class P2100_EMV
 		Dim terminalComPort As String = -1
 		Dim terminalComPorts As String() = GetPortsAsArray()
 		For Each singlePort As String In terminalComPorts
-			Dim temp As String = Val(Microsoft.VisualBasic.Right(singlePort, 1))
+			Dim temp As String = Val(System.Text.RegularExpressions.Regex.Match(singlePort, "\d+$").Value)
 			terminalComPort = temp
 			ret = Connect(terminalComPort)
 			If ret = 1 Then

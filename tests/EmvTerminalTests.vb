@@ -25,6 +25,17 @@ Public Class EmvTerminalTests
     End Sub
 
     <Fact>
+    Public Sub FindsATerminalOnAPortNumberedTenOrHigher()
+        Dim made As Boolean = Not IO.File.Exists("/dev/ttyUSB11")
+        If made Then Process.Start("ln", "-s /dev/null /dev/ttyUSB11").WaitForExit()
+        f.Terminal.ComPort = "11"
+        Dim port As Integer = emv.FindTerminal(True)
+        f.Terminal.ComPort = "1"
+        If made Then IO.File.Delete("/dev/ttyUSB11")
+        Assert.Equal(11, port)
+    End Sub
+
+    <Fact>
     Public Sub RefusesATerminalWithAShortSoftwareVersion()
         ' Refused at once by the reply's handler, not after the 10 s wait for a handler that failed.
         f.Terminal.SoftwareVersion = "EMV01"

@@ -1541,7 +1541,7 @@ Partial Friend Class iPOS
         Dim i As Integer = 0
         Dim respStr As String = String.Empty
 
-        For i = 0 To respLen
+        For i = 0 To respLen - 1
             If Len(Hex(respArr(i))) = 1 Then
                 respStr += "0" & Hex(respArr(i))
             Else

@@ -1098,6 +1098,7 @@ Public Class P2100_EMV
 			'Waits for the response and yells if a timeout has expired
 			HTTP_TALNEDOR_Response = DirectCast(HTTP_TELLUS_TALNEDOR_REQUEST.GetResponse(), System.Net.HttpWebResponse)
 		Catch ex As WebException
+			HTTP_TALNEDOR_Response = TryCast(ex.Response, System.Net.HttpWebResponse)
 			NetError = CType(ex.Status, Integer)
 			TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
 			If HTTP_TALNEDOR_Response IsNot Nothing Then
@@ -1220,7 +1221,7 @@ Public Class P2100_EMV
 				track2 = cardNumber
 				PAN = cardNumber
 			Else
-				If CheckCardValidMMYY(cardNumber.Substring(cardNumber.IndexOf("=") + 1, 4)) = False Then
+				If CheckCardValidMMYY(Mid(cardNumber, cardNumber.IndexOf("=") + 2, 4)) = False Then
 					Return -2
 				End If
 				cardPan = cardNumber.Substring(0, cardNumber.IndexOf("="))
@@ -1681,7 +1682,7 @@ Public Class P2100_EMV
 	''' </summary>
 	''' <returns>The Cardholder name, collected during [RequestCard] if successfull, otherwise null.</returns>
 	Public Function GetCardholderName() As String Implements _P2100_EMV.GetCardholderName
-		Return CARDHOLDERNAME.Replace("/", " ") 'remove slash
+		Return CARDHOLDERNAME?.Replace("/", " ") 'remove slash
 	End Function
 
 	''' <summary>

@@ -548,7 +548,7 @@ Partial Public Class P2100
             Catch webEx2a As WebException
 
                 Try
-                    webResp.Close()
+                    webEx2a.Response.Close()
                 Catch ex As Exception
 
                 End Try

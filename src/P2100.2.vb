@@ -470,7 +470,7 @@ Partial Public Class P2100
         If (parts.Length < 1) Then
             TransactionStatus = TransactionStatus And (Not 131072)
             TransactionStatus = TransactionStatus Or 2048
-            invalidArgs = New AuthorizeEventArgs(False, "", "", "", "", "", "", "", -1, "Invalid response! " & parts.ToString())
+            invalidArgs = New AuthorizeEventArgs(False, "", "", "", "", "", "", "", -1, "Invalid response! " & Join(parts, ","))
             eventThread = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
             eventThread.Start(invalidArgs)
             Return CStr(-20)

@@ -605,7 +605,7 @@ EndOfSub:
         If lines.Length < 1 Then
             TransactionStatus = TransactionStatus And (Not 131072)
             TransactionStatus = TransactionStatus Or 2048
-            Dim e As New AuthorizeEventArgs(False, "", "", "", "", "", "", "", -1, "Invalid response! " + lines.ToString())
+            Dim e As New AuthorizeEventArgs(False, "", "", "", "", "", "", "", -1, "Invalid response! " + Join(lines, ","))
             Dim aTh As System.Threading.Thread
             aTh = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
             aTh.Start(e)

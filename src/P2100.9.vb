@@ -506,7 +506,7 @@ Partial Public Class P2100
                                 TransactionStatus = TransactionStatus And Not TransactionStatusConstants.InProgress
                                 Log("Network error/Invalid response: " & CInt(webEx6.Status) & "," & webEx6.Message)
 
-                                Dim authArgs2 As New AuthorizeEventArgs(False, "", "", "", "", "", "", "", CInt(webEx6.Status), "Invalid response! " & ans.ToString)
+                                Dim authArgs2 As New AuthorizeEventArgs(False, "", "", "", "", "", "", "", CInt(webEx6.Status), "Invalid response! " & Join(ans, ","))
                                 Dim AuthEventThread2 As New Thread(AddressOf RaiseAuthorizeEvent)
                                 AuthEventThread2.Start(authArgs2)
                                 Exit Sub

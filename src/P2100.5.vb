@@ -17,7 +17,6 @@ Partial Public Class P2100
         Dim sscrid As String
         Dim trsid As String
         Dim ReqString As String
-        Dim ReadBuff() As Byte
         Dim html As String = ""
         Dim httpReq As HttpWebRequest
         Dim rows() As String
@@ -33,7 +32,7 @@ Partial Public Class P2100
         Application.DoEvents()
 
         lines = Split(DAR(), ";")
-        If lines.Length < 3 Then
+        If lines.Length < 5 Then
             SetText("<datetime>", "Key mapping:", "Inavalid DAR", "reply!", False)
             Return -30
         End If
@@ -65,13 +64,9 @@ Partial Public Class P2100
 
         Application.DoEvents()
 
-        ReDim ReadBuff(5000)
-        WEBObject.GetResponseStream.Read(ReadBuff, 0, 5000)
-        html = System.Text.Encoding.ASCII.GetString(ReadBuff, 0, 500)
+        html = New System.IO.StreamReader(WEBObject.GetResponseStream, System.Text.Encoding.ASCII).ReadToEnd()
 
-        ReadBuff = Nothing
-
-        html = Left(html, CInt(WEBObject.ContentLength))
+        If WEBObject.ContentLength >= 0 Then html = Left(html, CInt(WEBObject.ContentLength))
 
         Try
             WEBObject.Close()

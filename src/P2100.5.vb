@@ -51,7 +51,7 @@ Partial Public Class P2100
             TransactionStatus = TransactionStatus Or 2048
 
             Try
-                WEBObject.Close()
+                ex.Response.Close()
             Catch
                 ' Do nothing
             End Try
@@ -175,7 +175,7 @@ PreAllEnd:
         Catch ex As WebException
 
             Try
-                WEBObject.Close()
+                ex.Response.Close()
             Catch
                 ' Do nothing
             End Try
@@ -571,9 +571,9 @@ EndOfSub:
                 End If
             End If
 
-            If Not WEBObject Is Nothing Then
+            If Not ex.Response Is Nothing Then
                 Try
-                    WEBObject.Close()
+                    ex.Response.Close()
                 Catch
                     ' Do nothing
                 End Try
@@ -647,9 +647,9 @@ EndOfSub:
             NetError = ex.Status
             TransactionStatus = TransactionStatus Or 2048
 
-            If Not WEBObject Is Nothing Then
+            If Not ex.Response Is Nothing Then
                 Try
-                    WEBObject.Close()
+                    ex.Response.Close()
                 Catch
                     ' Do nothing
                 End Try

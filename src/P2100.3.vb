@@ -292,9 +292,9 @@ Partial Public Class P2100
                 hwRs = hwRq.GetResponse()
             Catch ex As WebException
                 Try
-                    If Not hwRs Is Nothing Then
+                    If Not ex.Response Is Nothing Then
                         Try
-                            hwRs.Close()
+                            ex.Response.Close()
                         Catch ex2 As Exception
                         End Try
                     End If
@@ -308,9 +308,9 @@ Partial Public Class P2100
 
                 Catch ex2 As WebException
                     Try
-                        If Not hwRs Is Nothing Then
+                        If Not ex2.Response Is Nothing Then
                             Try
-                                hwRs.Close()
+                                ex2.Response.Close()
                             Catch ex3 As Exception
                             End Try
                         End If
@@ -318,9 +318,9 @@ Partial Public Class P2100
                         hwRs = hwRq.GetResponse()
 
                     Catch ex3 As WebException
-                        If Not hwRs Is Nothing Then
+                        If Not ex3.Response Is Nothing Then
                             Try
-                                hwRs.Close()
+                                ex3.Response.Close()
                             Catch ex4 As Exception
                             End Try
                         End If
@@ -409,7 +409,7 @@ Partial Public Class P2100
                     hwRs = hwRq.GetResponse
                 Catch ex As WebException
                     Try
-                        hwRs.Close()
+                        ex.Response.Close()
                     Catch ex2 As Exception
                     End Try
                     retry = retry + 1

@@ -315,6 +315,8 @@ Partial Public Class P2100
                             End Try
                         End If
 
+                        hwRq = WebRequest.Create("https://" & GetHost() & "/POS/StatusLast" & QueryString)
+                        hwRq.Timeout = GetWebTimeout()
                         hwRs = hwRq.GetResponse()
 
                     Catch ex3 As WebException

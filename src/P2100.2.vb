@@ -442,9 +442,9 @@ Partial Public Class P2100
             ' Bit 2048 is set on a network failure and on an unusable response, and it is not
             ' cleared here.
             TransactionStatus = TransactionStatus Or 2048
-            If (Not (response Is Nothing)) Then
+            If (Not (excpt.Response Is Nothing)) Then
                 Try
-                    response.Close()
+                    excpt.Response.Close()
                 Catch
                     ';Ta inget hänsyn till eventuella undantag vid stängning av anslutning
                 End Try
@@ -506,9 +506,9 @@ Partial Public Class P2100
         Try
             response = CType(webReq.GetResponse(), HttpWebResponse)
         Catch excpt As System.Net.WebException
-            If (Not (response Is Nothing)) Then
+            If (Not (excpt.Response Is Nothing)) Then
                 Try
-                    response.Close()
+                    excpt.Response.Close()
                 Catch
                     ';Ta inget hänsyn till eventuella undantag vid stängning av anslutning
                 End Try

@@ -170,6 +170,7 @@ StartCheckingForCard:
                                     TransactionStatus = TransactionStatus Or 64
 
                                 Case "3" ' Detect PIN entry error if PIN is blank, no retry, transaction denied
+                                    TransactionStatus = TransactionStatus Or 8
                                     ' Start new transaction first:
                                     If Not ManagedTransaction Then HFT_StartCardCardFail()
 
@@ -178,7 +179,6 @@ StartCheckingForCard:
                                     CardDrawer = New Thread(AddressOf RaiseCardDrawnEvent)
                                     CardDrawer.Start(CardDrawnEvent)
 
-                                    TransactionStatus = TransactionStatus Or 8
                                     If Not ManagedTransaction Then
                                         GoTo WaitForNextRead
                                     End If
@@ -201,13 +201,13 @@ StartCheckingForCard:
                             Select Case Left(RawPan, 6)
 
                                 Case "458300", "458301", "458302", "491010", "498857", "571100", "571700", "583104", "589494"
+                                    TransactionStatus = TransactionStatus Or 8
                                     ' Start new transaction first:
                                     If Not ManagedTransaction Then HFT_StartCardCardFail()
                                     Dim CardDrawnEvent As New CardDrawnEventArgs(GetCardData(), PROCESS_CODE, False, False, False, False)
                                     CardDrawer = New Thread(AddressOf RaiseCardDrawnEvent)
                                     CardDrawer.Start(CardDrawnEvent)
 
-                                    TransactionStatus = TransactionStatus Or 8
                                     If Not ManagedTransaction Then
                                         GoTo WaitForNextRead
                                     End If

@@ -357,7 +357,11 @@ Partial Public Class P2100
             Return String.Empty
         End Try
 
-        FileInBuffer = Encoding.Default.GetString(System.Convert.FromBase64String(FileInBuffer))
+        Try
+            FileInBuffer = Encoding.Default.GetString(System.Convert.FromBase64String(FileInBuffer))
+        Catch ex As Exception
+            Return String.Empty
+        End Try
         CipherHash = Strings.Right(FileInBuffer, 160 \ 8)
         FileInBuffer = Strings.Left(FileInBuffer, FileInBuffer.Length - 160 \ 8)
         DataHash = System.Security.Cryptography.SHA1.Create().ComputeHash(Encoding.Default.GetBytes(FileInBuffer))

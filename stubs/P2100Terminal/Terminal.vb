@@ -143,8 +143,9 @@ Public Class Terminal
     ''' <summary>Acts on one message from P2100.</summary>
     Protected Overrides Sub Handle(ByVal message As String)
         If message = ESC & "[0c" Then
-            Send(If(NextAttributes, ESC & "[" & Identification))
+            Dim attributes As String = If(NextAttributes, ESC & "[" & Identification)
             NextAttributes = Nothing
+            Send(attributes)
         ElseIf message = ESC & "n" Then
             Record("keys deleted")
             gnLoaded = False

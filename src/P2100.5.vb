@@ -66,8 +66,6 @@ Partial Public Class P2100
 
         html = New System.IO.StreamReader(WEBObject.GetResponseStream, System.Text.Encoding.ASCII).ReadToEnd()
 
-        If WEBObject.ContentLength >= 0 Then html = Left(html, CInt(WEBObject.ContentLength))
-
         Try
             WEBObject.Close()
         Catch

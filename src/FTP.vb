@@ -46,7 +46,7 @@ Friend Class FTP
                 strTimeoutMS = strTimeoutMS - ((DateTime.Now.Ticks - BeforeConnect.Ticks) / 10000)
                 ' we have AFTER connect timeoutMS - time it took to connect
                 If strTimeoutMS > 0 Then
-                    If dllFile(strFileName, strLocalFileName, strLocalPath, strTimeoutMS) Then
+                    If fetchFile(strFileName, strLocalFileName, strLocalPath, strTimeoutMS) Then
                         disconnect()
                         Return True
                     End If
@@ -130,7 +130,7 @@ Friend Class FTP
     ''' Downloads on a worker thread, bounded by timeoutMS. If there is no connection, it falls
     ''' through and returns False.
     ''' </summary>
-    Private Function dllFile(ByVal strReFile As String, ByVal strLoFile As String, ByVal strLoPath As String, ByVal timeoutMS As Integer) As Boolean
+    Private Function fetchFile(ByVal strReFile As String, ByVal strLoFile As String, ByVal strLoPath As String, ByVal timeoutMS As Integer) As Boolean
         Dim arg As GetFileStruct
         Dim getFileThread As Threading.Thread
 

@@ -45,7 +45,6 @@ Friend Class Hexxa
 
         Dim S As String = String.Empty
         Dim a As Integer = 1
-        Dim i As Integer = 0
         Dim c As String
         Dim r As String
 
@@ -58,7 +57,6 @@ Friend Class Hexxa
                 r = Chr(CInt(c))
                 S = S & r
                 a = a + 2
-                i = i + 1
             End While
 
             HexToStr = S

@@ -9,9 +9,6 @@ Imports System.Threading
 <ComVisible(False)> _
 <ClassInterface(ClassInterfaceType.None)> _
 Friend Class ResourceExtractor
-    Shared Sub New()
-    End Sub
-
     Friend Shared Sub ExtractResourceToFile(ByVal resourceName As String, ByVal filename As String)
         ' An existing file is never overwritten, so an older copy stays until Cleanup deletes it.
         If System.IO.File.Exists(filename) Then

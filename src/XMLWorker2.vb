@@ -27,8 +27,7 @@ Friend Class XMLWorker2
         Dim sReader As StreamReader = Nothing
         Try
             sReader = New StreamReader(System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Talnedor.Position.tags.xml"))
-            Dim fl As String = sReader.ReadToEnd()
-            xmlDoc.LoadXml(fl)
+            xmlDoc.LoadXml(sReader.ReadToEnd())
         Catch e As Exception
             Return False
         Finally

@@ -130,8 +130,7 @@ Friend Class splitter
                             ' lenOfLen counts the "8n" byte plus its n length bytes, used to skip
                             ' to the value.
                             lenOfLen = (Convert.ToInt32(Right(lastLen, 1), 16) * 2) + 2
-                            Dim bla As String = (Mid(inString, tagPos + 8, lenOfLen - 2))
-                            totLen = Convert.ToInt32(bla, 16)
+                            totLen = Convert.ToInt32(Mid(inString, tagPos + 8, lenOfLen - 2), 16)
                         Else
                             totLen = Convert.ToInt32(lastLen, 16)
                             lenOfLen = 2

@@ -74,7 +74,7 @@ Public Class P2100_EMV
 	Friend Enum TransactionType
 		Purchase = 0
 		Refund = 1
-		Desposit = 2
+		Deposit = 2
 		Withdrawal = 3
 		Transfer = 4
 		Balance = 5
@@ -168,7 +168,7 @@ Public Class P2100_EMV
 	Friend Shared EXPDATE As String
 	Friend Shared CARDHOLDERNAME As String
 	Protected Shared RawPinData As String
-	Protected Shared TROW_EXCEPTION As Boolean
+	Protected Shared THROW_EXCEPTION As Boolean
 	Protected Shared TransactionActive As Boolean
 	''' <summary>This timer is used to queue the different Request functions.</summary>
 	''' <remarks>Setting this to False gives the thread a signal to abort itself.</remarks>
@@ -591,7 +591,7 @@ Public Class P2100_EMV
 				TransactionTypeForRequestCard = "P"
 			Case TransactionType.Refund
 				TransactionTypeForRequestCard = "R"
-			Case TransactionType.Desposit
+			Case TransactionType.Deposit
 				TransactionTypeForRequestCard = "D"
 			Case TransactionType.Withdrawal
 				TransactionTypeForRequestCard = "W"

@@ -1714,11 +1714,11 @@ Partial Friend Class iPOS
                             Dim retVar1 As Integer = iPOS_Info_Response("", strCodeToReturn)
                         Catch ex As Exception
                         End Try
-                        Dim aproved As Boolean = False
-                        If P2100_EMV.LatestResponseCode = "00" Then aproved = True
+                        Dim approved As Boolean = False
+                        If P2100_EMV.LatestResponseCode = "00" Then approved = True
 
                         If isChipCard = False Then
-                            myP2100.FireEvent(P2100_EMV.FireEventETypes.Authorize, 1000, aproved, P2100_EMV.LatestResponseCode, P2100_EMV.LatestAuthNumber, P2100_EMV.LatestReceiptData, "", "", Auth.NetErrorCode, Auth.NetErrorMessage, "", "")
+                            myP2100.FireEvent(P2100_EMV.FireEventETypes.Authorize, 1000, approved, P2100_EMV.LatestResponseCode, P2100_EMV.LatestAuthNumber, P2100_EMV.LatestReceiptData, "", "", Auth.NetErrorCode, Auth.NetErrorMessage, "", "")
                             ' With AuthCalled cleared, card event 02 outside the transaction state
                             ' is handled as a plain card removal.
                             AuthCalled = False
@@ -1829,8 +1829,8 @@ Partial Friend Class iPOS
                             myP2100.AddStatus(P2100_EMV.TransactionStatusEnum.WAITING_FOR_CARD)
                             Exit Sub
                         Else
-                            Dim aproved As Boolean = False
-                            If P2100_EMV.LatestResponseCode = "00" Then aproved = True
+                            Dim approved As Boolean = False
+                            If P2100_EMV.LatestResponseCode = "00" Then approved = True
                             Dim UnlockTime As Integer = 0
                             ' A response code that is not two characters long holds the till for
                             ' 7000 ms instead of 1000 ms.
@@ -1844,7 +1844,7 @@ Partial Friend Class iPOS
                             ' Codes 01 and 02, and any code that is not two characters long, raise
                             ' no Authorize event here.
                             If Not P2100_EMV.LatestResponseCode = "01" And Not P2100_EMV.LatestResponseCode = "02" And P2100_EMV.LatestResponseCode.Length = 2 Then
-                                myP2100.FireEvent(P2100_EMV.FireEventETypes.Authorize, UnlockTime, aproved, P2100_EMV.LatestResponseCode, P2100_EMV.LatestAuthNumber, P2100_EMV.LatestReceiptData, "", "", Auth.NetErrorCode, Auth.NetErrorMessage, "", "")
+                                myP2100.FireEvent(P2100_EMV.FireEventETypes.Authorize, UnlockTime, approved, P2100_EMV.LatestResponseCode, P2100_EMV.LatestAuthNumber, P2100_EMV.LatestReceiptData, "", "", Auth.NetErrorCode, Auth.NetErrorMessage, "", "")
                             End If
                             AuthCalled = False
                             Exit Sub
@@ -2400,7 +2400,7 @@ Partial Friend Class iPOS
 
     Private Sub response_Pay(ByVal tlvStruct As Object)
         Dim tmpStr As String = "NOK"
-        Dim aproved As Boolean = False
+        Dim approved As Boolean = False
 
         'Check if responce is "OK"
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
@@ -2417,11 +2417,11 @@ Partial Friend Class iPOS
         ' response code not two characters long).
         If ((tInfo.respCode = "101") And (isChipCard) Or P2100_EMV.LatestResponseCode.Length <> 2) Then
             If (P2100_EMV.LatestResponseCode = "00") Then
-                aproved = True
+                approved = True
             Else
-                aproved = False
+                approved = False
             End If
-            myP2100.FireEvent(P2100_EMV.FireEventETypes.Authorize, 3000, aproved, P2100_EMV.LatestResponseCode, P2100_EMV.LatestAuthNumber, P2100_EMV.LatestReceiptData, "", "", Auth.NetErrorCode, Auth.NetErrorMessage, "", "")
+            myP2100.FireEvent(P2100_EMV.FireEventETypes.Authorize, 3000, approved, P2100_EMV.LatestResponseCode, P2100_EMV.LatestAuthNumber, P2100_EMV.LatestReceiptData, "", "", Auth.NetErrorCode, Auth.NetErrorMessage, "", "")
             AuthCalled = False
         End If
 

@@ -876,22 +876,22 @@ Public Class P2100_EMV
 				t.Start(parameters)
 
 			Case FireEventETypes.PIN
-				Dim resultT As Boolean
-				If Not Boolean.TryParse(CStr(val1), resultT) Then
-					resultT = False
+				Dim pinOk As Boolean
+				If Not Boolean.TryParse(CStr(val1), pinOk) Then
+					pinOk = False
 				End If
 
-				Dim resultB As Boolean
-				If Not Boolean.TryParse(CStr(val2), resultB) Then
-					resultB = False
+				Dim noPin As Boolean
+				If Not Boolean.TryParse(CStr(val2), noPin) Then
+					noPin = False
 				End If
 
 
-				Dim resultV As Boolean
-				If Not Boolean.TryParse(CStr(val3), resultV) Then
-					resultV = False
+				Dim abort As Boolean
+				If Not Boolean.TryParse(CStr(val3), abort) Then
+					abort = False
 				End If
-				Dim args As New PinEnteredEventArgs("", "", resultT, resultB, resultV)
+				Dim args As New PinEnteredEventArgs("", "", pinOk, noPin, abort)
 				Dim t As New System.Threading.Thread(AddressOf RaisePinEnteredEvent)
 				parameters(1) = args
 				t.Start(parameters)
@@ -1391,14 +1391,14 @@ Public Class P2100_EMV
 
 				If settleString.Length > 53 Then
 
-					Dim sstring As String() = settleString.Split(CChar("&"))
-					If sstring(0).Length > 53 Then
-						settleStringReport = sstring(0).Substring(6, 4) & ";" & sstring(0).Substring(10, 19) & ";" & sstring(0).Substring(29, 4) & ";" & sstring(0).Substring(33, 19)
+					Dim settleParts As String() = settleString.Split(CChar("&"))
+					If settleParts(0).Length > 53 Then
+						settleStringReport = settleParts(0).Substring(6, 4) & ";" & settleParts(0).Substring(10, 19) & ";" & settleParts(0).Substring(29, 4) & ";" & settleParts(0).Substring(33, 19)
 					End If
 					'settlement result report / Totalrapport
-					If sstring.Length > 2 Then
-						If sstring(2).Length > 53 Then
-							settleStringReport = settleStringReport & ";" & sstring(2).Substring(6, 4) & ";" & sstring(2).Substring(10, 19) & ";" & sstring(2).Substring(29, 4) & ";" & sstring(2).Substring(33, 19)
+					If settleParts.Length > 2 Then
+						If settleParts(2).Length > 53 Then
+							settleStringReport = settleStringReport & ";" & settleParts(2).Substring(6, 4) & ";" & settleParts(2).Substring(10, 19) & ";" & settleParts(2).Substring(29, 4) & ";" & settleParts(2).Substring(33, 19)
 						Else
 							settleStringReport = settleStringReport & ";9999;9999999999999999999;9999;9999999999999999999"
 						End If

@@ -37,13 +37,13 @@ Partial Friend Class iPOS
         End Get
         Set(ByVal Value As String)
             If Not Value Is Nothing AndAlso Value.Length > 9 AndAlso Value.Contains(":") Then
-                Dim UsS() As String = Value.Split(CChar(":"))
+                Dim hostParts() As String = Value.Split(CChar(":"))
 
-                If UsS.Length = 2 Then
-                    Dim ip As String = UsS(0)
+                If hostParts.Length = 2 Then
+                    Dim ip As String = hostParts(0)
 
                     If IPAddress.TryParse(ip, Nothing) Then
-                        If IsNumeric(UsS(1)) Then
+                        If IsNumeric(hostParts(1)) Then
                             _myAuthHost = Value
                         End If
                     End If
@@ -64,13 +64,13 @@ Partial Friend Class iPOS
         End Get
         Set(ByVal Value As String)
             If Not Value Is Nothing AndAlso Value.Length > 9 AndAlso Value.Contains(":") Then
-                Dim UsS() As String = Value.Split(CChar(":"))
+                Dim hostParts() As String = Value.Split(CChar(":"))
 
-                If UsS.Length = 2 Then
-                    Dim ip As String = UsS(0)
+                If hostParts.Length = 2 Then
+                    Dim ip As String = hostParts(0)
 
                     If IPAddress.TryParse(ip, Nothing) Then
-                        If IsNumeric(UsS(1)) Then
+                        If IsNumeric(hostParts(1)) Then
                             _mySecAuthHost = Value
                         End If
                     End If
@@ -606,7 +606,7 @@ Partial Friend Class iPOS
     Public Function iPOS_Init(ByVal setupPath As String, ByVal comAdress As String, ByVal comType As comTypes, ByVal doRestart As Boolean, Optional ByVal ipAdresses As String = "") As Integer
         Dim SendVar As String = String.Empty
         Dim comVar As String = String.Empty
-        Dim HashArr() As String
+        Dim ipParts() As String
         Dim Hx As New Hexxa
 
         If setupPath.Length > 64 Then setupPath = Left(setupPath, 64)
@@ -641,14 +641,14 @@ Partial Friend Class iPOS
         ' separated by ";", and so needs at least three parts.
         If comType = comTypes.iPOS_IP And (Len(ipAdresses) > 0) Then
             Try
-                HashArr = Split(ipAdresses, ";")
+                ipParts = Split(ipAdresses, ";")
             Catch ex As Exception
                 Return 0
             End Try
             comVar = String.Empty
-            comVar += TLVFactory(iPOS.pdoLocalIp, Hx.StrToHex(HashArr(0)))
-            comVar += TLVFactory(iPOS.pdoSubnetMask, Hx.StrToHex(HashArr(1)))
-            comVar += TLVFactory(iPOS.pdoGateway, Hx.StrToHex(HashArr(2)))
+            comVar += TLVFactory(iPOS.pdoLocalIp, Hx.StrToHex(ipParts(0)))
+            comVar += TLVFactory(iPOS.pdoSubnetMask, Hx.StrToHex(ipParts(1)))
+            comVar += TLVFactory(iPOS.pdoGateway, Hx.StrToHex(ipParts(2)))
             SendVar += TLVFactory(iPOS.cdoLocalNetworkConfig, comVar)
         End If
 
@@ -1512,25 +1512,25 @@ Partial Friend Class iPOS
     ''' "82012C"; 4096 bytes give "821000".
     ''' </summary>
     Private Function TLVFactory(ByVal strTag As String, ByVal strValue As String) As String
-        Dim intLength As String = hexLen(strValue)
+        Dim hexLength As String = hexLen(strValue)
 
         ' This compares hex text as strings, not as numbers. It works for two-digit lengths only
         ' because hexLen pads them to two uppercase digits. A three-digit length such as "12C"
         ' compares lower than "7F", so it is handled by the ElseIf branches below.
-        If intLength > "7F" Then
-            If intLength.Length < 3 Then
-                Return strTag & "8200" & intLength & strValue
+        If hexLength > "7F" Then
+            If hexLength.Length < 3 Then
+                Return strTag & "8200" & hexLength & strValue
             Else
-                Return strTag & "820" & Left(intLength, 1) & Right(intLength, 2) & strValue
+                Return strTag & "820" & Left(hexLength, 1) & Right(hexLength, 2) & strValue
             End If
-        ElseIf intLength.Length = 3 Then
-            intLength = "820" & intLength
-        ElseIf intLength.Length = 4 Then
+        ElseIf hexLength.Length = 3 Then
+            hexLength = "820" & hexLength
+        ElseIf hexLength.Length = 4 Then
             ' pdoAIP is used here only because its text is "82", the prefix for a two-byte length.
             ' It is not acting as the EMV tag here.
-            intLength = iPOS.pdoAIP & intLength
+            hexLength = iPOS.pdoAIP & hexLength
         End If
-        Return strTag & intLength & strValue
+        Return strTag & hexLength & strValue
     End Function
 
     ''' <summary>
@@ -1663,8 +1663,8 @@ Partial Friend Class iPOS
                         ' reply code becomes NO. With an empty PAN the prompt goes to the till as
                         ' ResponseRequired.
                         If Not P2100_EMV.PAN = "" Then
-                            Dim ddArr() As String = Split(P2100_EMV.PAN, "=")
-                            If ddArr.Length > 1 Then
+                            Dim panParts() As String = Split(P2100_EMV.PAN, "=")
+                            If panParts.Length > 1 Then
 
                                 strCodeToReturn = "EB"
                                 ' List entries 2 and 3 are taken as the sequence number and echo
@@ -1673,7 +1673,7 @@ Partial Friend Class iPOS
                                 InfoResponseincNbr = CInt(Hx.HexToStr(CType(CallbackList(2), splitter.TLV).Value))
                                 InfoResponseEcho = Hx.HexToStr(CType(CallbackList(3), splitter.TLV).Value)
                                 System.Threading.Thread.Sleep(600)
-                                Dim retVar1 As Integer = iPOS_Info_Response(ddArr(1), strCodeToReturn)
+                                Dim retVar1 As Integer = iPOS_Info_Response(panParts(1), strCodeToReturn)
                                 Exit Sub
                             Else
                                 strCodeToReturn = "NO"
@@ -1740,14 +1740,14 @@ Partial Friend Class iPOS
                         Updating = True
                     Case "260" ' Enter card if previously typed card info wrong
                         If Not P2100_EMV.PAN = "" Then
-                            Dim ddArr() As String = Split(P2100_EMV.PAN, "=")
-                            If ddArr.Length > 1 Then
+                            Dim panParts() As String = Split(P2100_EMV.PAN, "=")
+                            If panParts.Length > 1 Then
 
                                 strCodeToReturn = "EB"
                                 InfoResponseincNbr = CInt(Hx.HexToStr(CType(CallbackList(2), splitter.TLV).Value))
                                 InfoResponseEcho = Hx.HexToStr(CType(CallbackList(3), splitter.TLV).Value)
                                 System.Threading.Thread.Sleep(600)
-                                Dim retVar1 As Integer = iPOS_Info_Response(ddArr(0), strCodeToReturn)
+                                Dim retVar1 As Integer = iPOS_Info_Response(panParts(0), strCodeToReturn)
                                 Exit Sub
                             Else
                                 strCodeToReturn = "NO"

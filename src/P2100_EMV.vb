@@ -442,8 +442,7 @@ Public Class P2100_EMV
 		Dim terminalComPort As String = -1
 		Dim terminalComPorts As String() = GetPortsAsArray()
 		For Each singlePort As String In terminalComPorts
-			Dim temp As String = Val(System.Text.RegularExpressions.Regex.Match(singlePort, "\d+$").Value)
-			terminalComPort = temp
+			terminalComPort = Val(System.Text.RegularExpressions.Regex.Match(singlePort, "\d+$").Value)
 			ret = Connect(terminalComPort)
 			If ret = 1 Then
 				If Not stayConnected Then
@@ -846,8 +845,7 @@ Public Class P2100_EMV
 
 				'Here we get the card into the memory.
 				If ManagedTransaction = False Then
-					Dim r As Integer = RequestAuthorize()
-					If r <> OK Then
+					If RequestAuthorize() <> OK Then
 						FireEvent(FireEventETypes.Err, 0)
 					End If
 				End If
@@ -1527,8 +1525,7 @@ Public Class P2100_EMV
 		If infoFlag = Messages.Transaction_State Then
 			Return True
 		Else
-			Dim EM As String = System.Convert.ToString(doiPOS.iPOS_Status)
-			If EM = OK Then
+			If doiPOS.iPOS_Status = OK Then
 				Select Case infoFlag
 					Case Messages.Open_State, Messages.New_Customer_State, Messages.Card_Inserted_State, Messages.Transaction_State, Messages.Busy_State
 						Return True
@@ -1695,8 +1692,7 @@ Public Class P2100_EMV
 
 	''' <summary>Returns the 6 first digits of the cardnumber.</summary>
 	Public Function GetCardBin() As String Implements _P2100_EMV.GetCardBin
-		Dim BIN As String = Left(PAN, 6)
-		Return BIN
+		Return Left(PAN, 6)
 	End Function
 
 #Region "SECURE"

@@ -40,9 +40,7 @@ Partial Friend Class iPOS
                 Dim hostParts() As String = Value.Split(CChar(":"))
 
                 If hostParts.Length = 2 Then
-                    Dim ip As String = hostParts(0)
-
-                    If IPAddress.TryParse(ip, Nothing) Then
+                    If IPAddress.TryParse(hostParts(0), Nothing) Then
                         If IsNumeric(hostParts(1)) Then
                             _myAuthHost = Value
                         End If
@@ -67,9 +65,7 @@ Partial Friend Class iPOS
                 Dim hostParts() As String = Value.Split(CChar(":"))
 
                 If hostParts.Length = 2 Then
-                    Dim ip As String = hostParts(0)
-
-                    If IPAddress.TryParse(ip, Nothing) Then
+                    If IPAddress.TryParse(hostParts(0), Nothing) Then
                         If IsNumeric(hostParts(1)) Then
                             _mySecAuthHost = Value
                         End If
@@ -1456,10 +1452,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Private Function getHeader(ByVal sType As sendType, ByVal seqNbr As String, ByVal cdoCMD As String, Optional ByVal strEcho As String = "", Optional ByVal rspResult As Boolean = True) As String
         Dim retStr As String = String.Empty
-        Dim cdo As String = String.Empty
         Dim Hx As New Hexxa
-
-        cdo = cdoSA_iPOS
 
         Select Case sType
             Case sendType.CMDBeg
@@ -1487,7 +1480,7 @@ Partial Friend Class iPOS
         If Len(strEcho) > 1 Then retStr += TLVFactory(iPOS.pdoEcho, Hx.StrToHex(strEcho))
         retStr += cdoCMD
 
-        retStr = TLVFactory(cdo, retStr)
+        retStr = TLVFactory(cdoSA_iPOS, retStr)
 
         Return retStr
     End Function

@@ -444,7 +444,7 @@ Public Class P2100_EMV
 		For Each singlePort As String In terminalComPorts
 			terminalComPort = Val(System.Text.RegularExpressions.Regex.Match(singlePort, "\d+$").Value)
 			ret = Connect(terminalComPort)
-			If ret = 1 Then
+			If ret = OK Then
 				If Not stayConnected Then
 					Disconnect()
 				End If
@@ -637,7 +637,7 @@ Public Class P2100_EMV
 	''' <summary>Puts the terminal in RequestCard state, and output's a code depending on what kind of card was swiped.</summary>
 	''' <param name="TransactionType">R=retur, </param>
 	Private Function RequestCard(ByVal TransactionType As Char) As Integer
-		If doiPOS.iPOS_NewCustomer(TransactionType) = 1 Then
+		If doiPOS.iPOS_NewCustomer(TransactionType) = OK Then
 			CurrentDLLEventState = DLL_Event_States.RequestCard
 
 			TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_CARD

@@ -564,7 +564,7 @@ Partial Friend Class iPOS
     End Enum
 
     ''' <summary>
-    ''' response_Info passes these values as plain integers in actionType.
+    ''' response_Info passes these values in actionType, an Integer.
     ''' </summary>
     Private Enum InfoEventActionTypes
         NONE = 0
@@ -1640,7 +1640,7 @@ Partial Friend Class iPOS
 
         ' The four keys hold up to four lines of display text. They become the four text arguments
         ' of the Info event below.
-        If cdoDIRESPONSECONTROL.ContainsKey("1DFE104") Or cdoDIRESPONSECONTROL.ContainsKey("2DFE104") Or cdoDIRESPONSECONTROL.ContainsKey("3DFE104") Or cdoDIRESPONSECONTROL.ContainsKey("4DFE104") Then
+        If cdoDIRESPONSECONTROL.ContainsKey(pdoDIForce1) Or cdoDIRESPONSECONTROL.ContainsKey(pdoDIForce2) Or cdoDIRESPONSECONTROL.ContainsKey(pdoDIForce3) Or cdoDIRESPONSECONTROL.ContainsKey(pdoDIForce4) Then
 
 
             If cdoDIRESPONSECONTROL.ContainsKey(pdoTextId) Then
@@ -1649,7 +1649,7 @@ Partial Friend Class iPOS
                 ' ResponseRequired. A value of 0 means the text is only shown.
                 Select Case cdoDIRESPONSECONTROL(pdoTextId)
                     Case "36" ' Try Again
-                        actionType = 2
+                        actionType = InfoEventActionTypes.ForceMagStripe
                     Case "60" ' Enter Card information
                         ' P2100_EMV.PAN is split at "=". This prompt is answered with the part
                         ' after it, and prompt 260 with the part before it. Without a "=" the
@@ -1672,7 +1672,7 @@ Partial Friend Class iPOS
                                 strCodeToReturn = "NO"
                             End If
                         Else
-                            actionType = 7
+                            actionType = InfoEventActionTypes.ResponseRequired
                         End If
                     Case "61" ' Press OK to open drawer
                         strCodeToReturn = "NO"
@@ -1689,9 +1689,9 @@ Partial Friend Class iPOS
                         myP2100.AddStatus(P2100_EMV.TransactionStatusEnum.WAITING_FOR_PIN)
                         myP2100.AddStatus(P2100_EMV.TransactionStatusEnum.REQUIRE_PIN)
                     Case "78" ' Credit not allowed 
-                        actionType = 4
+                        actionType = InfoEventActionTypes.CallAcquirer
                     Case "79", "80" ' Attention
-                        actionType = 3
+                        actionType = InfoEventActionTypes.EnterControlNumber
                     ' pdoAIP stands here for the text id "82". The prompt is confirmed with EB
                     ' after a one-second pause. For magnetic cards only, the stored result is then
                     ' reported as the Authorize event, and it counts as approved only when
@@ -1746,14 +1746,14 @@ Partial Friend Class iPOS
                                 strCodeToReturn = "NO"
                             End If
                         Else
-                            actionType = 7
+                            actionType = InfoEventActionTypes.ResponseRequired
                         End If
                     Case "261"
-                        actionType = 7
+                        actionType = InfoEventActionTypes.ResponseRequired
 
                     Case "274"
                         P2100_EMV.PAN = ""
-                        actionType = 7
+                        actionType = InfoEventActionTypes.ResponseRequired
                 End Select
 
 
@@ -1779,12 +1779,12 @@ Partial Friend Class iPOS
                 intKbdInMax = 0
             End If
             ' Check if the Reply should be showed
-            If actionType = 0 Or actionType = 1 Then
+            If actionType = InfoEventActionTypes.NONE Or actionType = InfoEventActionTypes.Unknown Then
                 ' Only a plain text prompt (0 or 1) can be turned into ResponseRequired, and only
                 ' by a force value whose hex form is "FF".
                 If cdoDIRESPONSECONTROL.ContainsKey(pdoDIForce) Then
                     If Hx.StrToHex(CStr(cdoDIRESPONSECONTROL(pdoDIForce))) = "FF" Then
-                        actionType = 7
+                        actionType = InfoEventActionTypes.ResponseRequired
                     End If
                 End If
             End If
@@ -1812,7 +1812,7 @@ Partial Friend Class iPOS
                         myP2100.SetCardData("")
                         myP2100.RemoveStatus(P2100_EMV.TransactionStatusEnum.CARD_OK)
                         myP2100.RemoveStatus(P2100_EMV.TransactionStatusEnum.CARD_INSERTED)
-                        actionType = 6
+                        actionType = InfoEventActionTypes.CardRemoved
 
                         ' Outside a transaction and with no authorisation pending, this event is a
                         ' plain card removal. The till is told, and the status waits for the next
@@ -1845,7 +1845,7 @@ Partial Friend Class iPOS
 
                     Case "03" ' Hello again
                         myP2100.CardInserted(True)
-                        actionType = 5
+                        actionType = InfoEventActionTypes.CardInserted
                         myP2100.FireEvent(P2100_EMV.FireEventETypes.Info, 0, "", "", "", "", actionType, strEndFncCode, strKbdKey, intKbdInMax, "", "")
                         Exit Sub
 

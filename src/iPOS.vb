@@ -1519,9 +1519,7 @@ Partial Friend Class iPOS
         ElseIf hexLength.Length = 3 Then
             hexLength = "820" & hexLength
         ElseIf hexLength.Length = 4 Then
-            ' pdoAIP is used here only because its text is "82", the prefix for a two-byte length.
-            ' It is not acting as the EMV tag here.
-            hexLength = iPOS.pdoAIP & hexLength
+            hexLength = "82" & hexLength
         End If
         Return strTag & hexLength & strValue
     End Function
@@ -1692,12 +1690,12 @@ Partial Friend Class iPOS
                         actionType = InfoEventActionTypes.CallAcquirer
                     Case "79", "80" ' Attention
                         actionType = InfoEventActionTypes.EnterControlNumber
-                    ' pdoAIP stands here for the text id "82". The prompt is confirmed with EB
+                    ' Prompt 82 is confirmed with EB
                     ' after a one-second pause. For magnetic cards only, the stored result is then
                     ' reported as the Authorize event, and it counts as approved only when
                     ' LatestResponseCode is "00". Chip card results are reported from card event
                     ' 02 or from response_Pay instead.
-                    Case pdoAIP
+                    Case "82"
 
                         InfoResponseincNbr = CInt(Hx.HexToStr(CType(CallbackList(2), splitter.TLV).Value))
                         InfoResponseEcho = Hx.HexToStr(CType(CallbackList(3), splitter.TLV).Value)

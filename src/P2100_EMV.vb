@@ -154,8 +154,6 @@ Public Class P2100_EMV
 	Protected Shared PINTimer As Thread
 	Protected Shared PINTimerRunning As Boolean = False
 
-	'To Be deleted
-	''' <summary>YET!</summary>
 	Protected Shared TermActive As Boolean
 	Protected Shared PersNo As String
 	Protected Shared Return_Password As String
@@ -1302,7 +1300,6 @@ Public Class P2100_EMV
 		Return GetSetting(REGISTRY_SETTINGS_KEY_NAME, "Settings", "LogFile", "C:\Talnedor.log")
 	End Function
 
-	''' <remarks>NEW FUNCTION</remarks>
 	Public Function GetNetworkError() As Integer Implements _P2100_EMV.GetNetworkError
 		Return NetError
 	End Function
@@ -1508,7 +1505,7 @@ Public Class P2100_EMV
 	End Sub
 #End Region
 
-#Region "REMOVE BEFORE LIVE"
+#Region "BEEP, CAPTURE, MANUAL TRANSACTION AND CONNECTION STATE"
 	Public Function BeginManualTransaction(ByVal amount As String, ByVal vat As String, ByVal personnummer As String, ByVal cardNumber As String, ByVal validMMYY As String, ByVal ID As String, Optional ByVal currency As String = "", Optional ByVal DirectCapture As Boolean = True) As String Implements _P2100_EMV.BeginManualTransaction
 		Return String.Empty
 	End Function
@@ -1540,7 +1537,7 @@ Public Class P2100_EMV
 
 #End Region
 
-#Region "REMOVE BEFORE LIVE 5500"
+#Region "DAR AND KEYS"
 	''' <summary>Does nothing atm.</summary>
 	''' <remarks>See GetCardData.</remarks>
 	Public Function DAR() As String Implements _P2100_EMV.DAR
@@ -1559,7 +1556,7 @@ Public Class P2100_EMV
 
 #End Region
 
-#Region ""
+#Region "WEB TIMEOUT"
 
 	Public Sub SetWebTimeout(ByVal timeoutMS As Integer) Implements _P2100_EMV.SetWebTimeout
 	End Sub
@@ -1806,7 +1803,7 @@ Public Class P2100_EMV
 
 #End Region
 
-#Region "NEW ENUM FOR TRANSACTION STATUS"
+#Region "ENUM FOR TRANSACTION STATUS"
 	''' <summary>
 	''' Status code for transaction.
 	''' </summary>

@@ -805,16 +805,16 @@ Public Class P2100_EMV
 
 				End If
 
-				Dim nb As Integer = 0
+				Dim netErrorCode As Integer = 0
 				If IsNumeric(val7) Then
-					nb = Convert.ToInt32(val7)
+					netErrorCode = Convert.ToInt32(val7)
 				End If
-				If nb <> 0 Then
-					NetError = nb
+				If netErrorCode <> 0 Then
+					NetError = netErrorCode
 					TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
 				End If
 
-				Dim args As New AuthorizeEventArgs(Convert.ToBoolean(val1), Convert.ToString(val2), Convert.ToString(val3), Convert.ToString(val4), Convert.ToString(val5), Convert.ToString(val6), Convert.ToString(val9), Convert.ToString(val10), nb, Convert.ToString(val8))
+				Dim args As New AuthorizeEventArgs(Convert.ToBoolean(val1), Convert.ToString(val2), Convert.ToString(val3), Convert.ToString(val4), Convert.ToString(val5), Convert.ToString(val6), Convert.ToString(val9), Convert.ToString(val10), netErrorCode, Convert.ToString(val8))
 				Dim t As New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
 				parameters(1) = args
 				t.Start(parameters)

@@ -1664,7 +1664,7 @@ Partial Friend Class iPOS
                                 InfoResponseincNbr = CInt(Hx.HexToStr(CType(CallbackList(2), splitter.TLV).Value))
                                 InfoResponseEcho = Hx.HexToStr(CType(CallbackList(3), splitter.TLV).Value)
                                 System.Threading.Thread.Sleep(600)
-                                Dim retVar1 As Integer = iPOS_Info_Response(panParts(1), strCodeToReturn)
+                                iPOS_Info_Response(panParts(1), strCodeToReturn)
                                 Exit Sub
                             Else
                                 strCodeToReturn = "NO"
@@ -1678,7 +1678,7 @@ Partial Friend Class iPOS
                         strCodeToReturn = "EB"
                         InfoResponseincNbr = CInt(Hx.HexToStr(CType(CallbackList(2), splitter.TLV).Value))
                         InfoResponseEcho = Hx.HexToStr(CType(CallbackList(3), splitter.TLV).Value)
-                        Dim retVar1 As Integer = iPOS_Info_Response("", strCodeToReturn)
+                        iPOS_Info_Response("", strCodeToReturn)
                         Exit Sub
                     Case "68" ' Wait for card
                         myP2100.AddStatus(P2100_EMV.TransactionStatusEnum.WAITING_FOR_FSB)
@@ -1702,7 +1702,7 @@ Partial Friend Class iPOS
                         Try
                             strCodeToReturn = "EB"
                             System.Threading.Thread.Sleep(1000)
-                            Dim retVar1 As Integer = iPOS_Info_Response("", strCodeToReturn)
+                            iPOS_Info_Response("", strCodeToReturn)
                         Catch ex As Exception
                         End Try
                         Dim approved As Boolean = False
@@ -1738,7 +1738,7 @@ Partial Friend Class iPOS
                                 InfoResponseincNbr = CInt(Hx.HexToStr(CType(CallbackList(2), splitter.TLV).Value))
                                 InfoResponseEcho = Hx.HexToStr(CType(CallbackList(3), splitter.TLV).Value)
                                 System.Threading.Thread.Sleep(600)
-                                Dim retVar1 As Integer = iPOS_Info_Response(panParts(0), strCodeToReturn)
+                                iPOS_Info_Response(panParts(0), strCodeToReturn)
                                 Exit Sub
                             Else
                                 strCodeToReturn = "NO"
@@ -1908,7 +1908,7 @@ Partial Friend Class iPOS
 
         InfoResponseincNbr = CInt(Hx.HexToStr(CType(CallbackList(2), splitter.TLV).Value))
         InfoResponseEcho = Hx.HexToStr(CType(CallbackList(3), splitter.TLV).Value)
-        Dim retVar As Integer = iPOS_Info_Response(respMessage, strCodeToReturn)
+        iPOS_Info_Response(respMessage, strCodeToReturn)
 
     End Sub
 

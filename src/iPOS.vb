@@ -1918,7 +1918,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Private Sub response_Init(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -1935,7 +1935,7 @@ Partial Friend Class iPOS
         i = myArrayList.Count - 1
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             If syncObj.callingFunction = CallingFunctionEnum.iPOS_Init Then
 
                 syncObj.sync.Set()
@@ -1998,7 +1998,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Private Sub response_Connect(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2013,7 +2013,7 @@ Partial Friend Class iPOS
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
 
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             If syncObj.callingFunction = CallingFunctionEnum.iPOS_Connect Then
 
                 syncObj.sync.Set()
@@ -2242,14 +2242,14 @@ Partial Friend Class iPOS
     Private Sub response_Maintenance(ByVal tlvStruct As Object)
 
         Dim tmpStr As String = "NOK"
-        Dim FirstStruct As splitter
+        Dim tlvSplitter As splitter
         Dim j As Integer
         Dim mntanceInfo As String = ""
         Dim cdoPARENTSTRUCTURE As Hashtable
         Dim cdoPARENTSTRUCTUREValue As New Hashtable
         Dim Hx As Hexxa
 
-        FirstStruct = New splitter
+        tlvSplitter = New splitter
         cdoPARENTSTRUCTURE = New Hashtable
 
         ' ----------------- Response from iPOS after "OP_MAINTENANCE"
@@ -2276,7 +2276,7 @@ Partial Friend Class iPOS
                 j = myArrayList.Count - 1
                 cdoPARENTSTRUCTURE = CType(P2100_EMV.tagHT(CType(myArrayList(j), splitter.TLV).Tag), Hashtable)
 
-                If Not FirstStruct.getStructure(cdoPARENTSTRUCTURE, cdoPARENTSTRUCTUREValue, CType(myArrayList(j), splitter.TLV).Value) Then
+                If Not tlvSplitter.getStructure(cdoPARENTSTRUCTURE, cdoPARENTSTRUCTUREValue, CType(myArrayList(j), splitter.TLV).Value) Then
 
                     syncObj.sync.Set()
 
@@ -2466,7 +2466,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Private Sub response_Status(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2478,7 +2478,7 @@ Partial Friend Class iPOS
         i = myArrayList.Count - 1
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             Exit Sub
         Else
             If cdoSTRUCTUREVALUE.Contains(pdoCurrState) Then
@@ -2528,7 +2528,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Private Sub response_Request_Data(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer 'seq num
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2540,7 +2540,7 @@ Partial Friend Class iPOS
         Dim j As Integer = myArrayList.Count - 1
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(j), splitter.TLV).Tag), Hashtable)
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(j), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(j), splitter.TLV).Value) Then
             Exit Sub
         Else
 
@@ -2569,7 +2569,7 @@ Partial Friend Class iPOS
 
     Private Sub response_Message(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2581,7 +2581,7 @@ Partial Friend Class iPOS
         i = myArrayList.Count - 1
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             Exit Sub
         Else
             If cdoSTRUCTUREVALUE.ContainsKey(pdoTextId) Then
@@ -2657,7 +2657,7 @@ Partial Friend Class iPOS
 
     Private Sub response_Status_Change(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2671,7 +2671,7 @@ Partial Friend Class iPOS
         i = myArrayList.Count - 1
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             Exit Sub
         Else
             If cdoSTRUCTUREVALUE.ContainsKey(pdoStateChange) Then
@@ -2714,7 +2714,7 @@ Partial Friend Class iPOS
 
     Private Sub response_Get_Card_Data(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim oel As String = ""
         Dim tmpHx As New Hexxa
@@ -2731,7 +2731,7 @@ Partial Friend Class iPOS
         i = myArrayList.Count - 1
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             Exit Sub
         Else
 
@@ -2753,7 +2753,7 @@ Partial Friend Class iPOS
 
     Private Sub response_Read_Write_Card(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim tmpStr As String = ""
         Dim Hx As New Hexxa
@@ -2774,7 +2774,7 @@ Partial Friend Class iPOS
         i = myArrayList.Count - 1
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
 
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             Exit Sub
         Else
 
@@ -2840,7 +2840,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Private Sub response_Func_Selected(ByVal tlvStruct As Object)
 
-        Dim toValid As New splitter
+        Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2863,7 +2863,7 @@ Partial Friend Class iPOS
         ' new customer
         ArneHT = P2100_EMV.tagHT
         cdoSTRUCTURE = CType(ArneHT(CType(myArrayList(i), splitter.TLV).Tag), Hashtable)
-        If Not toValid.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
+        If Not tlvSplitter.getStructure(cdoSTRUCTURE, cdoSTRUCTUREVALUE, CType(myArrayList(i), splitter.TLV).Value) Then
             Exit Sub
         End If
 

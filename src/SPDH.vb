@@ -12,7 +12,7 @@ Friend Class SPDH
     ''' short or empty text on short input. Hashtable.Add throws if valHT already has a key.
     ''' </summary>
     Sub splitSPDH(ByVal inString As String, ByRef valHT As Hashtable)
-        Dim hex As New Hexxa
+        Dim hex As New HexConverter
         Dim i As Integer = 1
 
         valHT.Add("DeviceType", Mid(inString, i, 2)) : i += 2

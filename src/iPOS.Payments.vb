@@ -33,12 +33,12 @@ Partial Friend Class iPOS
     ''' 1 when the host accepted it, -1 when not, -10 on a failed send, -40 on timeout.
     ''' </summary>
     Public Function iPOS_Corr(ByVal authNo As String) As Integer
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
         Return SendAndWait(TLVFactory(cdoOP_CORR, TLVFactory(pdoAuthorisationCode, Hx.StrToHex(authNo))), CallingFunctionEnum.iPOS_Corr, "iPOS_Corr", syncTimeout)
     End Function
 
     Private Function SendTransaction(ByVal command As String, ByVal calling As CallingFunctionEnum, ByVal echo As String, ByVal timeout As Integer, ByVal amount As String, ByVal vat As String, ByVal currency As String, ByVal cashier As String, ByVal invoiceID As String) As Integer
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
         Dim SendVar As String
 
         tInfo.amount = amount
@@ -114,7 +114,7 @@ Partial Friend Class iPOS
     ''' into Auth and is answered NOK.
     ''' </summary>
     Private Sub response_Send_host(ByVal tlvStruct As Object)
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
         Dim myArrayList As ArrayList = CType(tlvStruct, ArrayList)
         Dim seqNbr As String = Hx.HexToStr(CType(myArrayList(2), splitter.TLV).Value)
         Dim echo As String = Hx.HexToStr(CType(myArrayList(3), splitter.TLV).Value)

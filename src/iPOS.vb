@@ -603,7 +603,7 @@ Partial Friend Class iPOS
         Dim SendVar As String = String.Empty
         Dim comVar As String = String.Empty
         Dim ipParts() As String
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         If setupPath.Length > 64 Then setupPath = Left(setupPath, 64)
         ' The truncated path is the one that is created and the one that is sent.
@@ -701,7 +701,7 @@ Partial Friend Class iPOS
     ''' if sending fails and -40 when no reply comes in time.
     ''' </summary>
     Public Function iPOS_Connect(ByVal termID As String, Optional ByVal IPAdress As String = "") As Integer
-        Dim Hx As New Hexxa, SendVar As String = String.Empty, comVar As String = String.Empty
+        Dim Hx As New HexConverter, SendVar As String = String.Empty, comVar As String = String.Empty
         Dim PedType As String = ""
         Dim PedId As String = ""
 
@@ -869,7 +869,7 @@ Partial Friend Class iPOS
     ''' echo is passed, so the header carries none.
     ''' </summary>
     Public Function iPOS_NewCustomer(Optional ByVal Type As Char = "P"c) As Integer
-        Dim SendVar As String, Hx As New Hexxa
+        Dim SendVar As String, Hx As New HexConverter
 
         If Not (Type = "P" Or Type = "R" Or Type = "X") Then
             Return -60
@@ -1020,7 +1020,7 @@ Partial Friend Class iPOS
     End Function
 
     Public Function iPOS_New_Parameters() As Integer
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
         Dim SendVar As String = TLVFactory(cdoOP_NEW_PARAMETERS, "")
 
         SendVar = getHeader(sendType.CMDBeg, CStr(incNum), SendVar, "iPOS_NEW_PARAMETERS")
@@ -1056,7 +1056,7 @@ Partial Friend Class iPOS
     Public Function iPOS_Read_Write_Card(ByVal displayStr_1 As String, ByVal displayStr_2 As String) As Integer
         Dim SendVar As String = ""
         Dim dspVar As String = ""
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         SendVar += TLVFactory(pdoReaderCMD, Hx.StrToHex("3")) ' Read and Write 
 
@@ -1090,7 +1090,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Public Function iPOS_Info_Response(Optional ByVal KeyVal As String = "", Optional ByVal EndFuncSel As String = "") As Integer
         Dim SendVar As String = ""
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         If KeyVal.Length > 32 Then Return -20
         If EndFuncSel.Length > 2 Then Return -20
@@ -1113,7 +1113,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Public Function iPOS_Get_Card_Data(ByVal Track1 As Boolean, ByVal Track2 As Boolean, ByVal Track3 As Boolean) As Integer
         Dim SendVar As String = ""
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         If (Track1) Then
             SendVar += TLVFactory(pdoTrack1, "FF")
@@ -1148,7 +1148,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Public Function iPOS_Put_Card_Data(ByVal MagStripeRead As Boolean, Optional ByVal PAN As String = "", Optional ByVal Track1 As String = "", Optional ByVal Track2 As String = "", Optional ByVal Track3 As String = "") As Integer
         Dim SendVar As String = ""
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         If (MagStripeRead) Then
             SendVar += TLVFactory(pdoCardInputIndicator, "31")
@@ -1197,7 +1197,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Public Function iPOS_Maintenance(ByVal TypeOfFunction As String, ByRef ResponseStr As String, Optional ByVal UserPW As String = "", Optional ByVal LogFileName As String = "") As Integer
         Dim SendVar As String = ""
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
         ResponseStr = ""
 
         Select Case TypeOfFunction
@@ -1452,7 +1452,7 @@ Partial Friend Class iPOS
     ''' </summary>
     Private Function getHeader(ByVal sType As sendType, ByVal seqNbr As String, ByVal cdoCMD As String, Optional ByVal strEcho As String = "", Optional ByVal rspResult As Boolean = True) As String
         Dim retStr As String = String.Empty
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         Select Case sType
             Case sendType.CMDBeg
@@ -1610,7 +1610,7 @@ Partial Friend Class iPOS
         Const pdoDIForce4 As String = "4DFE104"
 
         Dim strKbdEndFnc As String = String.Empty
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
         Dim tlvSplitter As New splitter
         Dim actionType As Integer = 0
         Dim strEndFncCode As String = ""
@@ -1924,7 +1924,7 @@ Partial Friend Class iPOS
         Dim cdoSTRUCTURE As New Hashtable
         Dim cdoSTRUCTUREVALUE As New Hashtable
         Dim tmpStr As String = "NOK"
-        Dim Hx As Hexxa
+        Dim Hx As HexConverter
 
 
         ArneHT = P2100_EMV.tagHT
@@ -1946,7 +1946,7 @@ Partial Friend Class iPOS
             For Each TLVEnumerator As Object In myArrayList
                 Select Case CType(TLVEnumerator, splitter.TLV).Tag
                     Case pdoResult
-                        Hx = New Hexxa
+                        Hx = New HexConverter
                         tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                         Exit For
                 End Select
@@ -2004,7 +2004,7 @@ Partial Friend Class iPOS
         Dim cdoSTRUCTURE As New Hashtable
         Dim cdoSTRUCTUREVALUE As New Hashtable
         Dim tmpStr As String = "NOK"
-        Dim Hx As Hexxa = New Hexxa
+        Dim Hx As HexConverter = New HexConverter
 
         'Responce from iPOS after OP_CONNECT
         ArneHT = P2100_EMV.tagHT
@@ -2089,11 +2089,11 @@ Partial Friend Class iPOS
         'Responce from iPOS after OP_CLOSE
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
 
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2121,11 +2121,11 @@ Partial Friend Class iPOS
 
         'Responce from iPOS after OP_OPEN
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2154,11 +2154,11 @@ Partial Friend Class iPOS
 
         'Responce from iPOS after OP_END
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2182,11 +2182,11 @@ Partial Friend Class iPOS
 
         'Responce from iPOS after OP_CANCEL
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2211,11 +2211,11 @@ Partial Friend Class iPOS
         'Responce from iPOS after OP_CORR
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
 
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2247,7 +2247,7 @@ Partial Friend Class iPOS
         Dim mntanceInfo As String = ""
         Dim cdoPARENTSTRUCTURE As Hashtable
         Dim cdoPARENTSTRUCTUREValue As New Hashtable
-        Dim Hx As Hexxa
+        Dim Hx As HexConverter
 
         tlvSplitter = New splitter
         cdoPARENTSTRUCTURE = New Hashtable
@@ -2259,7 +2259,7 @@ Partial Friend Class iPOS
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2329,11 +2329,11 @@ Partial Friend Class iPOS
 
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
 
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2363,11 +2363,11 @@ Partial Friend Class iPOS
         'Check if responce is "OK"
 
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2395,10 +2395,10 @@ Partial Friend Class iPOS
 
         'Check if responce is "OK"
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2433,11 +2433,11 @@ Partial Friend Class iPOS
         'Check if responce is "OK"
 
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2545,13 +2545,13 @@ Partial Friend Class iPOS
         Else
 
             If cdoSTRUCTUREVALUE.ContainsKey(pdoSeqNbr) Then
-                Dim Hx As New Hexxa
+                Dim Hx As New HexConverter
                 i = CInt(Hx.HexToStr(CStr(cdoSTRUCTUREVALUE(pdoSeqNbr))))
             Else
                 For Each tlvTag As Object In myArrayList
                     Select Case CType(tlvTag, splitter.TLV).Tag
                         Case pdoResult
-                            Dim Hx As New Hexxa
+                            Dim Hx As New HexConverter
                             i = CInt(Hx.HexToStr(CType(tlvTag, splitter.TLV).Value))
                             Exit For
                     End Select
@@ -2603,11 +2603,11 @@ Partial Friend Class iPOS
         'Check if responce is "OK"
 
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2631,10 +2631,10 @@ Partial Friend Class iPOS
 
         'Check if responce is "OK"
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select
@@ -2717,7 +2717,7 @@ Partial Friend Class iPOS
         Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim oel As String = ""
-        Dim tmpHx As New Hexxa
+        Dim tmpHx As New HexConverter
 
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2756,7 +2756,7 @@ Partial Friend Class iPOS
         Dim tlvSplitter As New splitter
         Dim i As Integer
         Dim tmpStr As String = ""
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2846,7 +2846,7 @@ Partial Friend Class iPOS
         Dim cdoSTRUCTURE As New Hashtable
         Dim cdoSTRUCTUREVALUE As New Hashtable
         Dim oel As String = String.Empty
-        Dim Hx As New Hexxa
+        Dim Hx As New HexConverter
 
         Dim respVar As String
 
@@ -2876,11 +2876,11 @@ Partial Friend Class iPOS
         Dim tmpStr As String = "NOK"
 
         For Each TLVEnumerator As Object In CType(tlvStruct, ArrayList)
-            Dim Hx As Hexxa
+            Dim Hx As HexConverter
             Select Case CType(TLVEnumerator, splitter.TLV).Tag
 
                 Case pdoResult
-                    Hx = New Hexxa
+                    Hx = New HexConverter
                     tmpStr = Hx.HexToStr(CType(TLVEnumerator, splitter.TLV).Value)
                     Exit For
             End Select

@@ -90,7 +90,7 @@ Friend Class splitter
 
     Function getStructure(ByRef tagHT As Hashtable, ByRef valHT As Hashtable, ByVal inString As String) As Boolean
         Dim disEn As DictionaryEntry = Nothing
-        Dim hex As New Hexxa
+        Dim hex As New HexConverter
 
         Dim enumerator As IEnumerator
         Try

@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 <Guid("32C3B3D6-5F16-40c5-9315-099DBA53C55E")> _
 <ComVisible(False)> _
 <ClassInterface(ClassInterfaceType.None)> _
-Friend Class Hexxa
+Friend Class HexConverter
 
     ' =============================================
     ' === Convert string to hex and hex to string ===

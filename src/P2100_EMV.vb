@@ -1074,7 +1074,6 @@ Public Class P2100_EMV
 	End Sub
 
 	Public Function CheckTalnedorMaintenance() As String Implements _P2100_EMV.CheckTalnedorMaintenance
-		Dim ret As String = "0,,,"
 		Dim responseOutput(6) As String
 		Dim TalnedorID As String = String.Empty
 		Dim TalnedorMessageCode As String = String.Empty
@@ -1083,7 +1082,6 @@ Public Class P2100_EMV
 
 
 		Dim HTTP_TALNEDOR_Response As System.Net.HttpWebResponse = Nothing
-		Dim SecurePageId As Integer = -1
 		Dim strServerSecure As String = "secure.gateway.example"
 		Dim HTTP_TELLUS_TALNEDOR_REQUEST = DirectCast(System.Net.WebRequest.Create("https://" & strServerSecure & "/POS/Maintenance"), System.Net.HttpWebRequest)
 		HTTP_TELLUS_TALNEDOR_REQUEST.Timeout = 60000

@@ -2471,7 +2471,6 @@ Partial Friend Class iPOS
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
         Dim cdoSTRUCTUREVALUE As New Hashtable
-        Dim oel As String = String.Empty
 
         ArneHT = P2100_EMV.tagHT
         Dim myArrayList As ArrayList = CType(tlvStruct, ArrayList)
@@ -2487,10 +2486,6 @@ Partial Friend Class iPOS
                 SetState("")
             End If
 
-
-            If cdoSTRUCTUREVALUE.ContainsKey(cdoStatus) Then
-                oel = CStr(cdoSTRUCTUREVALUE(pdoCurrState))
-            End If
 
             syncObj.OK = True
 
@@ -2574,7 +2569,6 @@ Partial Friend Class iPOS
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
         Dim cdoSTRUCTUREVALUE As New Hashtable
-        Dim oel As String = String.Empty
 
         ArneHT = P2100_EMV.tagHT
         Dim myArrayList As ArrayList = CType(tlvStruct, ArrayList)
@@ -2664,7 +2658,6 @@ Partial Friend Class iPOS
         Dim cdoSTRUCTUREVALUE As New Hashtable
         Dim stringCtrl As String
 
-        Dim oel As String = String.Empty
 
         ArneHT = P2100_EMV.tagHT
         Dim myArrayList As ArrayList = CType(tlvStruct, ArrayList)
@@ -2716,8 +2709,6 @@ Partial Friend Class iPOS
 
         Dim tlvSplitter As New splitter
         Dim i As Integer
-        Dim oel As String = ""
-        Dim tmpHx As New HexConverter
 
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
@@ -2845,7 +2836,6 @@ Partial Friend Class iPOS
         Dim ArneHT As Hashtable
         Dim cdoSTRUCTURE As New Hashtable
         Dim cdoSTRUCTUREVALUE As New Hashtable
-        Dim oel As String = String.Empty
         Dim Hx As New HexConverter
 
         Dim respVar As String

@@ -142,7 +142,7 @@ StartCheckingForCard:
                             Dim RawPan As String = SplitPan(0)
                             Dim Exp As String = Mid(SplitPan(1), 5, 1)
                             Dim ServiceCode As String = Mid(SplitPan(1), 6, 1)
-                            Dim PinVeryfy As String = Mid(SplitPan(1), 7, 1)
+                            Dim PinVerify As String = Mid(SplitPan(1), 7, 1)
 
                             ' Bit 16 is cleared first so that only service code "2" leaves it set.
                             TransactionStatus = TransactionStatus And Not 16
@@ -160,7 +160,7 @@ StartCheckingForCard:
 
                             ' Default to check any PIN
                             TransactionStatus = TransactionStatus And Not 32
-                            Select Case PinVeryfy
+                            Select Case PinVerify
 
                                 Case "0" '  No PIN
                                     TransactionStatus = TransactionStatus Or 32

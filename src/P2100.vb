@@ -75,7 +75,7 @@ Partial Public Class P2100
 
         ' This flag is Shared, so every instance is affected. While it is False, FindTerminal
         ' returns -1 when no ports exist instead of throwing.
-        TROW_EXCEPTION = False
+        THROW_EXCEPTION = False
     End Sub
 
     ''' <summary>
@@ -256,7 +256,7 @@ Partial Public Class P2100
         TerminalOutString = Chr(27) & "[0c"
         ports = GetPortsAsArray()
         If ports.Length = 0 Then
-            If TROW_EXCEPTION Then
+            If THROW_EXCEPTION Then
                 Throw New Exception("No COM-ports available!")
             End If
             Return foundPort
@@ -450,7 +450,7 @@ Partial Public Class P2100
     Protected Shared PINSTR As String = ""
     Protected Shared RawPinData As String
 
-    Protected Shared TROW_EXCEPTION As Boolean 'Should an error throw an exception?
+    Protected Shared THROW_EXCEPTION As Boolean 'Should an error throw an exception?
     Protected Shared TransactionActive As Boolean
 
     Protected Shared CCTimer As Thread

@@ -20,7 +20,7 @@ Partial Public Class P2100
         Start_Amount_Timer = TransactionStatusEnum.WAITING_FOR_AMOUNT
         PIN_OK = TransactionStatusEnum.PIN_ENTERED
         PIN_NOK = TransactionStatusEnum.NO_PIN
-        PIN_first = TransactionStatusEnum.ABORT_BY_CUSTOMER
+        Aborted_by_customer = TransactionStatusEnum.ABORT_BY_CUSTOMER
         wait_CardRemove = &H200000
         Timeout_after_DebitCredit_answer = &H400000
         Timeout_after_PIN_entered = &H800000
@@ -70,7 +70,7 @@ StartCheckingForCard:
                     ' Check for pressed keys
                 ElseIf Asc(Left(szInBuffer, 1)) = 48 Or Left(szInBuffer, 2) = "1B" Or Asc(Left(szInBuffer, 1)) = 27 Then
                     ' Start new transaction first:
-                    If Not ManagedTransaction Then HFT_StartCard3()
+                    If Not ManagedTransaction Then HFT_RestartCard()
 
                     ' Key input is passed on unparsed with the last flag True. The loop keeps
                     ' polling whether or not the transaction is managed.
@@ -82,7 +82,7 @@ StartCheckingForCard:
                     GoTo WaitForNextRead
                 ElseIf InStr(szInBuffer, "P72") <> 0 Then
                     ' Start new transaction first:
-                    If Not ManagedTransaction Then HFT_StartCard3()
+                    If Not ManagedTransaction Then HFT_RestartCard()
 
                     Dim CardDrawnEvent As New CardDrawnEventArgs(Left(szInBuffer, CInt(nCount)), PROCESS_CODE, False, False, False, True)
                     CardDrawer = New Thread(AddressOf RaiseCardDrawnEvent)
@@ -339,10 +339,10 @@ StopCheckingForCard:
 
     End Sub
 
-    ' HFT_StartCard3 - start reading card with GUI
+    ' HFT_RestartCard - start reading card with GUI
     ' No GUI used when doing card data
 
-    Private Function HFT_StartCard3() As Integer
+    Private Function HFT_RestartCard() As Integer
 
         ' Shows the start screens and resets PAN, PROCESS_CODE and PIN for a new transaction. It
         ' returns the PS101WriteString count.
@@ -391,7 +391,7 @@ StopCheckingForCard:
     ' HFT_StartCardCardFail - start reading card with GUI AND CARD FAIL MESSAGE
     'No GUI used when doing card data
     Private Function HFT_StartCardCardFail() As Integer
-        ' Unlike HFT_StartCard3, this leaves PAN, PROCESS_CODE and PIN unchanged, so the caller's
+        ' Unlike HFT_RestartCard, this leaves PAN, PROCESS_CODE and PIN unchanged, so the caller's
         ' values survive.
         Dim szOutBuffer As String = ""
         Dim nCount As Integer

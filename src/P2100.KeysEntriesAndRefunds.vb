@@ -396,14 +396,14 @@ EndOfSub:
 
     Public Function DelKey(ByVal password As String) As Integer Implements _P2100.DelKey
 
-        Dim html As String
+        Dim reply As String
         Dim msg As String
         Dim length As Integer = 0, ReturnCode As Integer = 0
         Dim buffer As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;" & _
     ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;" & _
     ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
 
-        html = ""
+        reply = ""
 
         If password <> GetSupervisorPass() Then
             Return -10
@@ -413,13 +413,13 @@ EndOfSub:
         length = PS101WriteReadString(msg, Len(msg), buffer, 200, 800)
 
         If length > 0 Then
-            html = Left(buffer, length)
+            reply = Left(buffer, length)
         Else
-            html = ""
+            reply = ""
         End If
-        html = CStr01(html)
+        reply = StripNulAndEsc(reply)
 
-        If html = "[0n" Then
+        If reply = "[0n" Then
             ReturnCode = 1
         Else
             ReturnCode = -1
@@ -433,23 +433,23 @@ EndOfSub:
 
         Dim msg As String
         Dim length As Integer = 0
-        Dim html As String
+        Dim reply As String
         Dim buffer As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;" & _
     ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;" & _
     ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
 
-        html = ""
+        reply = ""
 
         msg = Chr(27) & "I"
         length = PS101WriteReadString(msg, Len(msg), buffer, 200, 800)
 
         If length > 0 Then
-            html = Left(buffer, length)
+            reply = Left(buffer, length)
         Else
-            html = ""
+            reply = ""
         End If
 
-        Return html
+        Return reply
 
     End Function
 

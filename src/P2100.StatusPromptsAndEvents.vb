@@ -426,7 +426,7 @@ Partial Public Class P2100
 
         Dim InString As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
         Dim InLen As Integer = 0
-        Dim None As String = ""
+        Dim reply As String = ""
 
         If isK1200 = False Then
             Return False
@@ -447,8 +447,8 @@ Partial Public Class P2100
             Loop
             If InLen > 0 Then
                 InString = Left(InString, InLen)
-                None = CStr01(InString)
-                If None = "1" Then
+                reply = StripNulAndEsc(InString)
+                If reply = "1" Then
                     Return True ' unlocked
                 Else
                     Return False ' not locked or not done
@@ -590,14 +590,14 @@ Partial Public Class P2100
             Loop
             TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_PIN
             If reply = "0C" Then
-                TransactionStatus = TransactionStatus Or _Res.PIN_first
+                TransactionStatus = TransactionStatus Or _Res.Aborted_by_customer
                 StartEventThread(AddressOf RaisePinEnteredEvent, New PinEnteredEventArgs("", "", False, False, True))
             ElseIf Not Is_PINData_OK(reply) Then
                 TransactionStatus = TransactionStatus Or _Res.PIN_NOK
                 StartEventThread(AddressOf RaisePinEnteredEvent, New PinEnteredEventArgs("", "", False, True))
                 If Not ManagedTransaction Then HFT_Amount_Request("", "")
             Else
-                SetPinData(reply, CStr01(GetMAC()))
+                SetPinData(reply, StripNulAndEsc(GetMAC()))
                 TransactionStatus = TransactionStatus Or _Res.PIN_OK
                 StartEventThread(AddressOf RaisePinEnteredEvent, New PinEnteredEventArgs(RawPinData, PIN_MAC, True))
                 If Not ManagedTransaction Then

@@ -95,7 +95,7 @@ WaitingPIN:
                             Application.DoEvents()
                             If tmpbool = True Then
                                 PINTimerRunning = False
-                                If TransactionStatus And _Res.PIN_first Then
+                                If TransactionStatus And _Res.Aborted_by_customer Then
                                     HFT_Cancel()
                                     GoTo Dont_wait
                                 End If
@@ -139,7 +139,7 @@ WaitingDebitCredit:  'We be here waiting for debit/credit answer from AMTtimer
                                     Application.DoEvents()
                                     If tmpbool = True Then
                                         AMTtimerRunning = False
-                                        If TransactionStatus And _Res.PIN_first Then
+                                        If TransactionStatus And _Res.Aborted_by_customer Then
                                             GoTo Dont_wait
                                         End If
                                         If TransactionStatus And _Res.Timeout_after_DebitCredit_answer Then
@@ -469,7 +469,7 @@ Dont_wait:      ' Don't wait anymore
     ''' <summary>
     ''' Removes NUL and ESC characters from a terminal reply and keeps all others in order.
     ''' </summary>
-    Private Function CStr01(ByVal Str As String) As String
+    Private Function StripNulAndEsc(ByVal Str As String) As String
         Dim k, i, LengthOfString As Integer, StrString, AsciiCodeString, OrgString As String
         Dim Var1, Var2 As String
 
@@ -484,7 +484,7 @@ Dont_wait:      ' Don't wait anymore
                 OrgString = OrgString & Var1
             End If
         Next i
-        CStr01 = OrgString
+        StripNulAndEsc = OrgString
     End Function
 
 
@@ -492,7 +492,7 @@ Dont_wait:      ' Don't wait anymore
     ''' A to F become the characters after '9' in ASCII, so each character minus '0' is its nibble
     ''' value. For example, "1A" becomes "1:".
     ''' </summary>
-    Private Function Str_To_HyperStr(ByVal Str As String) As String
+    Private Function HexLettersToNibbleChars(ByVal Str As String) As String
         Dim k, i, LengthOfString As Integer, StrString, AsciiCodeString, OrgString As String
         Dim Var1, Var2 As String
         k = 0
@@ -518,7 +518,7 @@ Dont_wait:      ' Don't wait anymore
             End Select
             OrgString = OrgString & Var1
         Next i
-        Str_To_HyperStr = OrgString
+        HexLettersToNibbleChars = OrgString
     End Function
 
 
@@ -534,7 +534,7 @@ Dont_wait:      ' Don't wait anymore
         lpOutBuffer = lpOutBuffer & "0000000000000000"
         ' Only the hex of the constant is remapped. The command suffix below is appended
         ' afterwards, so its "A" stays a letter.
-        lpOutBuffer = lpOutBuffer & Str_To_HyperStr(StrToHex("TALNEDOR!"))
+        lpOutBuffer = lpOutBuffer & HexLettersToNibbleChars(StrToHex("TALNEDOR!"))
 
         lpOutBuffer = lpOutBuffer & Chr(27) & "["   ' get MAC
         ' DoubleDUKPT selects which of the two MAC commands is sent.
@@ -576,7 +576,7 @@ Dont_wait:      ' Don't wait anymore
         lpOutBuffer = HexToStr(Key) & HexToStr(KCV) & TransAvb & Chr(27) & "[H"
         ' The remapping runs over the whole buffer, including the bytes already converted from
         ' hex.
-        lpOutBuffer = Str_To_HyperStr(lpOutBuffer)
+        lpOutBuffer = HexLettersToNibbleChars(lpOutBuffer)
 
         tmpNoOfBytesWritten = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), _
                                 lpInBuffer, 200, 1000)
@@ -585,7 +585,7 @@ Dont_wait:      ' Don't wait anymore
         Else
             Temp_ACK = ""
         End If
-        Load_Key_GN = CStr01(Temp_ACK)
+        Load_Key_GN = StripNulAndEsc(Temp_ACK)
 
     End Function
 
@@ -609,7 +609,7 @@ Dont_wait:      ' Don't wait anymore
 
         lpOutBuffer = HexToStr(IKSN) & HexToStr(IK) & HexToStr(KCV) & Chr(27) & _
                     "#" & "J"
-        lpOutBuffer = Str_To_HyperStr(lpOutBuffer)
+        lpOutBuffer = HexLettersToNibbleChars(lpOutBuffer)
 
         tmpNoOfBytesWritten = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), _
                                     lpInBuffer, 200, 2000)
@@ -618,7 +618,7 @@ Dont_wait:      ' Don't wait anymore
         Else
             Temp_ACK = ""
         End If
-        Temp_ACK = CStr01(Temp_ACK)
+        Temp_ACK = StripNulAndEsc(Temp_ACK)
         ' An empty reply is replaced with "[0n", so callers never receive an empty string.
         If Temp_ACK = "" Then
             Temp_ACK = "[0n"
@@ -664,7 +664,7 @@ Dont_wait:      ' Don't wait anymore
         HFT_TextTD = lpNoOfBytesWritten    ' Returns lpNoOfBytesWritten
 
     End Function
-    Private Sub HFT_StartCard2()
+    Private Sub HFT_ReadyScreen()
         ' Send "Start Card" screen
         HFT_TextTD("", "Terminal redo", "Dra ditt kort")
     End Sub

@@ -160,7 +160,7 @@ Partial Public Class P2100
             Disconnect()
         End If
 
-        DAR = CStr01(RetVal)
+        DAR = StripNulAndEsc(RetVal)
     End Function
 #End Region
 

@@ -280,7 +280,7 @@ Partial Public Class P2100
                 If Return_Val = OK Then
                     Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                     If Return_Val > 0 Then
-                        Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
+                        Dim Return_Val_Str As String = StripNulAndEsc(Left(TerminalString, Return_Val))
                         If InStr(Return_Val_Str, "HFT") > 0 Then
                             foundPort = portNbr
                             ' isK1200 is Shared. It is set when "HFT507" is seen but is never
@@ -315,7 +315,7 @@ Partial Public Class P2100
                     If Return_Val = OK Then
                         Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                         If Return_Val > 0 Then
-                            Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
+                            Dim Return_Val_Str As String = StripNulAndEsc(Left(TerminalString, Return_Val))
                             If InStr(Return_Val_Str, "HFT") > 0 Then
                                 foundPort = portNbr
                                 If InStr(Return_Val_Str, "HFT507") > 0 Then
@@ -348,7 +348,7 @@ Partial Public Class P2100
                 If Return_Val = OK Then
                     Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                     If Return_Val > 0 Then
-                        Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
+                        Dim Return_Val_Str As String = StripNulAndEsc(Left(TerminalString, Return_Val))
                         If InStr(Return_Val_Str, "HFT") > 0 Then
                             foundPort = portNbr
                             If InStr(Return_Val_Str, "HFT507") > 0 Then
@@ -378,7 +378,7 @@ Partial Public Class P2100
                     If Return_Val = OK Then
                         Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
                         If Return_Val > 0 Then
-                            Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
+                            Dim Return_Val_Str As String = StripNulAndEsc(Left(TerminalString, Return_Val))
                             If InStr(Return_Val_Str, "HFT") > 0 Then
                                 foundPort = portNbr
                                 If InStr(Return_Val_Str, "HFT507") > 0 Then
@@ -522,7 +522,7 @@ Partial Public Class P2100
                     Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
 
                     If Return_Val > 0 Then ' If read succeeds
-                        Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
+                        Dim Return_Val_Str As String = StripNulAndEsc(Left(TerminalString, Return_Val))
 
 
                         ' This is checked before the "HFT" test, so a HFT507 reply both marks
@@ -554,7 +554,7 @@ Partial Public Class P2100
                         Return_Val = PS101ReadString(TerminalString, Len(TerminalString), 200)
 
                         If Return_Val > 0 Then ' If read succeeds
-                            Dim Return_Val_Str As String = CStr01(Left(TerminalString, Return_Val))
+                            Dim Return_Val_Str As String = StripNulAndEsc(Left(TerminalString, Return_Val))
 
                             If InStr(Return_Val_Str, "HFT507") > 0 Then
                                 isK1200 = True

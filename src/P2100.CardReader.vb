@@ -45,7 +45,7 @@ Partial Public Class P2100
         Dim CardDrawer As Thread
 
         Try
-            TransactionStatus = TransactionStatus Or 16384
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_CARD
 
             'Start looking for card...
 StartCheckingForCard:
@@ -113,7 +113,7 @@ StartCheckingForCard:
                     End If
                     ' Bit 8 is cleared before validation so each swipe starts without the flag
                     ' from the previous card.
-                    TransactionStatus = TransactionStatus And Not 8
+                    TransactionStatus = TransactionStatus And Not TransactionStatusEnum.NOT_CREDITCARD
 
                     ' Check if card is invalid
                     If InStr(PAN, "=") = 0 Then
@@ -126,7 +126,7 @@ StartCheckingForCard:
                         ' A card without "=" keeps the reader polling when unmanaged. A managed
                         ' transaction stops reading instead.
                         If Not ManagedTransaction Then
-                            TransactionStatus = TransactionStatus Or 8
+                            TransactionStatus = TransactionStatus Or TransactionStatusEnum.NOT_CREDITCARD
                         Else
                             GoTo StopCheckingForCard
                         End If
@@ -145,32 +145,32 @@ StartCheckingForCard:
                             Dim PinVerify As String = Mid(SplitPan(1), 7, 1)
 
                             ' Bit 16 is cleared first so that only service code "2" leaves it set.
-                            TransactionStatus = TransactionStatus And Not 16
+                            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.ONLINE_AUTHORIZATION
 
                             Select Case ServiceCode
                                 Case "0" ' Unconditional cash; normal level
-                                    TransactionStatus = TransactionStatus And Not 16
+                                    TransactionStatus = TransactionStatus And Not TransactionStatusEnum.ONLINE_AUTHORIZATION
                                 Case "2" ' Goods and services only (no cash w/o PIN)
-                                    TransactionStatus = TransactionStatus Or 16
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.ONLINE_AUTHORIZATION
                             End Select
 
                             ' Bits 64 and 32 are both cleared here so that only the matching PIN
                             ' case sets them. "1" and any unlisted value leave both clear.
-                            TransactionStatus = TransactionStatus And Not 64
+                            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.CASH_WITHDRAWAL_NOT_ALLOWED
 
                             ' Default to check any PIN
-                            TransactionStatus = TransactionStatus And Not 32
+                            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.REQUIRE_PIN
                             Select Case PinVerify
 
                                 Case "0" '  No PIN
-                                    TransactionStatus = TransactionStatus Or 32
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.REQUIRE_PIN
 
                                 Case "1" '  No restriction
                                 Case "2" ' Only check if PIN is not blank
-                                    TransactionStatus = TransactionStatus Or 64
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.CASH_WITHDRAWAL_NOT_ALLOWED
 
                                 Case "3" ' Detect PIN entry error if PIN is blank, no retry, transaction denied
-                                    TransactionStatus = TransactionStatus Or 8
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.NOT_CREDITCARD
                                     ' Start new transaction first:
                                     If Not ManagedTransaction Then HFT_StartCardCardFail()
 
@@ -185,14 +185,14 @@ StartCheckingForCard:
                                     GoTo StopCheckingForCard
 
                                 Case "5" ' PIN not required. No retries
-                                    TransactionStatus = TransactionStatus Or 64
-                                    TransactionStatus = TransactionStatus Or 32
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.CASH_WITHDRAWAL_NOT_ALLOWED
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.REQUIRE_PIN
 
                                 Case "6" 'As "3", but allow PIN entry attempts (e.g., at a POS terminal)
-                                    TransactionStatus = TransactionStatus Or 32
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.REQUIRE_PIN
                                 Case "7" ' PIN not required. If PIN entered, retries allowed (!)
-                                    TransactionStatus = TransactionStatus Or 64
-                                    TransactionStatus = TransactionStatus Or 32
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.CASH_WITHDRAWAL_NOT_ALLOWED
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.REQUIRE_PIN
                             End Select
 
                             ' The prefix checks run in order of 6, 7 and then 8 digits. A card
@@ -201,7 +201,7 @@ StartCheckingForCard:
                             Select Case Left(RawPan, 6)
 
                                 Case "458300", "458301", "458302", "491010", "498857", "571100", "571700", "583104", "589494"
-                                    TransactionStatus = TransactionStatus Or 8
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.NOT_CREDITCARD
                                     ' Start new transaction first:
                                     If Not ManagedTransaction Then HFT_StartCardCardFail()
                                     Dim CardDrawnEvent As New CardDrawnEventArgs(GetCardData(), PROCESS_CODE, False, False, False, False)
@@ -217,7 +217,7 @@ StartCheckingForCard:
                             Select Case Left(RawPan, 7)
 
                                 Case "5715008", "5718002", "5740000", "5740002"
-                                    TransactionStatus = TransactionStatus Or 8
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.NOT_CREDITCARD
                                     ' Start new transaction first:
                                     If Not ManagedTransaction Then HFT_StartCardCardFail()
                                     Dim CardDrawnEvent As New CardDrawnEventArgs(GetCardData(), PROCESS_CODE, False, False, False, False)
@@ -233,7 +233,7 @@ StartCheckingForCard:
                             Select Case Left(RawPan, 8)
 
                                 Case "57130089", "57130098", "57150079", "57180019", "57300032", "57300033", "57500035", "57500055", "57310072", "57600066", "57600096", "57700007", "57700087", "97522105", "97522106", "97522118", "97522126", "97522192", "97522266", "97522267"
-                                    TransactionStatus = TransactionStatus Or 8
+                                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.NOT_CREDITCARD
                                     ' Start new transaction first:
                                     If Not ManagedTransaction Then HFT_StartCardCardFail()
                                     Dim CardDrawnEvent As New CardDrawnEventArgs(GetCardData(), PROCESS_CODE, False, False, False, False)
@@ -251,23 +251,23 @@ StartCheckingForCard:
                                     If Left(PAN, 6) = "458109" Or Left(PAN, 6) = "458133" Or Left(PAN, 6) = "586107" Then
                                         ' Start new transaction first:
                                         If Not ManagedTransaction Then HFT_FSB_Konto_Cred()
-                                        TransactionStatus = TransactionStatus And Not 8
-                                        TransactionStatus = TransactionStatus Or 4
-                                        TransactionStatus = TransactionStatus Or 65536
+                                        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.NOT_CREDITCARD
+                                        TransactionStatus = TransactionStatus Or TransactionStatusEnum.CARD_OK
+                                        TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_FSB
                                         ' Bit 16384 is cleared before the event is built, so
                                         ' handlers never see the reading bit set for an accepted
                                         ' card.
-                                        TransactionStatus = TransactionStatus And Not 16384
+                                        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_CARD
 
                                         Dim CardDrawnEvent As New CardDrawnEventArgs(GetCardData(), PROCESS_CODE, True, True, False, False)
                                         CardDrawer = New Thread(AddressOf RaiseCardDrawnEvent)
                                         CardDrawer.Start(CardDrawnEvent)
 
                                     Else
-                                        TransactionStatus = TransactionStatus And Not 8
-                                        TransactionStatus = TransactionStatus Or 4
+                                        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.NOT_CREDITCARD
+                                        TransactionStatus = TransactionStatus Or TransactionStatusEnum.CARD_OK
 
-                                        TransactionStatus = TransactionStatus And Not 16384
+                                        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_CARD
                                         ' Only "200000" is kept; any other value, including "",
                                         ' becomes "000000". This has to happen before the event is
                                         ' built because the event takes PROCESS_CODE at
@@ -292,13 +292,13 @@ StartCheckingForCard:
                             ' BankAxept Cards
                             '
 
-                            TransactionStatus = TransactionStatus And Not 8
+                            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.NOT_CREDITCARD
                             ' BankAxept cards skip the service-code, PIN-digit and prefix checks.
                             ' They always get bits 64, 4 and 32 and go to PIN entry.
-                            TransactionStatus = TransactionStatus Or 64
-                            TransactionStatus = TransactionStatus Or 4
-                            TransactionStatus = TransactionStatus Or 32
-                            TransactionStatus = TransactionStatus And Not 16384
+                            TransactionStatus = TransactionStatus Or TransactionStatusEnum.CASH_WITHDRAWAL_NOT_ALLOWED
+                            TransactionStatus = TransactionStatus Or TransactionStatusEnum.CARD_OK
+                            TransactionStatus = TransactionStatus Or TransactionStatusEnum.REQUIRE_PIN
+                            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_CARD
                             If PROCESS_CODE <> "200000" Then
                                 PROCESS_CODE = "000000"
                             End If
@@ -323,7 +323,7 @@ WaitForNextRead:
 
         Catch e As ThreadAbortException
             ' allow that card reader reactive
-            TransactionStatus = TransactionStatus And Not 16384
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_CARD
             ' The runtime re-raises ThreadAbortException at the end of the Catch, so
             ' StopCheckingForCard would not run. The cleanup is therefore repeated here.
             CCTimerRunning = False
@@ -333,7 +333,7 @@ WaitForNextRead:
 ' This is the only normal exit. Clearing CCTimerRunning allows a new reader loop to be started.
 StopCheckingForCard:
         ' allow that card reader reactive
-        TransactionStatus = TransactionStatus And Not 16384
+        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_CARD
         CCTimerRunning = False
 
 
@@ -427,7 +427,7 @@ StopCheckingForCard:
         Dim szOutBuffer2columns As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
 
         ' Bit 65536 is set here as well, so it is on even when the caller did not set it.
-        TransactionStatus = TransactionStatus Or 65536
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_FSB
 
         ' The custom messages are used only when both are non-empty. Otherwise the language
         ' default is shown.

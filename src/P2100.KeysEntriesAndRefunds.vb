@@ -48,7 +48,7 @@ Partial Public Class P2100
         Try
             WEBObject = httpReq.GetResponse
         Catch ex As WebException
-            TransactionStatus = TransactionStatus Or 2048
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
 
             Try
                 ex.Response.Close()
@@ -266,7 +266,7 @@ EndOfSub:
                 'Kontrollera formatering
                 If chk10A = c10A And chk10B = c10B Then
                     PersNo = personnummer
-                    TransactionStatus = TransactionStatus And (Not 524288)
+                    TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_PERSNO)
                     r = 1
                     GoTo EndOfSub
 
@@ -297,7 +297,7 @@ EndOfSub:
                 If z <> 0 Then z = 10 - z
                 If Val(personnummer(9)) = z Then
                     PersNo = personnummer
-                    TransactionStatus = TransactionStatus And (Not 524288)
+                    TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_PERSNO)
                     r = 1
                     GoTo EndOfSub
 
@@ -350,7 +350,7 @@ EndOfSub:
             If AMTtimerRunning Then
                 If Not ManagedTransaction Then HFT_Amount_Request("", "")
             Else
-                TransactionStatus = TransactionStatus And (Not 1048576)
+                TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_AMOUNT)
             End If
 
             ReturnCode = 1
@@ -502,7 +502,7 @@ EndOfSub:
         DIRECT_CAPTURE = DirectCapture
         RawPinData = ""
         TransactionStatus = 0
-        TransactionStatus = TransactionStatus Or 1
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.TRANSACTION_ACTIVE
 
 
         If validMMYY = "AUTH" Or validMMYY = "-1" Then
@@ -512,7 +512,7 @@ EndOfSub:
             ReturnCode = SetCardNumberManual(cardNumber, validMMYY)
             If ReturnCode <> 1 Then
 
-                TransactionStatus = TransactionStatus And (Not 1)
+                TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.TRANSACTION_ACTIVE)
 
                 ReturnCode = ReturnCode - 1
 
@@ -536,7 +536,7 @@ EndOfSub:
 
         If AuthNo Is Nothing Or AuthNo = "" Then Return -1
 
-        TransactionStatus = TransactionStatus Or 131072
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_AUTHORIZE
 
         msgA = "/?TP700=" & GetTellusPayID() & _
             "&TP370=" & AuthNo
@@ -559,7 +559,7 @@ EndOfSub:
         Try
             WEBObject = httpReq.GetResponse
         Catch ex As WebException
-            TransactionStatus = TransactionStatus Or 2048
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
 
             If Not ManagedTransaction Then
                 If GetTerminalLanguage() = 0 Then
@@ -578,7 +578,7 @@ EndOfSub:
             End If
 
             NetError = ex.Status
-            TransactionStatus = TransactionStatus And (Not 131072)
+            TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_AUTHORIZE)
             Dim e As New AuthorizeEventArgs(False, "", "", "", "", "", "", "", ex.Status, ex.Message)
             Dim aTh As System.Threading.Thread
             aTh = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
@@ -596,8 +596,8 @@ EndOfSub:
         End Try
 
         If lines.Length < 1 Then
-            TransactionStatus = TransactionStatus And (Not 131072)
-            TransactionStatus = TransactionStatus Or 2048
+            TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_AUTHORIZE)
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
             Dim e As New AuthorizeEventArgs(False, "", "", "", "", "", "", "", -1, "Invalid response! " + Join(lines, ","))
             Dim aTh As System.Threading.Thread
             aTh = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
@@ -607,7 +607,7 @@ EndOfSub:
 
         returnCode = lines(0)
         LatestResponseCode = returnCode
-        TransactionStatus = TransactionStatus And (Not 131072)
+        TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_AUTHORIZE)
         Dim ee As New AuthorizeEventArgs(False, returnCode, "", "", "", "", "", "", 0, "")
         Dim aaThr As System.Threading.Thread
         aaThr = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
@@ -637,13 +637,13 @@ EndOfSub:
         httpReq.Timeout = GetWebTimeout()
 
         NetError = 0
-        TransactionStatus = TransactionStatus And (Not 2048)
+        TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.AUTHORIZE_NET_FAILURE)
 
         Try
             WEBObject = httpReq.GetResponse
         Catch ex As WebException
             NetError = ex.Status
-            TransactionStatus = TransactionStatus Or 2048
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
 
             If Not ex.Response Is Nothing Then
                 Try
@@ -657,7 +657,7 @@ EndOfSub:
 
         Catch ex As Exception
             NetError = -1
-            TransactionStatus = TransactionStatus Or 2048
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
 
             If Not WEBObject Is Nothing Then
                 Try

@@ -328,7 +328,7 @@ Partial Public Class P2100
                         End If
 
                         NetError = ex.Status
-                        TransactionStatus = TransactionStatus Or 2048
+                        TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
                         TransactionStatus = TransactionStatus And -2
 
                         Log("Network error: " & ex.Status & "," & ex.Message)
@@ -373,7 +373,7 @@ Partial Public Class P2100
                     Catch ex3 As Exception
 
                         NetError = -1
-                        TransactionStatus = TransactionStatus Or 2048
+                        TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
                         TransactionStatus = TransactionStatus And -2
 
                         Log("Unknown Error: " & ex3.Message)
@@ -439,9 +439,9 @@ Partial Public Class P2100
                 Log(l(0) & "," & l(1) & vbCrLf)
 
                 If l(0) = "00" Then
-                    TransactionStatus = TransactionStatus Or 2
+                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.TRANSACTION_OK
                 ElseIf l(0) = "T0" Then
-                    TransactionStatus = TransactionStatus Or 8192
+                    TransactionStatus = TransactionStatus Or TransactionStatusEnum.TEST_TRANSACTION_OK
                 End If
 
             Else

@@ -105,12 +105,12 @@ Partial Public Class P2100
         ' status bit 65536 in addition to the common bit changes.
         If Left(PAN, 6) = "458109" Or Left(PAN, 6) = "458133" Or Left(PAN, 6) = "586107" Then
             ' This bit order matches the general path below: clear 8, set 4, clear 16384.
-            TransactionStatus = TransactionStatus And Not 8
-            TransactionStatus = TransactionStatus Or 4
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.NOT_CREDITCARD
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.CARD_OK
 
-            TransactionStatus = TransactionStatus And Not 16384
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_CARD
 
-            TransactionStatus = TransactionStatus Or 65536
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_FSB
 
             ' In a managed transaction, no terminal request is started and the card timer keeps
             ' running. Only the event is raised.
@@ -135,9 +135,9 @@ Partial Public Class P2100
             Return 1
         End If
 
-        TransactionStatus = TransactionStatus And Not 8
-        TransactionStatus = TransactionStatus Or 4
-        TransactionStatus = TransactionStatus And Not 16384
+        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.NOT_CREDITCARD
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.CARD_OK
+        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_CARD
 
         ' Any process code other than "200000", including Nothing, is reset to "000000" before the
         ' event reads it.
@@ -193,7 +193,7 @@ Partial Public Class P2100
                 PINTimer.Abort()
             Catch ex As Exception
             End Try
-            TransactionStatus = TransactionStatus And Not 32768
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_PIN
             HFT_TextTD("", "Please wait...", "")
         End If
     End Sub
@@ -229,7 +229,7 @@ Partial Public Class P2100
                 PersNoThread.Abort()
             Catch ex As Exception
             End Try
-            TransactionStatus = TransactionStatus And Not 524288
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_PERSNO
             HFT_TextTD("", "Please wait...", "")
         End If
     End Sub
@@ -314,7 +314,7 @@ Partial Public Class P2100
                 AMTtimer.Abort()
             Catch ex As Exception
             End Try
-            TransactionStatus = TransactionStatus And Not 512
+            TransactionStatus = TransactionStatus And Not TransactionStatusEnum.WAITING_FOR_AMMOUNT_CONFIRM
             HFT_TextTD("", "Please wait...", "")
         End If
     End Sub
@@ -383,7 +383,7 @@ Partial Public Class P2100
 
         ' HFT_Cancel is sent only while bit 1 is set; that bit is cleared at the end of this
         ' method.
-        If (TransactionStatus And 1) = 1 Then
+        If (TransactionStatus And TransactionStatusEnum.TRANSACTION_ACTIVE) = TransactionStatusEnum.TRANSACTION_ACTIVE Then
             HFT_Cancel()
         End If
 
@@ -477,7 +477,7 @@ Partial Public Class P2100
         AMTtimerRunning = False
         AmountThreadRunning = False
         PersNoThreadRunning = False
-        TransactionStatus = TransactionStatus And Not 1
+        TransactionStatus = TransactionStatus And Not TransactionStatusEnum.TRANSACTION_ACTIVE
     End Sub
 
 #End Region

@@ -153,7 +153,7 @@ WaitingDebitCredit:  'We be here waiting for debit/credit answer from AMTtimer
                                         If (TransactionStatus And _Res.wait_cr) = 0 Then
                                             GoTo Dont_wait
                                         End If
-                                        If TransactionStatus And 4096 Then
+                                        If TransactionStatus And TransactionStatusEnum.DECLINED Then
                                             GoTo Dont_wait
                                         End If
                                         If TransactionStatus And _Res.wait_cr Then
@@ -683,11 +683,11 @@ Dont_wait:      ' Don't wait anymore
 
         ' Before the prompt is sent, bit 16384 is set and bits 4, 8, 32 and 64 are cleared, and
         ' PAN, TRACK3 and PROCESS_CODE are emptied.
-        TransactionStatus = TransactionStatus Or 16384
-        TransactionStatus = TransactionStatus And (Not 4)
-        TransactionStatus = TransactionStatus And (Not 8)
-        TransactionStatus = TransactionStatus And (Not 64)
-        TransactionStatus = TransactionStatus And (Not 32)
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_CARD
+        TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.CARD_OK)
+        TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.NOT_CREDITCARD)
+        TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.CASH_WITHDRAWAL_NOT_ALLOWED)
+        TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.REQUIRE_PIN)
 
 
         ' Send to Positionen Right start

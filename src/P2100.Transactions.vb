@@ -296,7 +296,7 @@ Partial Public Class P2100
         TransactionStatus = 0
         ' Bit 1 marks a managed transaction as started. It is set only after all fields are
         ' cleared.
-        TransactionStatus = TransactionStatus Or 1
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.TRANSACTION_ACTIVE
 
         BankAxeptCard = False
         DoubleDUKPT = False
@@ -369,7 +369,7 @@ Partial Public Class P2100
         End If
 
         TransactionStatus = 0
-        TransactionStatus = TransactionStatus Or 1
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.TRANSACTION_ACTIVE
 
         ' Any result other than 1 clears bit 1 again and is returned shifted down by one, e.g. 0
         ' becomes "-1" and -3 becomes "-4".
@@ -377,7 +377,7 @@ Partial Public Class P2100
 
         If (x = 1) Then 'This is the only OK condition
         Else
-            TransactionStatus = (TransactionStatus And (Not 1))
+            TransactionStatus = (TransactionStatus And (Not TransactionStatusEnum.TRANSACTION_ACTIVE))
             Return CStr(x - 1)
         End If
 
@@ -414,7 +414,7 @@ Partial Public Class P2100
 
         ' Bit 131072 is set while the capture request is in flight and is cleared before every
         ' return below, including the error paths.
-        TransactionStatus = TransactionStatus Or 131072
+        TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_AUTHORIZE
 
         Dim errorArgs As AuthorizeEventArgs
         Dim invalidArgs As AuthorizeEventArgs
@@ -441,7 +441,7 @@ Partial Public Class P2100
         Catch excpt As System.Net.WebException
             ' Bit 2048 is set on a network failure and on an unusable response, and it is not
             ' cleared here.
-            TransactionStatus = TransactionStatus Or 2048
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
             If (Not (excpt.Response Is Nothing)) Then
                 Try
                     excpt.Response.Close()
@@ -450,7 +450,7 @@ Partial Public Class P2100
                 End Try
             End If
             NetError = excpt.Status
-            TransactionStatus = TransactionStatus And (Not 131072)
+            TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_AUTHORIZE)
             errorArgs = New AuthorizeEventArgs(False, "", "", "", "", "", "", "", excpt.Status, excpt.Message)
             eventThread = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
             ' The event is raised on its own thread, so Capture returns -10 without waiting for
@@ -468,8 +468,8 @@ Partial Public Class P2100
         End Try
 
         If (parts.Length < 1) Then
-            TransactionStatus = TransactionStatus And (Not 131072)
-            TransactionStatus = TransactionStatus Or 2048
+            TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_AUTHORIZE)
+            TransactionStatus = TransactionStatus Or TransactionStatusEnum.AUTHORIZE_NET_FAILURE
             invalidArgs = New AuthorizeEventArgs(False, "", "", "", "", "", "", "", -1, "Invalid response! " & Join(parts, ","))
             eventThread = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
             eventThread.Start(invalidArgs)
@@ -478,7 +478,7 @@ Partial Public Class P2100
 
         responseCode = parts(0)
         LatestResponseCode = responseCode
-        TransactionStatus = TransactionStatus And (Not 131072)
+        TransactionStatus = TransactionStatus And (Not TransactionStatusEnum.WAITING_FOR_AUTHORIZE)
         args = New AuthorizeEventArgs(False, responseCode, "", "", "", "", "", "", 0, "")
         eventThread = New System.Threading.Thread(AddressOf RaiseAuthorizeEvent)
         eventThread.Start(args)

@@ -501,7 +501,7 @@ EndOfSub:
         PROCESS_CODE = "200000"
         DIRECT_CAPTURE = DirectCapture
         RawPinData = ""
-        TransactionStatus = 0
+        TransactionStatus = TransactionStatusDefault
         TransactionStatus = TransactionStatus Or TransactionStatusEnum.TRANSACTION_ACTIVE
 
 

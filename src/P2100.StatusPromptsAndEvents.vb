@@ -96,13 +96,13 @@ Partial Public Class P2100
         If text = String.Empty Then Return "                "
 
         ' replace the UTF non-displayable characters with a suitable representation for the P2100 equivalent
-        text = Replace(text, ChrW(&HE5), "}") ' å
-        text = Replace(text, ChrW(&HE4), "{") ' ä
-        text = Replace(text, ChrW(&HF6), "|") ' ö
-        text = Replace(text, ChrW(&HC5), "]") ' Å
-        text = Replace(text, ChrW(&HC4), "[") ' Ä
-        text = Replace(text, ChrW(&HD6), "\") ' Ö
-        text = Replace(text, ChrW(&H20AC), ChrW(&H7F)) ' €
+        text = Replace(text, ChrW(&HE5), CHAR_Å) ' å
+        text = Replace(text, ChrW(&HE4), CHAR_Ä) ' ä
+        text = Replace(text, ChrW(&HF6), CHAR_Ö) ' ö
+        text = Replace(text, ChrW(&HC5), CHAR_CAPITAL_Å) ' Å
+        text = Replace(text, ChrW(&HC4), CHAR_CAPITAL_Ä) ' Ä
+        text = Replace(text, ChrW(&HD6), CHAR_CAPITAL_Ö) ' Ö
+        text = Replace(text, ChrW(&H20AC), CHAR_EURO) ' €
         text = Replace(text, ChrW(&HE6), "{") ' æ
         text = Replace(text, ChrW(&HF8), "|") ' ø
         text = Replace(text, ChrW(&HC6), "[") ' Æ
@@ -439,7 +439,7 @@ Partial Public Class P2100
 
         cData = Chr(27) & "e"
         blen = PS101WriteString(cData, Len(cData))
-        If blen = 1 Then
+        If blen = OK Then
             ' The terminal is polled for its answer for at most a minute; a read error ends the wait.
             Dim wait_end As DateTime = Now.AddMinutes(1)
             Do While (InLen = 0 Or InLen = NO_DATA_RECEIVED) And Now < wait_end

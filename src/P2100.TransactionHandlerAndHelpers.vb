@@ -19,7 +19,7 @@ Partial Public Class P2100
             Dim tmpbool As Boolean
             Dim PromptReturn As Integer = Me.HFT_StartCard()
             Application.DoEvents()
-            If PromptReturn = 1 Then
+            If PromptReturn = OK Then
                 CCTimerRunning = True
                 ' The flow goes on only while wait_cr stays set. It is re-checked after each wait,
                 ' and once it is cleared the handler stops waiting.
@@ -729,7 +729,7 @@ Dont_wait:      ' Don't wait anymore
         End If
         HFT_StartCard = PS101WriteString(OutString, Len(OutString))
         ' Wait for Credit Card
-        If HFT_StartCard = 1 And CCTimerRunning = False Then
+        If HFT_StartCard = OK And CCTimerRunning = False Then
             CCTimer = New Thread(AddressOf CCtimer_Timer)
             CCTimer.Start()
             CCTimerRunning = True

@@ -231,7 +231,7 @@ Partial Public Class P2100
             Return res
         End If
 
-        TransactionStatus = 0
+        TransactionStatus = TransactionStatusDefault
 
         ' TransactionStatus is reset to 0 before the thread starts, so the new handler never sees
         ' flags left by an earlier transaction.
@@ -293,7 +293,7 @@ Partial Public Class P2100
         LatestAuthNumber = ""
         LatestReceiptData = ""
 
-        TransactionStatus = 0
+        TransactionStatus = TransactionStatusDefault
         ' Bit 1 marks a managed transaction as started. It is set only after all fields are
         ' cleared.
         TransactionStatus = TransactionStatus Or TransactionStatusEnum.TRANSACTION_ACTIVE
@@ -368,7 +368,7 @@ Partial Public Class P2100
             Return CStr(x)
         End If
 
-        TransactionStatus = 0
+        TransactionStatus = TransactionStatusDefault
         TransactionStatus = TransactionStatus Or TransactionStatusEnum.TRANSACTION_ACTIVE
 
         ' Any result other than 1 clears bit 1 again and is returned shifted down by one, e.g. 0

@@ -66,7 +66,7 @@ Partial Public Class P2100
             Dim codeBaseUri As Uri = New Uri(Assembly.GetExecutingAssembly.GetName.CodeBase)
             fi = New FileInfo(codeBaseUri.LocalPath)
             Directory.SetCurrentDirectory(fi.DirectoryName)
-            ResourceExtractor.ExtractResourceToFile("Talnedor.Position.pscom.dll", fi.DirectoryName & "\pscom.dll")
+            ResourceExtractor.ExtractResourceToFile("Talnedor.Position.pscom.dll", fi.DirectoryName & "\" & PSCOM_FILENAME)
         Catch ex As Exception
             ' If the assembly folder cannot be worked out, the DLL goes to the current
             ' directory under its bare file name.
@@ -422,7 +422,7 @@ Partial Public Class P2100
     Protected Const DisplayTextFormatError As String = "DisplayFormatErr"
     Protected Const PSCOM_FILENAME As String = "pscom.dll"
 
-    Protected Shared TransactionStatus As Integer = 0
+    Protected Shared TransactionStatus As Integer = TransactionStatusDefault
 
     Protected Shared CCTimerRunning As Boolean = False
     Protected Shared PINTimerRunning As Boolean = False

@@ -10,7 +10,6 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class P2100
 
-    Inherits System.Object
     Implements _P2100
 
 

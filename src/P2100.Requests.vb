@@ -1,6 +1,5 @@
 Imports System.Threading
 Imports System.Runtime.InteropServices
-Imports Talnedor.Position.EventArgs
 Imports System.Security
 Imports System.Security.Permissions
 

@@ -20,7 +20,6 @@ Partial Public Class P2100
         Dim ac_type As String
         Dim expiry As String
         Dim ans() As String
-        Dim PPLOOP As Integer
         Dim webResp As net.HttpWebResponse = Nothing
         Dim Total As String
 
@@ -31,7 +30,6 @@ Partial Public Class P2100
         LatestResponseCode = ""
         LatestAuthNumber = ""
         LatestReceiptData = ""
-        PPLOOP = -1
         ans = New String(6) {}
 
         auth_number = ""

@@ -348,7 +348,6 @@ StopCheckingForCard:
         ' returns the PS101WriteString count.
         Dim nCount As Integer = 1
         Dim szOutBuffer As String = ""
-        Dim szOutBuffer2columns As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
         PAN = ""
         PROCESS_CODE = ""
         PIN = True
@@ -395,7 +394,6 @@ StopCheckingForCard:
         ' values survive.
         Dim szOutBuffer As String = ""
         Dim nCount As Integer
-        Dim szOutBuffer2columns As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
 
         If GetTerminalLanguage() = 0 Then
             '             '2345678y1234567890123456789012345678901234567890'
@@ -424,7 +422,6 @@ StopCheckingForCard:
     Private Function HFT_FSB_Konto_Cred(Optional ByVal startMessage As String = "", Optional ByVal keyPressedMessage As String = "") As Integer
         Dim szOutBuffer As String = ""
         Dim nCount As Integer
-        Dim szOutBuffer2columns As String = ";;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;;"
 
         ' Bit 65536 is set here as well, so it is on even when the caller did not set it.
         TransactionStatus = TransactionStatus Or TransactionStatusEnum.WAITING_FOR_FSB

@@ -66,8 +66,7 @@ Partial Public Class P2100
     'Info response functions
 
     Public Function InfoResponse(ByVal ActionCommand As String, Optional ByVal Response As String = "") As Integer Implements _P2100.InfoResponse
-        Dim intPluginRetCode As Integer = -99
-        Return intPluginRetCode
+        Return -99
 
     End Function
 
@@ -472,7 +471,6 @@ Partial Public Class P2100
         ' Look for SW1 or SW2
         Dim loc As Int32 = DARstring.IndexOf("SW")
         If loc > 0 Then
-            Dim Status As String = DARstring.Substring(loc + 2, 1)
             If DARstring.Substring(loc + 2, 1) = "1" Then
                 Return True
             Else

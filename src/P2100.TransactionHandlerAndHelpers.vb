@@ -362,9 +362,8 @@ Dont_wait:      ' Don't wait anymore
     ''' digits, so "A" gives "41".
     ''' </summary>
     Private Function ConvertingToHex(ByVal Str As String) As String
-        Dim k, i, LengthOfString As Integer, AsciiCodeString As String
+        Dim i As Integer, AsciiCodeString As String
         Dim Var1 As String, Var2 As String
-        k = 0
 
         AsciiCodeString = ""
         Var1 = ""
@@ -426,11 +425,10 @@ Dont_wait:      ' Don't wait anymore
     ''' Reads two hex digits at a time, so "4142" gives "AB". An odd trailing digit is ignored.
     ''' </summary>
     Private Function HexToStr(ByVal Str As String) As String
-        Dim i, LengthOfString As Integer, AsciiCodeString, OrgString As String, Blank10 As String
+        Dim i As Integer, OrgString As String
         Dim Var1, Var2 As String
 
         OrgString = ""
-        LengthOfString = 0
         For i = 1 To Len(Str) - 1 Step 2
             Var1 = "&H" & Mid(Str, i, 2)
             Var2 = Chr(Var1)
@@ -442,9 +440,8 @@ Dont_wait:      ' Don't wait anymore
 
 
     Private Function StrToHex(ByVal Str As String) As String
-        Dim k, i, LengthOfString As Integer, AsciiCodeString As String
+        Dim i As Integer, AsciiCodeString As String
         Dim Var1 As String, Var2 As String
-        k = 0
 
         AsciiCodeString = ""
         Var1 = ""
@@ -470,10 +467,9 @@ Dont_wait:      ' Don't wait anymore
     ''' Removes NUL and ESC characters from a terminal reply and keeps all others in order.
     ''' </summary>
     Private Function StripNulAndEsc(ByVal Str As String) As String
-        Dim k, i, LengthOfString As Integer, StrString, AsciiCodeString, OrgString As String
-        Dim Var1, Var2 As String
+        Dim i As Integer, OrgString As String
+        Dim Var1 As String
 
-        k = 0
 
         OrgString = ""
         Var1 = ""
@@ -493,9 +489,8 @@ Dont_wait:      ' Don't wait anymore
     ''' value. For example, "1A" becomes "1:".
     ''' </summary>
     Private Function HexLettersToNibbleChars(ByVal Str As String) As String
-        Dim k, i, LengthOfString As Integer, StrString, AsciiCodeString, OrgString As String
-        Dim Var1, Var2 As String
-        k = 0
+        Dim i As Integer, OrgString As String
+        Dim Var1 As String
 
         OrgString = ""
         Var1 = ""
@@ -669,12 +664,8 @@ Dont_wait:      ' Don't wait anymore
         HFT_TextTD("", "Terminal redo", "Dra ditt kort")
     End Sub
     Private Function HFT_StartCard(Optional ByVal message0 As String = "", Optional ByVal message1 As String = "", Optional ByVal message2 As String = "", Optional ByVal message3 As String = "") As Integer
-        Dim i As Integer
-        Dim rus As Object
-        Dim responeString As String
         Dim OutString As String
 
-        i = 1
         OutString = ""
         PAN = ""
         TRACK3 = ""

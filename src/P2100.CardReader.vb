@@ -7,10 +7,6 @@ Imports DevPower.Net.Ftp
 Partial Public Class P2100
 
 
-#Region "-Credit card reader-"
-
-#End Region
-
 #Region "VAC framework function calls"
 
     ' Transaction Status bitmap, flags are toggled with Or and And Not

@@ -3,9 +3,6 @@ Imports System.Windows.Forms
 
 Partial Public Class P2100
     Implements _P2100
-    'Constants
-
-    ' Varibles
 
     Public Function LoadKeys(Optional ByVal ForceLoad As Boolean = False) As Integer Implements _P2100.LoadKeys
 

@@ -6,10 +6,6 @@ Imports System.Security.Permissions
 
 Partial Public Class P2100
 
-#Region "Fields"
-
-#End Region
-
 #Region "This/Properties"
 
 #Region "Manual PAN/ Valid MMYY"

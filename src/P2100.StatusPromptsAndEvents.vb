@@ -11,14 +11,6 @@ Partial Public Class P2100
 
     Implements _P2100
 
-#Region "Private variables"
-
-#End Region
-
-#Region "Variables used by K1200"
-
-#End Region
-
 #Region "Transaction status control"
 
     Public Enum TransactionStatusEnum

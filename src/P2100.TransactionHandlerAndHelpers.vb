@@ -9,10 +9,6 @@ Partial Public Class P2100
     ''' </summary>
     Protected Const ThreadWaitTime As Integer = (10 * 60 * 1000) ' 10 min
 
-#Region "Fields"
-
-#End Region
-
 
     Private Sub TransactionHandler()
         Try

@@ -376,8 +376,6 @@ StopCheckingForCard:
             szOutBuffer = szOutBuffer & Chr(27) & "[5S" ' end the suspended display
         End If
         nCount = PS101WriteString(szOutBuffer, Len(szOutBuffer))
-        If nCount <= 0 Then
-        End If
 
         Return nCount
 
@@ -409,8 +407,6 @@ StopCheckingForCard:
         szOutBuffer = szOutBuffer & Chr(31)
         szOutBuffer = szOutBuffer & Chr(27) & "[2S"
         nCount = PS101WriteString(szOutBuffer, Len(szOutBuffer))
-        If nCount <= 0 Then
-        End If
         Return nCount
     End Function
 

@@ -83,7 +83,6 @@ Partial Public Class P2100
         Dim intLength As Integer
 
         If text Is Nothing Then Return "                "
-        If text Is "" Then Return "                "
         If text = String.Empty Then Return "                "
 
         ' replace the UTF non-displayable characters with a suitable representation for the P2100 equivalent

@@ -68,9 +68,6 @@ Partial Public Class P2100
         ts = ts & "01R"
 
         res = PS101WriteString(ts, Len(ts))
-        If (res <= 0) Then
-        Else
-        End If
         SetText = res
 
     End Function
@@ -115,9 +112,6 @@ Partial Public Class P2100
         ts = ts & "01R"
 
         res = PS101WriteString(ts, Len(ts))
-        If (res <= 0) Then
-        Else
-        End If
         SetText = res
 
     End Function

@@ -168,7 +168,7 @@ Partial Public Class P2100
         ' Luhn algorithm Mod10 validation
         Dim i, Weight As Integer
         Dim Sum As Integer
-        Dim Len As Integer = Strings.Len(strCard)
+        Dim cardLength As Integer = Strings.Len(strCard)
         i = 1
 
         If Strings.Left(strCard, 6) = "560194" Or Strings.Left(strCard, 8) = "97522123" Or Strings.Left(strCard, 8) = "97522130" Then
@@ -178,7 +178,7 @@ Partial Public Class P2100
         End If
         strCard = StrReverse(strCard)
 
-        While i <= Len
+        While i <= cardLength
             If (i Mod 2 = 0) Then
                 Weight = 2
             Else

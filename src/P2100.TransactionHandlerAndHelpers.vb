@@ -514,7 +514,7 @@ Dont_wait:      ' Don't wait anymore
 
 
     Private Function GetMAC() As String
-        Dim lpOutBuffer As String, lpInBuffer As String, tmpNoOfBytesWritten As Integer
+        Dim lpOutBuffer As String, lpInBuffer As String, replyLength As Integer
         Dim Temp_ACK As String
         lpOutBuffer = ""
         lpInBuffer = StrDup(200, ";")
@@ -537,9 +537,9 @@ Dont_wait:      ' Don't wait anymore
 
         ' The reply buffer is pre-filled to 200 characters and cut to the count returned. A count
         ' of zero or less gives an empty string.
-        tmpNoOfBytesWritten = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), lpInBuffer, 200, 800)
-        If tmpNoOfBytesWritten > 0 Then
-            Temp_ACK = Left(lpInBuffer, tmpNoOfBytesWritten)
+        replyLength = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), lpInBuffer, 200, 800)
+        If replyLength > 0 Then
+            Temp_ACK = Left(lpInBuffer, replyLength)
         Else
             Temp_ACK = ""
         End If
@@ -547,7 +547,7 @@ Dont_wait:      ' Don't wait anymore
 
     End Function
     Private Function Load_Key_GN(ByVal Key As String, ByVal KCV As String) As String
-        Dim lpOutBuffer As String, lpInBuffer As String, tmpNoOfBytesWritten As Integer
+        Dim lpOutBuffer As String, lpInBuffer As String, replyLength As Integer
         Dim Temp_ACK As String, TransAvb As String
         lpOutBuffer = ""
         lpInBuffer = StrDup(200, ";")
@@ -569,10 +569,10 @@ Dont_wait:      ' Don't wait anymore
         ' hex.
         lpOutBuffer = HexLettersToNibbleChars(lpOutBuffer)
 
-        tmpNoOfBytesWritten = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), _
+        replyLength = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), _
                                 lpInBuffer, 200, 1000)
-        If tmpNoOfBytesWritten > 0 Then
-            Temp_ACK = Left(lpInBuffer, tmpNoOfBytesWritten)
+        If replyLength > 0 Then
+            Temp_ACK = Left(lpInBuffer, replyLength)
         Else
             Temp_ACK = ""
         End If
@@ -582,7 +582,7 @@ Dont_wait:      ' Don't wait anymore
 
 
     Private Function Load_Key_IK(ByVal IKSN As String, ByVal IK As String, ByVal KCV As String) As String
-        Dim lpOutBuffer As String, lpInBuffer As String, tmpNoOfBytesWritten As Integer
+        Dim lpOutBuffer As String, lpInBuffer As String, replyLength As Integer
         Dim Temp_ACK As String
 
         lpOutBuffer = ""
@@ -602,10 +602,10 @@ Dont_wait:      ' Don't wait anymore
                     "#" & "J"
         lpOutBuffer = HexLettersToNibbleChars(lpOutBuffer)
 
-        tmpNoOfBytesWritten = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), _
+        replyLength = PS101WriteReadString(lpOutBuffer, Len(lpOutBuffer), _
                                     lpInBuffer, 200, 2000)
-        If tmpNoOfBytesWritten > 0 Then
-            Temp_ACK = Left(lpInBuffer, tmpNoOfBytesWritten)
+        If replyLength > 0 Then
+            Temp_ACK = Left(lpInBuffer, replyLength)
         Else
             Temp_ACK = ""
         End If

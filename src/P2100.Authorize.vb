@@ -191,7 +191,6 @@ Partial Public Class P2100
                             Catch webEx6 As WebException
                                 webResp = webEx6.Response
 
-                                'WebEX CATCH POINT 1
                                 If ManagedTransaction = False Then
                                     If GetTerminalLanguage() = 0 Then
                                         HFT_TextTD("", "Ingen kontakt!", "")
@@ -477,7 +476,6 @@ Partial Public Class P2100
                             Catch webEx6 As WebException
                                 webResp = webEx6.Response
 
-                                'WEBEX CATCH POINT 2
                                 If ManagedTransaction = False Then
                                     If GetTerminalLanguage() = 0 Then
                                         HFT_TextTD("", "Ingen kontakt!", "")
@@ -623,7 +621,6 @@ Partial Public Class P2100
                         webResp = CType(webRequest.GetResponse(), System.Net.HttpWebResponse)
                     Catch webEx3a As WebException
                         webResp = webEx3a.Response
-                        'WebEX catch point 2.5
 
                         If ManagedTransaction = False Then
                             If GetTerminalLanguage() = 0 Then
